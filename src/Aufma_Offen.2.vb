@@ -280,7 +280,7 @@ Partial Public Class AufmaßOffen
             .Protect()
 
             'Undo-Option löschen
-            CType(GlobaleVariablen.g_ExcelApplication, Microsoft.Office.Interop.Excel.Application).ClearCutCopy()
+            GlobaleVariablen.g_ExcelApplication.CutCopyMode = False
         End With
 
         'Nummerierung prüfen
@@ -290,7 +290,7 @@ Partial Public Class AufmaßOffen
         m_wb.Protect()
 
         'Undo-Option löschen
-        CType(GlobaleVariablen.g_ExcelApplication, Microsoft.Office.Interop.Excel.Application).ClearCutCopy()
+        GlobaleVariablen.g_ExcelApplication.CutCopyMode = False
 
         Me.BLATTFLAG = True
 
@@ -434,7 +434,7 @@ Partial Public Class AufmaßOffen
         Me.DIRTYFLAG = True
 
         m_wb.Protect()
-        m_wb.Application.ClearCutCopy()
+        m_wb.Application.CutCopyMode = False
         Return ergebnis
     End Function
 

@@ -344,6 +344,29 @@ Partial Public MustInherit Class BenutzerOberflaeche
 
     End Sub
 
+    ''' <summary>
+    ''' Meldet die Ereignisse einer Projektdatei an. Vorher werden sie abgemeldet, so dass sie auch bei
+    ''' mehrfachem Aufruf nur einmal ankommen.
+    ''' </summary>
+    Private Sub EventHandlerHinzufügen(ByVal i_wb As Microsoft.Office.Interop.Excel.Workbook)
+        EventHandlerLöschen(i_wb)
+        Dim ereignisse As Microsoft.Office.Interop.Excel.WorkbookEvents_Event = CType(i_wb, Microsoft.Office.Interop.Excel.WorkbookEvents_Event)
+        AddHandler ereignisse.BeforeSave, AddressOf HandleWorkbookBeforeSave
+        AddHandler ereignisse.SheetChange, AddressOf HandleWorkbookSheetChange
+        AddHandler ereignisse.BeforeClose, AddressOf HandleWorkbookBeforeClose
+        AddHandler ereignisse.Activate, AddressOf HandleWorkbookActivate
+        AddHandler ereignisse.Deactivate, AddressOf HandleWorkbookDeactivate
+    End Sub
+
+    Private Sub EventHandlerLöschen(ByVal i_wb As Microsoft.Office.Interop.Excel.Workbook)
+        Dim ereignisse As Microsoft.Office.Interop.Excel.WorkbookEvents_Event = CType(i_wb, Microsoft.Office.Interop.Excel.WorkbookEvents_Event)
+        RemoveHandler ereignisse.BeforeSave, AddressOf HandleWorkbookBeforeSave
+        RemoveHandler ereignisse.SheetChange, AddressOf HandleWorkbookSheetChange
+        RemoveHandler ereignisse.BeforeClose, AddressOf HandleWorkbookBeforeClose
+        RemoveHandler ereignisse.Activate, AddressOf HandleWorkbookActivate
+        RemoveHandler ereignisse.Deactivate, AddressOf HandleWorkbookDeactivate
+    End Sub
+
 
     Private Sub HandleWorkbookSheetChange(ByVal i_sh As Object, ByVal i_target As Microsoft.Office.Interop.Excel.Range)
 

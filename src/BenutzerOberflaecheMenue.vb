@@ -145,6 +145,115 @@ Partial Public Class BenutzerOberflaecheMenue
         End With
     End Sub
 
+#Region "Menüpunkte anlegen"
+    ''' <summary>
+    ''' Hängt ein temporäres Popup an das Ende der Office-2003-Menüleiste an.
+    ''' </summary>
+    Private Function MenueLeistePopupEinfuegen(ByVal Caption As String) As Office.Core.CommandBarPopup
+        Dim popup As Office.Core.CommandBarPopup = menueleiste.Controls.Add(Type:=Office.Core.MsoControlType.msoControlPopup, Temporary:=True)
+        popup.Caption = Caption
+        Return popup
+    End Function
+
+    Private Sub LVMenüAnlegen()
+        puMenueUeberpunktLV = MenueLeistePopupEinfuegen("LV")
+        mbuttonLVImportGAEB = MenueButtonEinfuegen(puMenueUeberpunktLV, "LV aus GAEB importieren")
+        AddHandler mbuttonLVImportGAEB.Click, AddressOf mbLVImportierenGAEB_Click
+        mbuttonLVImportAcad = MenueButtonEinfuegen(puMenueUeberpunktLV, "LV aus Textdatei importieren")
+        AddHandler mbuttonLVImportAcad.Click, AddressOf mbLVImportierenAcad_Click
+        mbLVPositionenUebernehmen = MenueButtonEinfuegen(puMenueUeberpunktLV, "Markierte Positionen übernehmen", , , True)
+        AddHandler mbLVPositionenUebernehmen.Click, AddressOf mbLVPositionenUebernehmen_Click
+        LVToolbarButtonsAnlegen()
+    End Sub
+
+    Private Sub RLMenüAnlegen()
+        puMenueUeberpunktRL = MenueLeistePopupEinfuegen("RL")
+        mbuttonRLImport = MenueButtonEinfuegen(puMenueUeberpunktRL, "RL aus Excel importieren")
+        AddHandler mbuttonRLImport.Click, AddressOf mbRLImportExcel_Click
+        mbRLRaeumeUebernehmen = MenueButtonEinfuegen(puMenueUeberpunktRL, "Markierte Räume übernehmen", , , True)
+        AddHandler mbRLRaeumeUebernehmen.Click, AddressOf mbRLRaeumeUebernehmen_Click
+        RLToolbarButtonsAnlegen()
+    End Sub
+
+    Private Sub AufmaßMenüAnlegen()
+        puMenueUeberpunktAufmaß = MenueLeistePopupEinfuegen("Aufmaß")
+        mbuttonNeuesBlatt = MenueButtonEinfuegen(puMenueUeberpunktAufmaß, "Neues Blatt")
+        AddHandler mbuttonNeuesBlatt.Click, AddressOf mbNeuesBlatt_Click
+        mbuttonBlattLöschen = MenueButtonEinfuegen(puMenueUeberpunktAufmaß, "Blatt löschen")
+        AddHandler mbuttonBlattLöschen.Click, AddressOf mbBlattLoeschen_Click
+        mbuttonBlattKopieren = MenueButtonEinfuegen(puMenueUeberpunktAufmaß, "Blatt kopieren")
+        AddHandler mbuttonBlattKopieren.Click, AddressOf mbBlattKopieren_Click
+        mbuttonZwischensumme = MenueButtonEinfuegen(puMenueUeberpunktAufmaß, "Zwischensumme")
+        AddHandler mbuttonZwischensumme.Click, AddressOf mbZwischensumme_Click
+        mbuttonDrucken = MenueButtonEinfuegen(puMenueUeberpunktAufmaß, "Drucken")
+        AddHandler mbuttonDrucken.Click, AddressOf mbAufmassDrucken_Click
+        mbuttonKommentareInRaumfeldUebernehmen = MenueButtonEinfuegen(puMenueUeberpunktAufmaß, "Kommentare in Raumfeld übernehmen", , , True)
+        AddHandler mbuttonKommentareInRaumfeldUebernehmen.Click, AddressOf mbKommentareInRaumfeldUebernehmen_Click
+        mbuttonAufmassAbschließen = MenueButtonEinfuegen(puMenueUeberpunktAufmaß, "Aufmaß sperren")
+        AddHandler mbuttonAufmassAbschließen.Click, AddressOf mbuttonAufmassAbschließen_Click
+        mpunktImport = MenuePopupEinfuegen(puMenueUeberpunktAufmaß, "Import", True)
+        mbuttonDAImport = MenueButtonEinfuegen(mpunktImport, "DA11 importieren")
+        AddHandler mbuttonDAImport.Click, AddressOf mbDAImport_Click
+        mbuttonBlattImport = MenueButtonEinfuegen(mpunktImport, "Blätter importieren")
+        AddHandler mbuttonBlattImport.Click, AddressOf mbAufmaßBlätterImport_Click
+        Dim mpunktExport As Office.Core.CommandBarPopup = MenuePopupEinfuegen(puMenueUeberpunktAufmaß, "Export")
+        mbuttonExportDA11Raum = MenueButtonEinfuegen(mpunktExport, "DA11 mit Räumen")
+        AddHandler mbuttonExportDA11Raum.Click, AddressOf mbExportDA11Raum_Click
+        mbuttonExportDA11kurz = MenueButtonEinfuegen(mpunktExport, "DA11 ohne Räume")
+        AddHandler mbuttonExportDA11kurz.Click, AddressOf mbExportDA11Kurz_Click
+        mbuttonExportDA11ERaum = MenueButtonEinfuegen(mpunktExport, "DA11E mit Räumen")
+        AddHandler mbuttonExportDA11ERaum.Click, AddressOf mbExportDA11ERaum_Click
+        mbuttonExportDA11Ekurz = MenueButtonEinfuegen(mpunktExport, "DA11E ohne Räume")
+        AddHandler mbuttonExportDA11Ekurz.Click, AddressOf mbExportDA11EKurz_Click
+        mbuttonExportDA12kurz = MenueButtonEinfuegen(mpunktExport, "DA12")
+        AddHandler mbuttonExportDA12kurz.Click, AddressOf mbExportDA12Kurz_Click
+        mbuttonExportDA11S = MenueButtonEinfuegen(mpunktExport, "DA11S")
+        AddHandler mbuttonExportDA11S.Click, AddressOf mbExportDA11S_Click
+        mbuttonExportX31 = MenueButtonEinfuegen(mpunktExport, "GAEB XML X31")
+        AddHandler mbuttonExportX31.Click, AddressOf mbuttonExportX31_Click
+        AufmaßToolbarButtonsAnlegen()
+    End Sub
+
+    Private Sub ProjektMenüAnlegen()
+        puMenueUeberpunktProjekt = MenueLeistePopupEinfuegen("Projekt")
+        mbuttonEinstellungen = MenueButtonEinfuegen(puMenueUeberpunktProjekt, "Projekteinstellungen")
+        AddHandler mbuttonEinstellungen.Click, AddressOf mbEinstellungen_Click
+        mbuttonNeuesAufmaß = MenueButtonEinfuegen(puMenueUeberpunktProjekt, "Nächstes Aufmaß")
+        AddHandler mbuttonNeuesAufmaß.Click, AddressOf mbNeuesAufmaß_Click
+        mbuttonAMAnzeigen = MenueButtonEinfuegen(puMenueUeberpunktProjekt, "Aufmaß anzeigen", , , True)
+        AddHandler mbuttonAMAnzeigen.Click, AddressOf mbAMAnzeigen_Click
+        mbuttonLVAnzeigen = MenueButtonEinfuegen(puMenueUeberpunktProjekt, "LV anzeigen")
+        AddHandler mbuttonLVAnzeigen.Click, AddressOf mbLVAnzeigen_Click
+        mbuttonRLAnzeigen = MenueButtonEinfuegen(puMenueUeberpunktProjekt, "RL anzeigen")
+        AddHandler mbuttonRLAnzeigen.Click, AddressOf mbRLAnzeigen_Click
+        mbuttonForecastAnzeigen = MenueButtonEinfuegen(puMenueUeberpunktProjekt, "Forecast anzeigen")
+        AddHandler mbuttonForecastAnzeigen.Click, AddressOf mbForecastAnzeigen_Click
+        mbuttonAuswertung = MenueButtonEinfuegen(puMenueUeberpunktProjekt, "Auswertung", , , True)
+        AddHandler mbuttonAuswertung.Click, AddressOf mbAuswertung_Click
+        mbuttonBaustellenaufmaß = MenueButtonEinfuegen(puMenueUeberpunktProjekt, "Baustellenaufmaß")
+        AddHandler mbuttonBaustellenaufmaß.Click, AddressOf mbBaustellenaufmaß_Click
+        ProjektToolbarButtonsAnlegen()
+    End Sub
+
+    Private Sub EPICMenüAnlegen()
+        puMenueUeberpunktEPIC = MenueLeistePopupEinfuegen("EPIC Aufmaß")
+        mbuttonNeuesProjekt = MenueButtonEinfuegen(puMenueUeberpunktEPIC, "Neues Projekt")
+        AddHandler mbuttonNeuesProjekt.Click, AddressOf mbNeuesProjekt_Click
+        mbuttonAufmaßImport = MenueButtonEinfuegen(puMenueUeberpunktEPIC, "Projekt importieren")
+        AddHandler mbuttonAufmaßImport.Click, AddressOf mbAufmassImportieren_Click
+        Dim mbuttonX31Export As Office.Core.CommandBarButton = MenueButtonEinfuegen(puMenueUeberpunktEPIC, "X31 Export Aufmaßblätter", , , True)
+        AddHandler mbuttonX31Export.Click, AddressOf mbIxdalinX31Export_Click
+        Dim mbuttonX31Import As Office.Core.CommandBarButton = MenueButtonEinfuegen(puMenueUeberpunktEPIC, "X31 Import Aufmaßblätter")
+        AddHandler mbuttonX31Import.Click, AddressOf mbIxdalinX31Import_Click
+        mbuttonEPICEinstellungen = MenueButtonEinfuegen(puMenueUeberpunktEPIC, "Einstellungen", , , True)
+        AddHandler mbuttonEPICEinstellungen.Click, AddressOf mbuttonEPICEinstellungen_Click
+        mbuttonInfo = MenueButtonEinfuegen(puMenueUeberpunktEPIC, "Info")
+        AddHandler mbuttonInfo.Click, AddressOf mbInfo_Click
+        mbRegistrieren = MenueButtonEinfuegen(puMenueUeberpunktEPIC, "Freischalten")
+        AddHandler mbRegistrieren.Click, AddressOf mbRegistrieren_Click
+    End Sub
+#End Region
+
 #Region "Toolbar-Buttons anlegen"
     ''' <summary>
     ''' Needs LVToolbarButtonsAnlegen to have run first; before that the button field is Nothing.
@@ -827,9 +936,9 @@ Partial Public Class BenutzerOberflaecheMenue
             Me.m_logger.SendeDebugNachricht("Raumauswahl", ex.Message, Nachrichtensteuerung.NachrichtenStil.Fehler)
         Finally
             'Freigeben aller Ressourcen
-            If rng IsNot Nothing Then Runtime.InteropServices.Marshal.ReleaseComObject(rng)
-            If ws IsNot Nothing Then Runtime.InteropServices.Marshal.ReleaseComObject(ws)
-            If wb IsNot Nothing Then Runtime.InteropServices.Marshal.ReleaseComObject(wb)
+            If rng IsNot Nothing AndAlso Runtime.InteropServices.Marshal.IsComObject(rng) Then Runtime.InteropServices.Marshal.ReleaseComObject(rng)
+            If ws IsNot Nothing AndAlso Runtime.InteropServices.Marshal.IsComObject(ws) Then Runtime.InteropServices.Marshal.ReleaseComObject(ws)
+            If wb IsNot Nothing AndAlso Runtime.InteropServices.Marshal.IsComObject(wb) Then Runtime.InteropServices.Marshal.ReleaseComObject(wb)
             g_ExcelApplication.EnableEvents = True
             ' Puts the box back to the prompt after every change, paging or real.
             Me.cbxRaum.ListIndex = 1
@@ -881,9 +990,9 @@ Partial Public Class BenutzerOberflaecheMenue
         Finally
             ' Also runs after the empty Catch. An exception from the controller is dropped, but
             ' events are still switched back on and the prompt is restored.
-            If rng IsNot Nothing Then Runtime.InteropServices.Marshal.ReleaseComObject(rng)
-            If ws IsNot Nothing Then Runtime.InteropServices.Marshal.ReleaseComObject(ws)
-            If wb IsNot Nothing Then Runtime.InteropServices.Marshal.ReleaseComObject(wb)
+            If rng IsNot Nothing AndAlso Runtime.InteropServices.Marshal.IsComObject(rng) Then Runtime.InteropServices.Marshal.ReleaseComObject(rng)
+            If ws IsNot Nothing AndAlso Runtime.InteropServices.Marshal.IsComObject(ws) Then Runtime.InteropServices.Marshal.ReleaseComObject(ws)
+            If wb IsNot Nothing AndAlso Runtime.InteropServices.Marshal.IsComObject(wb) Then Runtime.InteropServices.Marshal.ReleaseComObject(wb)
             g_ExcelApplication.EnableEvents = True
             Me.cbxPosition.ListIndex = 1
         End Try
@@ -1054,7 +1163,7 @@ Partial Public Class BenutzerOberflaecheMenue
             Me.PositionsauswahlAktualisieren()
 
         Finally
-            Runtime.InteropServices.Marshal.ReleaseComObject(wb)
+            If Runtime.InteropServices.Marshal.IsComObject(wb) Then Runtime.InteropServices.Marshal.ReleaseComObject(wb)
         End Try
 
     End Sub
@@ -1097,7 +1206,7 @@ Partial Public Class BenutzerOberflaecheMenue
             Me.RaumauswahlAktualisieren()
 
         Finally
-            Runtime.InteropServices.Marshal.ReleaseComObject(wb)
+            If Runtime.InteropServices.Marshal.IsComObject(wb) Then Runtime.InteropServices.Marshal.ReleaseComObject(wb)
         End Try
 
     End Sub

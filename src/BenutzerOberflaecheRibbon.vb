@@ -1,4 +1,4 @@
-Imports Office = AufmassAddIn.Office.ComImport
+Imports Office = AufmassAddIn.OfficeCom.ComImport
 Imports System.Windows.Forms
 
 Partial Public Class BenutzerOberflaecheRibbon
@@ -39,7 +39,7 @@ Partial Public Class BenutzerOberflaecheRibbon
             Return i_posLV.Length
         Finally
             ' The workbook reference is released even when no LV exists and 0 is returned early.
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(aktuellM)
+            If System.Runtime.InteropServices.Marshal.IsComObject(aktuellM) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(aktuellM)
         End Try
     End Function
     ''' <summary>
@@ -55,7 +55,7 @@ Partial Public Class BenutzerOberflaecheRibbon
             ' the array holding at least that many entries.
             Return aktuellesRL.AnzahlRäume
         Finally
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(aktuellM)
+            If System.Runtime.InteropServices.Marshal.IsComObject(aktuellM) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(aktuellM)
         End Try
     End Function
 
@@ -72,9 +72,9 @@ Partial Public Class BenutzerOberflaecheRibbon
         Finally
             ' Releases the references in reverse order of acquisition, on every path out of the
             ' Try.
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(r)
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(b)
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(m)
+            If System.Runtime.InteropServices.Marshal.IsComObject(r) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(r)
+            If System.Runtime.InteropServices.Marshal.IsComObject(b) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(b)
+            If System.Runtime.InteropServices.Marshal.IsComObject(m) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(m)
             g_ExcelApplication.EnableEvents = True
         End Try
     End Sub
@@ -87,9 +87,9 @@ Partial Public Class BenutzerOberflaecheRibbon
             m_controler.Raumauswahl(m, b, r, selectedId)
         Catch ex As Exception
         Finally
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(r)
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(b)
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(m)
+            If System.Runtime.InteropServices.Marshal.IsComObject(r) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(r)
+            If System.Runtime.InteropServices.Marshal.IsComObject(b) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(b)
+            If System.Runtime.InteropServices.Marshal.IsComObject(m) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(m)
             g_ExcelApplication.EnableEvents = True
         End Try
     End Sub

@@ -1,3 +1,4 @@
+Imports Office = AufmassAddIn.OfficeCom
 Imports System.Windows.Forms
 
 ''' <summary>

@@ -79,7 +79,7 @@ Public MustInherit Class DA11ExporteurAbstrakt
     Public Overrides Sub Exportiere(ByRef i_datensammlung As AbstrakteDatensammlung, ByRef i_fehlerliste As List(Of String))
 
         ' The file is overwritten and written in the system's ANSI code page.
-        Dim str As New StreamWriter(Me.m_dateiname, False, Encoding.Default)
+        Dim str As New StreamWriter(Me.m_dateiname, False, Encoding.GetEncoding(1252))
 
         Dim n As String
         Dim kommentarsiemens As Boolean = Benutzereinstellungen.GetInstance().KommentareSiemens

@@ -9,7 +9,7 @@ Class DA11Importeur
     End Sub
 
     Public Overrides Function Importiere(ByRef i_daten As Datensammlung, ByRef i_fehlerliste As List(Of String)) As Integer
-        Dim sr As StreamReader = New StreamReader(m_dateiname, System.Text.Encoding.Default)
+        Dim sr As StreamReader = New StreamReader(m_dateiname, System.Text.Encoding.GetEncoding(1252))
         Dim lastline As String
         Dim lastlinenr As Integer
         Dim ret As Integer

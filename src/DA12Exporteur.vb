@@ -21,7 +21,7 @@ Public Class DA12Exporteur
     Public Overrides Sub Exportiere(ByRef i_datensammlung As AbstrakteDatensammlung, ByRef i_fehlerliste As List(Of String))
 
         ' The file is overwritten and written in the system's ANSI code page.
-        Dim str As New StreamWriter(Me.m_dateiname, False, Encoding.Default)
+        Dim str As New StreamWriter(Me.m_dateiname, False, Encoding.GetEncoding(1252))
 
         Dim zeile As String
 

@@ -88,9 +88,9 @@ Public Class ExcelApplication
             Finally
                 ' Releases only the COM objects that were actually obtained, in reverse order of
                 ' acquisition.
-                If range IsNot Nothing Then System.Runtime.InteropServices.Marshal.ReleaseComObject(range)
-                If worksheet IsNot Nothing Then System.Runtime.InteropServices.Marshal.ReleaseComObject(worksheet)
-                If workbook IsNot Nothing Then System.Runtime.InteropServices.Marshal.ReleaseComObject(workbook)
+                If range IsNot Nothing AndAlso System.Runtime.InteropServices.Marshal.IsComObject(range) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(range)
+                If worksheet IsNot Nothing AndAlso System.Runtime.InteropServices.Marshal.IsComObject(worksheet) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(worksheet)
+                If workbook IsNot Nothing AndAlso System.Runtime.InteropServices.Marshal.IsComObject(workbook) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(workbook)
             End Try
         End Get
     End Property
@@ -110,14 +110,14 @@ Public Class ExcelApplication
 #Region "Workbook"
 #Region "open"
     Public Event WorkbookOpen(ByVal i_wb As Excel.Workbook)
-    Private Sub OnWorkbookOpen(ByVal i_wb As Excel.Workbook)
+    Private Sub OnWorkbookOpen(ByVal i_wb As Excel.Workbook) Handles m_ExcelObjekt.WorkbookOpen
         m_logger.SendeDebugNachricht("ExcelApplication", "Raise WorkbookOpen", Nachrichtensteuerung.NachrichtenStil.Hinweis)
         RaiseEvent WorkbookOpen(i_wb)
     End Sub
 #End Region 'open
 #Region "activate"
     Public Event WorkbookActivate(ByVal i_wb As Excel.Workbook)
-    Private Sub OnWorkbookActivate(ByVal i_wb As Excel.Workbook)
+    Private Sub OnWorkbookActivate(ByVal i_wb As Excel.Workbook) Handles m_ExcelObjekt.WorkbookActivate
         m_logger.SendeDebugNachricht("ExcelApplication", "Raise WorkbookActivate", Nachrichtensteuerung.NachrichtenStil.Hinweis)
     End Sub
 #End Region 'activate
@@ -125,7 +125,7 @@ Public Class ExcelApplication
 #Region "Window"
 #Region "activate"
     Public Event WindowActivate(ByVal i_wb As Excel.Workbook)
-    Private Sub OnWindowActivate(ByVal i_wb As Excel.Workbook, ByVal wn As Excel.Window)
+    Private Sub OnWindowActivate(ByVal i_wb As Excel.Workbook, ByVal wn As Excel.Window) Handles m_ExcelObjekt.WindowActivate
         m_logger.SendeDebugNachricht("ExcelApplication", "Raise WindowActivate", Nachrichtensteuerung.NachrichtenStil.Hinweis)
     End Sub
 #End Region 'activate
@@ -152,7 +152,7 @@ Public Class ExcelApplication
             ' Nothing.
             Throw New Exception("Die Vorlagendatei wurde nicht gefunden!")
         Finally
-            If workbookcollection IsNot Nothing Then System.Runtime.InteropServices.Marshal.ReleaseComObject(workbookcollection)
+            If workbookcollection IsNot Nothing AndAlso System.Runtime.InteropServices.Marshal.IsComObject(workbookcollection) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(workbookcollection)
         End Try
     End Function
     ''' <summary>
@@ -164,7 +164,7 @@ Public Class ExcelApplication
     ''' <summary>
     ''' i_index may be a position or a toolbar name.
     ''' </summary>
-    Default Public ReadOnly Property CommandBars(ByVal i_index As Object) As CommandBar
+    Public ReadOnly Property CommandBars(ByVal i_index As Object) As CommandBar
         Get
             Return m_ExcelObjekt.CommandBars.Item(i_index)
         End Get

@@ -286,7 +286,7 @@ Public MustInherit Class LVFabrik
             Throw lvImportEx
         Catch
             'Nicht-XML-Datei einlesen
-            Dim reader As System.IO.StreamReader = New System.IO.StreamReader(strFileName, System.Text.Encoding.Default)
+            Dim reader As System.IO.StreamReader = New System.IO.StreamReader(strFileName, System.Text.Encoding.GetEncoding(1252))
             Dim strLine As String
             Dim lngPos As Integer
             strLine = reader.ReadLine
@@ -484,7 +484,7 @@ Public MustInherit Class LVFabrik
         Catch    ' Nicht-XML-Datei einlesen
             Dim reader As System.IO.StreamReader
             Dim strLine As String
-            reader = New System.IO.StreamReader(strFileName, System.Text.Encoding.Default)
+            reader = New System.IO.StreamReader(strFileName, System.Text.Encoding.GetEncoding(1252))
             strLine = reader.ReadLine
             'Die erste Zeile finden
             Do While strLine IsNot Nothing

@@ -257,6 +257,8 @@ Public Class Nachrichtensteuerung
     End Function
 
     Public Sub ZeigeBerechnungsStatus()
+        m_infoForm.Show()
+        m_infoForm.Refresh()
     End Sub
 
     ''' <summary>

@@ -249,13 +249,13 @@ Public NotInheritable Class PivotTabelle
             tempString = tempString & " | " & col.ColumnName
         Next
 
-        Nachrichtensteuerung.GetInstance.SendeDebugNachricht(tempString, , Nachrichtensteuerung.NachrichtenStil.Hinweis)
+        Nachrichtensteuerung.GetInstance.SendeDebugNachricht(tempString, "", Nachrichtensteuerung.NachrichtenStil.Hinweis)
         For Each row As DataRow In i_table.Rows
             tempString = ""
             For Each item In row.ItemArray
                 tempString = tempString & " | " & item.ToString
             Next
-            Nachrichtensteuerung.GetInstance.SendeDebugNachricht(tempString, , Nachrichtensteuerung.NachrichtenStil.Hinweis)
+            Nachrichtensteuerung.GetInstance.SendeDebugNachricht(tempString, "", Nachrichtensteuerung.NachrichtenStil.Hinweis)
         Next
     End Sub
 

@@ -187,20 +187,20 @@ Public Class WorksheetFunktionen
         ReDim Transpose(p_mat.GetUpperBound(1), p_mat.GetUpperBound(0))
         For iZeile As Integer = 0 To p_mat.GetUpperBound(0)
             For iSpalte As Integer = 0 To p_mat.GetUpperBound(1)
-                Transpose(iSpalte, iZeile) = p_mat(iZeile, iSpalte)
+                Transpose.SetValue(p_mat(iZeile, iSpalte), iSpalte, iZeile)
             Next
         Next
     End Function
 
     Public Shared Function ExtrahiereDateiName(ByVal strFullName As String) As String
-        ' Without a backslash, LastIndexOf is -1 and the whole string is returned.
-        ExtrahiereDateiName = strFullName.Substring(strFullName.LastIndexOf("\"c) + 1, _
-                                                    strFullName.Length - strFullName.LastIndexOf("\"c) - 1)
+        ' Without a backslash or slash, LastIndexOfAny is -1 and the whole string is returned.
+        ExtrahiereDateiName = strFullName.Substring(strFullName.LastIndexOfAny({"\"c, "/"c}) + 1, _
+                                                    strFullName.Length - strFullName.LastIndexOfAny({"\"c, "/"c}) - 1)
     End Function
 
     Public Shared Function ExtrahierePfadName(ByVal strFullName As String) As String
-        ' Throws ArgumentOutOfRangeException when the path has no backslash.
-        ExtrahierePfadName = strFullName.Substring(0, strFullName.LastIndexOf("\"))
+        ' Throws ArgumentOutOfRangeException when the path has no backslash or slash.
+        ExtrahierePfadName = strFullName.Substring(0, strFullName.LastIndexOfAny({"\"c, "/"c}))
     End Function
     Public Shared Function ExtrahiereDateiEndung(ByVal strFullName As String) As String
         ' Returns the extension with its dot. The last dot anywhere counts, also one in a folder

@@ -1,4 +1,4 @@
-Namespace Office
+Namespace OfficeCom
 
     Public Module ComImport
 

@@ -1,0 +1,173 @@
+Imports System.Collections.Concurrent
+Imports System.Globalization
+Imports System.Reflection
+Imports System.Threading
+Imports System.Windows.Forms
+Imports AufmassAddIn.OfficeCom
+Imports Excel = Microsoft.Office.Interop.Excel
+
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
+''' <summary>
+''' Base of every test: German culture, the Excel stand-in with the add-in connected as the Excel
+''' window connects it (once per run, in a new user's trial), one thread for all forms, and the
+''' answers a user gives to the add-in's dialogs and message boxes.
+''' </summary>
+Public MustInherit Class Umgebung
+
+    Protected Shared ReadOnly Ordner As String = Path.GetDirectoryName(GetType(Umgebung).Assembly.Location)
+    Protected Shared App As Excel.Application
+    Protected Shared AddIn As Connect
+    ''' <summary>Texts of the message boxes shown since the last Im call.</summary>
+    Protected Shared ReadOnly Meldungen As New List(Of String)
+
+    Private Shared ReadOnly Aufträge As New BlockingCollection(Of Action)
+    Private Shared ReadOnly Antworten As New List(Of KeyValuePair(Of Func(Of Form, Boolean), Action(Of Form)))
+    Private Shared UIThread As Thread
+
+    Protected Shared Function Datei(ByVal name As String) As String
+        Return Path.Combine(Ordner, "Daten", name)
+    End Function
+
+    ''' <summary>A new empty folder for a test's files.</summary>
+    Protected Shared Function NeuerOrdner() As String
+        Dim pfad As String = Path.Combine(Path.GetTempPath(), "aufmass-" & Guid.NewGuid.ToString("N").Substring(0, 8))
+        Directory.CreateDirectory(pfad)
+        Return pfad
+    End Function
+
+    ''' <summary>
+    ''' Runs a test body on the one thread that owns the add-in's forms, after the add-in has been
+    ''' connected there. Answers not used by the body fail the test.
+    ''' </summary>
+    Protected Shared Sub Im(ByVal aktion As Action)
+        SyncLock Aufträge
+            If UIThread Is Nothing Then
+                UIThread = New Thread(Sub()
+                                          For Each auftrag As Action In Aufträge.GetConsumingEnumerable()
+                                              auftrag()
+                                          Next
+                                      End Sub)
+                UIThread.SetApartmentState(ApartmentState.STA)
+                UIThread.IsBackground = True
+                UIThread.Start()
+                Ausführen(AddressOf Starten)
+            End If
+        End SyncLock
+        Ausführen(Sub()
+                      Meldungen.Clear()
+                      Antworten.Clear()
+                      aktion()
+                      If Antworten.Count > 0 Then Throw New Exception(Antworten.Count & " Antwort(en) nicht gebraucht")
+                  End Sub)
+    End Sub
+
+    Private Shared Sub Ausführen(ByVal aktion As Action)
+        Dim fehler As Exception = Nothing
+        Dim fertig As New ManualResetEventSlim
+        Aufträge.Add(Sub()
+                         Try
+                             aktion()
+                         Catch ex As Exception
+                             fehler = ex
+                         End Try
+                         fertig.Set()
+                     End Sub)
+        If Not fertig.Wait(TimeSpan.FromMinutes(3)) Then Throw New TimeoutException("Ein Dialog blieb offen")
+        If fehler IsNot Nothing Then Throw New Exception(fehler.GetType.Name & ": " & fehler.Message, fehler)
+    End Sub
+
+    Private Shared Sub Starten()
+        Thread.CurrentThread.CurrentCulture = New CultureInfo("de-DE")
+        Thread.CurrentThread.CurrentUICulture = New CultureInfo("de-DE")
+        Dim zeitgeber As New System.Windows.Forms.Timer With {.Interval = 50}
+        AddHandler zeitgeber.Tick, AddressOf Antworten_Tick
+        zeitgeber.Start()
+        App = New Excel.Application("16.0")
+        AddIn = New Connect
+        Dim custom As Array = New Object() {}
+        AddIn.OnConnection(App, Extensibility.ext_ConnectMode.ext_cm_Startup, Nothing, custom)
+        AddIn.OnStartupComplete(custom)
+        AddIn.RibbonOnLoad(New Band)
+    End Sub
+
+    ''' <summary>
+    ''' The next form that fits gets this answer, in the order the answers were given.
+    ''' </summary>
+    Protected Shared Sub Antworte(Of T As Form)(ByVal antwort As Action(Of T))
+        Antworten.Add(New KeyValuePair(Of Func(Of Form, Boolean), Action(Of Form))(Function(f) TypeOf f Is T, Sub(f) antwort(CType(f, T))))
+    End Sub
+
+    ''' <summary>
+    ''' The next message box is answered with the button of this result; its text is kept in
+    ''' Meldungen.
+    ''' </summary>
+    Protected Shared Sub Antworte(ByVal ergebnis As DialogResult)
+        Antworten.Add(New KeyValuePair(Of Func(Of Form, Boolean), Action(Of Form))(
+            Function(f) f.GetType.Name = "MessageBoxForm",
+            Sub(f)
+                Dim knöpfe As Button() = CType(f.GetType.GetField("buttons", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(f), Button())
+                knöpfe.First(Function(k) k IsNot Nothing AndAlso k.DialogResult = ergebnis).PerformClick()
+            End Sub))
+    End Sub
+
+    Private Shared Sub Antworten_Tick(ByVal sender As Object, ByVal e As EventArgs)
+        For Each f As Form In Application.OpenForms.Cast(Of Form).ToList()
+            If Not f.Visible Then Continue For
+            If f.GetType.Name = "MessageBoxForm" Then
+                Dim text As String = CStr(f.GetType.GetField("msgbox_text", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(f))
+                If Not Meldungen.Contains(text) Then Meldungen.Add(text)
+            End If
+            If Antworten.Count > 0 AndAlso Antworten(0).Key(f) Then
+                Dim antwort = Antworten(0).Value
+                Antworten.RemoveAt(0)
+                antwort(f)
+                Exit For
+            End If
+        Next
+    End Sub
+
+    ''' <summary>A click on a ribbon control, as Office makes it.</summary>
+    Protected Shared Sub Klick(ByVal id As String)
+        AddIn.RibbonHandler(New Steuerelement(id))
+    End Sub
+
+    Protected Class Steuerelement
+        Implements ComImport.IRibbonControl
+        Private ReadOnly m_id As String
+        Public Sub New(ByVal id As String)
+            m_id = id
+        End Sub
+        Public ReadOnly Property Id As String Implements ComImport.IRibbonControl.Id
+            Get
+                Return m_id
+            End Get
+        End Property
+        Public ReadOnly Property Context As Object Implements ComImport.IRibbonControl.Context
+            Get
+                Return Nothing
+            End Get
+        End Property
+        Public ReadOnly Property Tag As String Implements ComImport.IRibbonControl.Tag
+            Get
+                Return ""
+            End Get
+        End Property
+    End Class
+
+    Private Class Band
+        Implements ComImport.IRibbonUI
+        Public Sub Invalidate() Implements ComImport.IRibbonUI.Invalidate
+        End Sub
+        Public Sub InvalidateControl(ControlID As String) Implements ComImport.IRibbonUI.InvalidateControl
+        End Sub
+        Public Sub InvalidateControlMso(ControlID As String) Implements ComImport.IRibbonUI.InvalidateControlMso
+        End Sub
+        Public Sub ActivateTab(ControlID As String) Implements ComImport.IRibbonUI.ActivateTab
+        End Sub
+        Public Sub ActivateTabMso(ControlID As String) Implements ComImport.IRibbonUI.ActivateTabMso
+        End Sub
+        Public Sub ActivateTabQ(ControlID As String, Namespc As String) Implements ComImport.IRibbonUI.ActivateTabQ
+        End Sub
+    End Class
+End Class
