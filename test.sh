@@ -7,9 +7,10 @@ dotnet build tests/AufmassAddIn.Tests.vbproj -c Release -nologo -v q
 runner="$(find ~/.nuget/packages/xunit.runner.console/2.9.3/tools/net472 -name xunit.console.exe)"
 cd tests/bin/Release/net48
 set +e
-HOME="$(mktemp -d)" MONO_IOMAP=all LANG=de_DE.UTF-8 xvfb-run -a mono "$runner" AufmassAddIn.Tests.dll -noshadow "$@" | tee /tmp/aufmass-tests.log
+log="$(mktemp)"
+HOME="$(mktemp -d)" MONO_IOMAP=all LANG=de_DE.UTF-8 xvfb-run -a mono "$runner" AufmassAddIn.Tests.dll -noshadow "$@" | tee "$log"
 code=${PIPESTATUS[0]}
 # The runner's summary as the plain closing line "N passed, N failed".
-sed -n 's/.*Total: \([0-9]*\), Errors: \([0-9]*\), Failed: \([0-9]*\), Skipped: \([0-9]*\).*/\1 \2 \3 \4/p' /tmp/aufmass-tests.log |
+sed -n 's/.*Total: \([0-9]*\), Errors: \([0-9]*\), Failed: \([0-9]*\), Skipped: \([0-9]*\).*/\1 \2 \3 \4/p' "$log" |
   awk '{ print $1 - $2 - $3 - $4 " passed, " $2 + $3 " failed" }'
 exit $code
