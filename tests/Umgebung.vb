@@ -121,7 +121,8 @@ Public MustInherit Class Umgebung
             If Antworten.Count > 0 AndAlso Antworten(0).Key(f) Then
                 Dim antwort = Antworten(0).Value
                 Antworten.RemoveAt(0)
-                antwort(f)
+                ' Posted, so this tick ends first and the timer goes on inside the dialogs it opens.
+                f.BeginInvoke(antwort, f)
                 Exit For
             End If
         Next
@@ -170,4 +171,57 @@ Public MustInherit Class Umgebung
         Public Sub ActivateTabQ(ControlID As String, Namespc As String) Implements ComImport.IRibbonUI.ActivateTabQ
         End Sub
     End Class
+
+    ''' <summary>
+    ''' The next file dialog gets this file name and its open button is pressed.
+    ''' </summary>
+    Protected Shared Sub Antworte(ByVal dialog As FileDialog, ByVal datei As String)
+        Antworten.Add(New KeyValuePair(Of Func(Of Form, Boolean), Action(Of Form))(
+            Function(f) f.GetType.Name = "DialogForm",
+            Sub(f)
+                Dim flags As BindingFlags = BindingFlags.NonPublic Or BindingFlags.Instance
+                CType(GetType(FileDialog).GetField("fileNameComboBox", flags).GetValue(dialog), Control).Text = datei
+                CType(GetType(FileDialog).GetField("openSaveButton", flags).GetValue(dialog), Button).PerformClick()
+            End Sub))
+    End Sub
+
+    ''' <summary>
+    ''' A room list workbook as a user keeps one: room number and designation, one room a row.
+    ''' </summary>
+    Protected Shared Function Raumliste(ByVal ordner As String, ByVal ParamArray räume As String()) As String
+        Dim wb As Excel.Workbook = App.Workbooks.Add()
+        Dim ws As Excel.Worksheet = wb.Sheets(1)
+        For i As Integer = 0 To räume.Length - 1 Step 2
+            ws.Cells(i \ 2 + 1, 1).Value = räume(i)
+            ws.Cells(i \ 2 + 1, 2).Value = räume(i + 1)
+        Next
+        Dim datei As String = Path.Combine(ordner, "Räume.xls")
+        wb.SaveAs(datei)
+        wb.Close()
+        Return datei
+    End Function
+
+    ''' <summary>
+    ''' J02 as a user does it: the new project dialog with the sample GAEB 90 LV, two rooms and a new
+    ''' folder (the saved default folder); the project number is its name. Returns the project folder; the first Aufmaß is open.
+    ''' </summary>
+    Protected Shared Function NeuesProjekt(ByVal name As String) As String
+        Dim ordner As String = NeuerOrdner()
+        Dim räume As String = Raumliste(ordner, "1.01", "Flur", "1.02", "Büro")
+        Benutzereinstellungen.GetInstance().StandardOrdner = ordner
+        Antworte(Of frmNeuesProjekt)(Sub(f)
+                                         Antworte(f.ofdLV, Datei("lv90.d81"))
+                                         f.btnLV.PerformClick()
+                                         Antworte(f.ofdLV, räume)
+                                         f.btnRL.PerformClick()
+                                         f.txtBV1.Text = "Haus A"
+                                         f.txtBV2.Text = "Meier"
+                                         f.txtAN1.Text = "B-4711"
+                                         f.txtAN2.Text = name
+                                         f.ValidateChildren()
+                                         f.btnOK.PerformClick()
+                                     End Sub)
+        Klick("neuesprojekt")
+        Return Path.Combine(ordner, name)
+    End Function
 End Class

@@ -24,7 +24,7 @@ Public Class MainWindow
 
     Private m_menü As New MenuStrip
     Private m_datei As New ToolStripMenuItem("&Datei")
-    Private m_leiste As New ToolStrip With {.Visible = False}
+    Private m_leiste As New ToolStrip With {.Visible = False, .LayoutStyle = ToolStripLayoutStyle.Flow}
     Private WithEvents m_tabelle As New DataGridView
     Private m_blätter As New ToolStrip With {.Dock = DockStyle.Bottom}
     Private m_mappen As New ToolStripComboBox With {.DropDownStyle = ComboBoxStyle.DropDownList, .Width = 220}
@@ -369,10 +369,13 @@ Public Class MainWindow
         m_leistenSignatur = stand.ToString
         m_menü.SuspendLayout()
         m_leiste.SuspendLayout()
+        ' Removed items are disposed here: Mono's finalizer of a hosted combo box fails off the UI thread.
         While m_menü.Items.Count > 1
-            m_menü.Items.RemoveAt(1)
+            m_menü.Items(1).Dispose()
         End While
-        m_leiste.Items.Clear()
+        While m_leiste.Items.Count > 0
+            m_leiste.Items(0).Dispose()
+        End While
         For Each bar As Core.CommandBar In m_app.CommandBars
             If bar.Name = m_menüleiste Then
                 Einfügen(bar.Controls, m_menü.Items, True)

@@ -252,7 +252,6 @@ Friend Class Ribbon
     End Sub
 
     Public Sub Invalidate() Implements ComImport.IRibbonUI.Invalidate
-Console.Error.WriteLine("TRACE Invalidate")
         m_alleUngültig = True
         Vormerken()
     End Sub
@@ -473,7 +472,7 @@ Console.Error.WriteLine("TRACE Invalidate")
         Dim methode As MethodInfo = m_addIn.GetType().GetMethod(i_name)
         If methode Is Nothing Then Throw New MissingMethodException(m_addIn.GetType().FullName, i_name)
         Try
-            Dim r = methode.Invoke(m_addIn, i_args) : Console.Error.WriteLine("TRACE " & i_name & " " & If(TypeOf i_args(0) Is RibbonControl, CType(i_args(0), RibbonControl).Id, "") & " = " & CStr(If(r, "-"))) : Return r
+            Return methode.Invoke(m_addIn, i_args)
         Catch ex As TargetInvocationException
             Throw ex.InnerException
         End Try
