@@ -38,7 +38,8 @@ Public Class AuswertungPositionenMengenMehrungMinderung
                     .Cells(zeile, 9).Value = GPAufmaß - GPLV
                 End If
             Next
-            .Cells(summenZeile, 7).Value = "Summe Mengenmehrung/-minderung:"
+            ' The base class merged A:H of this row, so its label shows from the upper-left cell.
+            .Cells(summenZeile, 1).Value = "Summe Mengenmehrung/-minderung:"
         End With
     End Sub
 

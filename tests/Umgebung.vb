@@ -107,7 +107,8 @@ Public MustInherit Class Umgebung
             Function(f) f.GetType.Name = "MessageBoxForm",
             Sub(f)
                 Dim knöpfe As Button() = CType(f.GetType.GetField("buttons", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(f), Button())
-                knöpfe.First(Function(k) k IsNot Nothing AndAlso k.DialogResult = ergebnis).PerformClick()
+                ' Mono's message box buttons carry no DialogResult, only their text ("OK", "Yes", "No", ...).
+                knöpfe.First(Function(k) k IsNot Nothing AndAlso (k.DialogResult = ergebnis OrElse k.Text = ergebnis.ToString)).PerformClick()
             End Sub))
     End Sub
 

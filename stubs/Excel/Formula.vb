@@ -323,9 +323,15 @@ Namespace Microsoft.Office.Interop.Excel
         End Function
 
         ''' <summary>Checks a formula and answers it in Excel's stored form (upper-case names and
-        ''' references). Throws the automation error on a malformed formula.</summary>
+        ''' references; parentheses left open at the end are closed, as Excel closes them). Throws
+        ''' the automation error on a malformed formula.</summary>
         Public Function NormalizeFormula(ByVal formula As String) As String
             Try
+                If formula.StartsWith("=") Then
+                    Dim toks As List(Of Token) = Tokenize(formula.Substring(1))
+                    Dim offen As Integer = toks.Where(Function(t) t.Kind = TokKind.LParen).Count - toks.Where(Function(t) t.Kind = TokKind.RParen).Count
+                    If offen > 0 Then formula &= New String(")"c, offen)
+                End If
                 GetTree(formula)
             Catch ex As FormatException
                 Throw XlError("Die Formel enthält einen Fehler: " & formula)

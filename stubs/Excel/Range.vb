@@ -290,6 +290,8 @@ Namespace Microsoft.Office.Interop.Excel
         End Function
 
         Private Sub SetValues(ByVal value As Object, ByVal asFormula As Boolean)
+            ' A range given as a value stands for its value, as COM takes an object's default member.
+            If TypeOf value Is Range Then value = DirectCast(value, Range).Value
             Dim arr As Array = TryCast(value, Array)
             For Each a In Areas
                 If arr IsNot Nothing AndAlso arr.Rank = 2 Then
@@ -627,9 +629,19 @@ Namespace Microsoft.Office.Interop.Excel
                 If a.Rows = 1 AndAlso a.Cols = 1 Then Continue For
                 Sheet.Merges.RemoveAll(Function(m) m.Intersects(a))
                 Sheet.Merges.Add(a)
+                Dim oben = Sheet.GetCell(a.R1, a.C1)
+                Dim voll As Boolean = oben IsNot Nothing AndAlso Not oben.IsEmpty
                 For Each key In Sheet.CellKeysIn(a)
                     If key.Item1 = a.R1 AndAlso key.Item2 = a.C1 Then Continue For
                     Dim cd = Sheet.GetCell(key.Item1, key.Item2)
+                    ' An empty upper-left cell takes the first content of the area, as Excel merges.
+                    If Not voll AndAlso Not cd.IsEmpty Then
+                        oben = Sheet.GetOrCreate(a.R1, a.C1)
+                        oben.Value = cd.Value
+                        oben.Formula = cd.Formula
+                        oben.CachedGen = -1
+                        voll = True
+                    End If
                     cd.Value = Nothing
                     cd.Formula = Nothing
                 Next
@@ -1062,6 +1074,9 @@ Namespace Microsoft.Office.Interop.Excel
                                       Optional ByVal TrailingMinusNumbers As Object = Nothing) As Object
             Dim a = First
             If Areas.Count > 1 Then Throw XlError("Die TextToColumns-Methode des Range-Objektes konnte nicht ausgeführt werden.")
+            ' A whole column is parsed from the first used row on, as Excel takes it.
+            Dim used = Sheet.UsedArea()
+            If a.R1 = 1 AndAlso a.R2 = MaxRows AndAlso used IsNot Nothing Then a = New Area(used.Value.R1, a.C1, used.Value.R2, a.C2)
             Dim dest As Range = If(IsMissing(Destination), Sheet.Cell(a.R1, a.C1), DirectCast(Destination, Range))
             Dim delims As New List(Of Char)
             If Not IsMissing(Tab) AndAlso CBool(Tab) Then delims.Add(ControlChars.Tab)
