@@ -59,8 +59,19 @@ Public Class AuswertungTests
                                        If Wähle(f, art, aufmaße) Then f.btnOK.PerformClick()
                                    End Sub)
         Klick("auswertung")
+        Return Ergebnis()
+    End Function
+
+    Private Shared Function Ergebnis() As Excel.Worksheet
         Return CType(App.ActiveWorkbook.Sheets("Auswertung 1"), Excel.Worksheet)
     End Function
+
+    ''' <summary>Marks the entries matching the pattern in a selection panel and takes them over, as a user does.</summary>
+    Private Shared Sub Übernimm(ByVal panel As AuswahlPanel, ByVal muster As String)
+        panel.txtFilter.Text = muster
+        panel.btnFiltern.PerformClick()
+        panel.btnAuswählen.PerformClick()
+    End Sub
 
     Private Shared Function Wert(ByVal ws As Excel.Worksheet, ByVal zelle As String) As Double
         Return Math.Round(CDbl(ws.Range(zelle).Value), 6)
@@ -309,6 +320,210 @@ Public Class AuswertungTests
                ' Aufmaß/sheet where each position occurs.
                Assert.Equal({"1.2.10.", "1/1", "1/2", "2/3"}, {Text(ws, "A2"), Text(ws, "C2"), Text(ws, "D2"), Text(ws, "E2")})
                Assert.Equal({"1.2.20.", "1/1", "2/4"}, {Text(ws, "A3"), Text(ws, "C3"), Text(ws, "D3")})
+           End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub DasFormularVerlangtArtPositionenRäumeUndDaten()
+        Im(Sub()
+               ZweiAufmaße("AwPrüfung")
+               Dim aufmaß2 As Excel.Workbook = App.ActiveWorkbook
+               ' No type, then filters without entries. (Under Mono the dialog then closes as
+               ' cancelled although the handler resets DialogResult; elsewhere it stays and is closed.)
+               Dim fehlerhaft As Action(Of frmAuswertung) = Sub(f)
+                                                               f.btnOK.PerformClick()
+                                                               If f.DialogResult = DialogResult.None Then f.Close()
+                                                           End Sub
+               Antworte(Of frmAuswertung)(Sub(f)
+                                              Wähle(f, "", {})
+                                              fehlerhaft(f)
+                                          End Sub)
+               Antworte(DialogResult.OK)
+               Klick("auswertung")
+               Antworte(Of frmAuswertung)(Sub(f)
+                                              Wähle(f, "nach Positionen", {})
+                                              f.cbxPositionenWählen.Checked = True
+                                              f.cbxRäumeWählen.Checked = True
+                                              fehlerhaft(f)
+                                          End Sub)
+               Antworte(DialogResult.OK)
+               Antworte(DialogResult.OK)
+               Klick("auswertung")
+               ' No Aufmaß marked: nothing to evaluate.
+               Antworte(Of frmAuswertung)(Sub(f)
+                                              f.cbxPositionenWählen.Checked = False
+                                              f.cbxRäumeWählen.Checked = False
+                                              f.dgvTabelle.ClearSelection()
+                                              f.btnOK.PerformClick()
+                                          End Sub)
+               Antworte(DialogResult.OK)
+               Klick("auswertung")
+               Assert.Equal({"Bitte wählen Sie mindestens eine Auswerteart aus!",
+                             "Bitte wählen Sie mindestens eine Position zum Auswerten aus!",
+                             "Bitte wählen Sie mindestens einen Raum zum Auswerten aus!",
+                             "Es wurden keine Daten zum Auswerten gefunden!"}, Meldungen)
+               Assert.Same(aufmaß2, App.ActiveWorkbook)
+           End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub RaumUndPositionsauswahlMitUndOderOder()
+        Im(Sub()
+               ZweiAufmaße("AwFilter")
+               Dim aufmaß2 As Excel.Workbook = App.ActiveWorkbook
+               Antworte(Of frmAuswertung)(Sub(f)
+                                              Wähle(f, "nach Räumen und Positionen (kompakt)", {})
+                                              f.cbxRäumeWählen.Checked = True
+                                              f.cbxPositionenWählen.Checked = True
+                                              Übernimm(f.Controls.OfType(Of RaumAuswahlPanel).Single, "1.01")
+                                              Übernimm(f.Controls.OfType(Of PositionsAuswahlPanel).Single, "1.2.1*")
+                                              f.rbtAND.Checked = True
+                                              f.btnOK.PerformClick()
+                                          End Sub)
+               Klick("auswertung")
+               ' UND: 1.2.10 in room 1.01 only.
+               Dim ws As Excel.Worksheet = Ergebnis()
+               Assert.Equal({"1.01", "1.2.10.", "5", "Gesamtsumme"}, {Text(ws, "A5"), Text(ws, "B6"), Text(ws, "E6"), Text(ws, "E7")})
+               Assert.Equal(16, Wert(ws, "G7"))
+               ' ODER: everything in room 1.01 and 1.2.10 in every room.
+               aufmaß2.Activate()
+               Antworte(Of frmAuswertung)(Sub(f)
+                                              Wähle(f, "nach Räumen und Positionen (kompakt)", {})
+                                              f.rbtOR.Checked = True
+                                              f.btnOK.PerformClick()
+                                          End Sub)
+               Klick("auswertung")
+               ws = Ergebnis()
+               Assert.Equal({"1.01", "5", "1"}, {Text(ws, "A5"), Text(ws, "E6"), Text(ws, "E7")})
+               Assert.Equal({"1.02", "1.2.10.", "14,5"}, {Text(ws, "A8"), Text(ws, "B9"), Text(ws, "E9")})
+               Assert.Equal(62.4, Wert(ws, "G10"))
+           End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub NichtVerwendeteRäumeWennNichtAusgeblendet()
+        Im(Sub()
+               ZweiAufmaße("AwLeer")
+               ' Aufmaß 2 alone leaves room 1.01 empty.
+               Antworte(Of frmAuswertung)(Sub(f)
+                                              Wähle(f, "nach Räumen und Positionen (kompakt)", {2})
+                                              f.cbxRaumAusblenden.Checked = False
+                                              f.btnOK.PerformClick()
+                                          End Sub)
+               Klick("auswertung")
+               Dim ws As Excel.Worksheet = Ergebnis()
+               Assert.Equal("1.01", Text(ws, "A5"))
+           End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub EinFehlendesGeschlossenesAufmaßWirdErfragt()
+        Im(Sub()
+               Dim ordner As String = ZweiAufmaße("AwFehlt")
+               Dim woanders As String = Path.Combine(NeuerOrdner(), "Kopie.xls")
+               File.Move(Path.Combine(ordner, "AwFehlt_Aufmaß1.xls"), woanders)
+               Antworte(Of frmAuswertung)(Sub(f)
+                                              If Wähle(f, "nach Positionen", {}) Then f.btnOK.PerformClick()
+                                          End Sub)
+               Antworte(DialogResult.OK)
+               Antworte(woanders)
+               Klick("auswertung")
+               Assert.Contains("AwFehlt_Aufmaß1.xls für Aufmaß Nummer 1 konnte nicht gefunden werden", Meldungen.Single)
+               Assert.Equal(19.5, Wert(Ergebnis(), "D5"))
+           End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub JedeArtInEigenerOderAlleInEinerArbeitsmappe()
+        Im(Sub()
+               ZweiAufmaße("AwMappen")
+               Dim aufmaß2 As Excel.Workbook = App.ActiveWorkbook
+               Dim vorher As Integer = App.Workbooks.Count
+               Antworte(Of frmAuswertung)(Sub(f)
+                                              Wähle(f, "nach Positionen", {})
+                                              f.lbxArt.SetItemChecked(f.lbxArt.Items.IndexOf("nach Kostengruppen"), True)
+                                              f.cbxEineArbeitsmappe.Checked = False
+                                              f.btnOK.PerformClick()
+                                          End Sub)
+               Klick("auswertung")
+               Assert.Equal(vorher + 2, App.Workbooks.Count)
+               Assert.Equal("Auswertung 2", CType(App.ActiveWorkbook.Sheets(1), Excel.Worksheet).Name)
+               aufmaß2.Activate()
+               Antworte(Of frmAuswertung)(Sub(f)
+                                              f.cbxEineArbeitsmappe.Checked = True
+                                              f.btnOK.PerformClick()
+                                          End Sub)
+               Klick("auswertung")
+               Assert.Equal(vorher + 3, App.Workbooks.Count)
+               Assert.Equal({"Auswertung 1", "Auswertung 2"}, App.ActiveWorkbook.Sheets.Cast(Of Excel.Worksheet).Select(Function(b) b.Name))
+           End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub AufmaßprotokollNachDemDA11Export()
+        Im(Sub()
+               Dim ordner As String = ZweiAufmaße("AwProtokoll")
+               Antworte(Of frmDA11)(Sub(f) f.Button1.PerformClick())
+               Antworte(Path.Combine(ordner, "Aufmaß2.d11"))
+               Antworte(DialogResult.Yes)
+               Antworte(Datei("lv90.d81"))
+               Klick("da11lang")
+               Dim ws As Excel.Worksheet = CType(App.ActiveWorkbook.Sheets("Aufmaßprotokoll Nr. 2"), Excel.Worksheet)
+               ' Aufmaß 2: 1.2.10 with 10 in room 1.02, 1.2.20 with 0,5 in room 1.02.
+               Assert.Equal({"1.2.10.", "1.02", "10"}, {Text(ws, "A6"), Text(ws, "C6"), Text(ws, "F6")})
+               Assert.Equal({"Summe 1.2.10.", "10"}, {Text(ws, "C7"), Text(ws, "F7")})
+               Assert.Equal({"1.2.20.", "1.02", "0,5"}, {Text(ws, "A9"), Text(ws, "C9"), Text(ws, "F9")})
+               Assert.Equal({"Summe 1.2.20.", "0,5"}, {Text(ws, "C10"), Text(ws, "F10")})
+           End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub BaustellenaufmaßAusDerVorlage()
+        Im(Sub()
+               Dim ordner As String = NeuesProjekt("BauAlle")
+               Antworte(Of frmBaustellenaufmaß)(Sub(f)
+                                                    f.rbnAlleRäume.Checked = True
+                                                    f.Button1.PerformClick()
+                                                End Sub)
+               Klick("baustellenaufmaß")
+               Assert.Empty(Meldungen)
+               Assert.True(File.Exists(Path.Combine(ordner, "Baustellenaufmaß.xls")))
+               Dim ws As Excel.Worksheet = App.ActiveSheet
+               Assert.Equal("Baustellenaufmaß.xls", App.ActiveWorkbook.Name)
+               Assert.Equal({"BauAlle", "B-4711", "Haus A"}, {Text(ws, "B1"), Text(ws, "F1"), Text(ws, "J1")})
+               Assert.Equal({"1.2.10.", "Kabel NYM-J 3x1,5 verlegen", "1.2.20."}, {Text(ws, "D4"), Text(ws, "D5"), Text(ws, "E4")})
+               Assert.Equal({"1.01", "Flur", "1.02", "Büro"}, {Text(ws, "A8"), Text(ws, "B8"), Text(ws, "A9"), Text(ws, "B9")})
+               Assert.Null(ws.Range("D8").Value)
+               ' Excel opens no second workbook of the same name.
+               App.ActiveWorkbook.Close(False)
+           End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub VorhandenesBaustellenaufmaßBleibtBeiNein()
+        Im(Sub()
+               Dim ordner As String = NeuesProjekt("BauNein")
+               Dim aufmaß1 As Excel.Workbook = App.ActiveWorkbook
+               Antworte(Of frmBaustellenaufmaß)(Sub(f) f.Button1.PerformClick())
+               Klick("baustellenaufmaß")
+               ' Again, with one chosen position and no rooms: not overwritten, a new name.
+               aufmaß1.Activate()
+               Antworte(Of frmBaustellenaufmaß)(Sub(f)
+                                                    f.rbnAusgewPos.Checked = True
+                                                    f.lbxPositionen.SetSelected(1, True)
+                                                    f.Button1.PerformClick()
+                                                End Sub)
+               Antworte(DialogResult.No)
+               Klick("baustellenaufmaß")
+               Assert.Contains("Baustellenaufmaß.xls existiert bereits. Soll sie überschrieben werden?", Meldungen.Single)
+               Assert.True(File.Exists(Path.Combine(ordner, "Baustellenaufmaß_1.xls")))
+               Dim ws As Excel.Worksheet = App.ActiveSheet
+               Assert.Equal("Baustellenaufmaß_1.xls", App.ActiveWorkbook.Name)
+               Assert.Equal("1.2.20.", Text(ws, "D4"))
+               Assert.Null(ws.Range("E4").Value)
+               Assert.Null(ws.Range("A8").Value)
+               App.ActiveWorkbook.Close(False)
+               App.Workbooks("Baustellenaufmaß.xls").Close(False)
            End Sub)
     End Sub
 End Class
