@@ -199,8 +199,9 @@ Public Class WorksheetFunktionen
     End Function
 
     Public Shared Function ExtrahierePfadName(ByVal strFullName As String) As String
-        ' Throws ArgumentOutOfRangeException when the path has no backslash or slash.
-        ExtrahierePfadName = strFullName.Substring(0, strFullName.LastIndexOfAny({"\"c, "/"c}))
+        ' Throws ArgumentOutOfRangeException when the path has no backslash or slash. Slashes
+        ' become backslashes, so the folder compares equal to a workbook's Path.
+        ExtrahierePfadName = strFullName.Substring(0, strFullName.LastIndexOfAny({"\"c, "/"c})).Replace("/", "\")
     End Function
     Public Shared Function ExtrahiereDateiEndung(ByVal strFullName As String) As String
         ' Returns the extension with its dot. The last dot anywhere counts, also one in a folder

@@ -17,6 +17,8 @@ Public Class ProjektTests
                Assert.Equal("Schule", ws.Range("B1").Value)
                Assert.Equal("B-4711", ws.Range("F1").Value)
                Assert.Equal("Haus A", ws.Range("J1").Value)
+               ' The new Aufmaß belongs to the project, so the ribbon shows its groups.
+               Assert.True(AddIn.HandleControlsVisible(New Steuerelement("Aufmass.Group")))
            End Sub)
     End Sub
 End Class

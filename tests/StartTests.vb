@@ -8,9 +8,9 @@ Public Class StartTests
                Dim band = System.Xml.Linq.XDocument.Parse(xml)
                Assert.Contains("neuesprojekt", xml)
                Assert.True(AddIn.HandleControlsVisible(New Steuerelement("EPIC.Tab")))
-               ' The new user's trial enables a new project; no project group without a project.
+               ' The new user's trial enables a new project; activation is still offered.
                Assert.True(AddIn.HandleControlsEnabled(New Steuerelement("neuesprojekt")))
-               Assert.False(AddIn.HandleControlsVisible(New Steuerelement("Projekt.Group")))
+               Assert.True(AddIn.HandleControlsVisible(New Steuerelement("freischalten")))
            End Sub)
     End Sub
 End Class

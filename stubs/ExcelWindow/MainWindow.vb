@@ -275,7 +275,7 @@ Public Class MainWindow
     End Sub
 
     ''' <summary>
-    ''' The open workbooks in the list, the active sheets's workbook chosen, and its sheets as tabs.
+    ''' The open workbooks in the list, the active one chosen, and its sheets as tabs.
     ''' </summary>
     Private Sub MappenZeigen()
         Dim aktiv As Excel.Workbook = m_app.ActiveWorkbook
