@@ -150,4 +150,95 @@ Public Class GAEBTests
                Assert.Equal("Zuschlag", lv("1.3.30").KurzText)
            End Sub)
     End Sub
+
+    <Fact>
+    Public Sub UnbekannteFormateWerdenAbgewiesen()
+        Im(Sub()
+               Dim unbekannt As String = "Das Format der Datei konnte nicht ermittelt werden!"
+               Dim dateien = {
+                   Schreibe("text.d81", "Dies ist kein LV", "und auch keine GAEB-Datei"),
+                   Schreibe("fremd.x81", "<?xml version=""1.0""?>", "<Liste><Eintrag/></Liste>"),
+                   Schreibe("version91.d81", Satz(0, "00", 10, "81", 62, "1122PPPPI91")),
+                   Schreibe("kurz.d81", "00        81"),
+                   Schreibe("maske.d81", Satz(0, "00", 10, "81", 62, "PP1122III90"))}
+               For Each d In dateien
+                   Dim formatter As OZFormatter = Nothing
+                   Dim ex = Assert.Throws(Of LVFabrik.LVFabrikUnknownFormatException)(Sub() LVFabrik.LVEinlesen(New LV, d, formatter))
+                   Assert.Equal(unbekannt, ex.Message)
+               Next
+               ' GAEB 2000 without an exchange phase before the LV.
+               Dim ohnePhase = Schreibe("ohnephase.d81", "#begin[GAEB]", "#begin[LV]", "#end[LV]", "#end[GAEB]")
+               Dim f As OZFormatter = Nothing
+               Assert.Equal("Die Austauschphase der GAEB-Datei konnte nicht ermittelt werden!",
+                            Assert.Throws(Of LVFabrik.LVFabrikUnknownFormatException)(Sub() LVFabrik.LVEinlesen(New LV, ohnePhase, f)).Message)
+           End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub EineAndereOZMaskeFragtVorDemWechsel()
+        Im(Sub()
+               ' Nein keeps the project's mask and imports nothing, in each format.
+               For Each d In {"lv.x81", "lv90.d81", "lv2000.d81"}
+                   Dim formatter As OZFormatter = New OZFormatter90("12PPPP")
+                   Dim lv As New LV
+                   Antworte(DialogResult.No)
+                   Assert.Throws(Of LVFabrik.LVFabrikIncompatibleFormatException)(Sub() LVFabrik.LVEinlesen(lv, Datei(d), formatter))
+                   Assert.Equal("12PPPP", formatter.GetMaskStringGAEB)
+                   Assert.Equal(0, lv.AnzahlPositionen)
+               Next
+               Assert.StartsWith(Formatwarnung, Meldungen.Single())
+
+               ' Ja takes the file's mask.
+               Dim neu As OZFormatter = New OZFormatter90("12PPPP")
+               Antworte(DialogResult.Yes)
+               Assert.Equal(2, Lies(Datei("lv2000.d81"), neu).Count)
+               Assert.Equal("1122PPPPI", neu.GetMaskStringGAEB)
+
+               ' The same mask needs no question, unless GAEB 90 (digits only) meets a project mask
+               ' whose levels are not numeric.
+               Dim gleich As OZFormatter = New OZFormatter90("1122PPPPI")
+               Assert.Equal(2, Lies(Datei("lv2000.d81"), gleich).Count)
+               Dim numerisch As OZFormatter = New OZFormatter2000XML("1122PPPPI", "YYYN", "RRRL")
+               Assert.Equal(2, Lies(Datei("lv90.d81"), numerisch).Count)
+               Dim buchstaben As OZFormatter = New OZFormatter2000XML("1122PPPPI", "NYYN", "RRRL")
+               Antworte(DialogResult.No)
+               Assert.Throws(Of LVFabrik.LVFabrikIncompatibleFormatException)(Sub() LVFabrik.LVEinlesen(New LV, Datei("lv90.d81"), buchstaben))
+           End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub Phase84AktualisiertNurPreise()
+        Im(Sub()
+               Dim preise = Schreibe("preise.d84",
+                   Satz(0, "00", 10, "84", 62, "1122PPPPI90"),
+                   Satz(0, "23", 2, "01020010", 11, "00000000450", 23, "0000000005625"),
+                   Satz(0, "23", 2, "01020090", 11, "00000000100", 23, "0000000000100"),
+                   Satz(0, "99"))
+               Dim kein As String = "Es ist kein LV vorhanden, um die Preise zu importieren!"
+               ' Without an LV there is nothing to price, in each format.
+               Dim ohneLV = {preise,
+                   Schreibe("preise.x84", "<GAEB xmlns=""http://www.gaeb.de/GAEB_DA_XML/200407""><Award><DP>84</DP></Award></GAEB>"),
+                   Schreibe("preise2000.d84", "#begin[GAEB]", "[DP]84[end]", "#begin[LV]", "#end[LV]", "#end[GAEB]")}
+               For Each d In ohneLV
+                   Dim formatter As OZFormatter = Nothing
+                   Antworte(DialogResult.OK)
+                   Assert.Equal(0, LVFabrik.LVEinlesen(New LV, d, formatter))
+               Next
+               Assert.Equal(kein, Meldungen.Single())
+
+               ' An existing LV keeps texts and quantities; an OZ it lacks is listed.
+               Dim f As OZFormatter = Nothing
+               Dim lv As New LV
+               LVFabrik.LVEinlesen(lv, Datei("lv90.d81"), f)
+               Dim fehler As New List(Of String)
+               SchließeFehlerliste(fehler)
+               Dim neu = Lies(preise, f, lv)
+               Assert.Equal(2, neu.Count)
+               Assert.Equal(4.5, neu("1.2.10.").Einzelpreis)
+               Assert.Equal(56.25, neu("1.2.10.").Gesamtpreis)
+               Assert.Equal(12.5, neu("1.2.10.").MengeLV)
+               Assert.Equal("Kabel NYM-J 3x1,5 verlegen", neu("1.2.10.").KurzText)
+               Assert.Contains("1.2.90.", fehler(1))
+           End Sub)
+    End Sub
 End Class

@@ -107,7 +107,8 @@ Public MustInherit Class Umgebung
             Function(f) f.GetType.Name = "MessageBoxForm",
             Sub(f)
                 Dim knöpfe As Button() = CType(f.GetType.GetField("buttons", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(f), Button())
-                knöpfe.First(Function(k) k IsNot Nothing AndAlso k.DialogResult = ergebnis).PerformClick()
+                ' Mono's message box buttons carry no DialogResult, only their text ("OK", "Yes", "No", ...).
+                knöpfe.First(Function(k) k IsNot Nothing AndAlso (k.DialogResult = ergebnis OrElse k.Text = ergebnis.ToString)).PerformClick()
             End Sub))
     End Sub
 
@@ -224,4 +225,19 @@ Public MustInherit Class Umgebung
         Klick("neuesprojekt")
         Return Path.Combine(ordner, name)
     End Function
+
+    ''' <summary>
+    ''' The next file dialog, also one the add-in makes on the spot, gets this file name and its
+    ''' open or save button is pressed.
+    ''' </summary>
+    Protected Shared Sub Antworte(ByVal datei As String)
+        Antworten.Add(New KeyValuePair(Of Func(Of Form, Boolean), Action(Of Form))(
+            Function(f) f.GetType.Name = "DialogForm",
+            Sub(f)
+                Dim flags As BindingFlags = BindingFlags.NonPublic Or BindingFlags.Instance
+                Dim dialog As Object = f.GetType.GetField("owner", flags).GetValue(f)
+                CType(GetType(FileDialog).GetField("fileNameComboBox", flags).GetValue(dialog), Control).Text = datei
+                CType(GetType(FileDialog).GetField("openSaveButton", flags).GetValue(dialog), Button).PerformClick()
+            End Sub))
+    End Sub
 End Class
