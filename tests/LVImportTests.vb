@@ -1,0 +1,85 @@
+Imports System.Windows.Forms
+Imports Excel = Microsoft.Office.Interop.Excel
+
+''' <summary>
+''' The LV and room list jobs on an open project: GAEB import (lvgaeb), text import (lvtext),
+''' taking over positions (lvuebernehmen), room list import (rlexcel), taking over rooms
+''' (rluebernehmen).
+''' </summary>
+Public Class LVImportTests
+    Inherits Umgebung
+
+    ''' <summary>The rows of a project file's first sheet as saved, columns A to F, read without
+    ''' the add-in's handlers.</summary>
+    Private Shared Function Zeilen(ByVal datei As String) As List(Of Object())
+        Dim zeilenListe As New List(Of Object())
+        App.EnableEvents = False
+        Dim wb As Excel.Workbook = App.Workbooks.Open(datei)
+        Try
+            Dim ws As Excel.Worksheet = wb.Sheets(1)
+            For r As Integer = 1 To ws.UsedRange.Rows.Count
+                zeilenListe.Add(Enumerable.Range(1, 6).Select(Function(c) CType(ws.Cells(r, c), Excel.Range).Value).ToArray())
+            Next
+        Finally
+            wb.Close(False)
+            App.EnableEvents = True
+        End Try
+        Return zeilenListe
+    End Function
+
+    <Fact>
+    Public Sub LVAusGAEBImportieren()
+        Im(Sub()
+               Dim ordner As String = NeuesProjekt("GAEB")
+               ' The project has the LV of lv90.d81; the new file replaces it.
+               Antworte(Datei("lv90_cp850.d81"))
+               Antworte(Of frmNutzerAuswahl)(Sub(f)
+                                                 Assert.Contains("Es ist bereits ein LV vorhanden", f.lblPrompt.Text)
+                                                 f.cbxAuswahl.SelectedIndex = 0
+                                                 f.Button1.PerformClick()
+                                             End Sub)
+               Klick("lvgaeb")
+               Assert.Empty(Meldungen)
+               ' The position drop-down, as Office asks for it: the count, then the labels.
+               Dim auswahl As New Steuerelement("positionsauswahl")
+               Assert.Equal(3, AddIn.OnGetItemCount(auswahl))
+               Assert.Contains("Schalter für Küche", AddIn.OnGetItemLabel(auswahl, 1))
+
+               Dim lv = Zeilen(Path.Combine(ordner, "LV_GAEB.xls"))
+               Assert.Equal({"1.2.10.", "Schalter für Küche, Maß 3 m²", 12.5, "m", 3.2, 40.0}, lv(1).Take(6))
+               Assert.Equal("1.2.20.", lv(2)(0))
+           End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub LVAusTextdateiImportieren()
+        Im(Sub()
+               Dim ordner As String = NeuesProjekt("Text")
+               ' Tab or comma separated, so a decimal comma comes quoted; the umlauts of the DOS
+               ' program that wrote it as the code repairs them.
+               Dim datei As String = Path.Combine(ordner, "lv.txt")
+               File.WriteAllLines(datei, {
+                   "OZ" & vbTab & "Nr" & vbTab & "Kurztext" & vbTab & "Menge" & vbTab & "ME" & vbTab & "EP" & vbTab & "GP",
+                   "1.2.30." & vbTab & "1" & vbTab & "Steckdose f³r Bad" & vbTab & "4" & vbTab & "Stüc" & vbTab & """12,5""" & vbTab & "50",
+                   " 1.2. 40.,2,""Kabelkanal, wei¯"",""3,5"",m,8,28",
+                   vbTab & "3" & vbTab & "Titel ohne Menge",
+                   "1.2.x." & vbTab & "4" & vbTab & "Falsche OZ" & vbTab & "1" & vbTab & "St" & vbTab & "1" & vbTab & "1"},
+                   System.Text.Encoding.GetEncoding(1252))
+               Antworte(datei)
+               Dim fehler As String = Nothing
+               Antworte(Of frmFehlerliste)(Sub(f)
+                                               fehler = f.txtFehler.Text
+                                               f.btnOK.PerformClick()
+                                           End Sub)
+               Klick("lvtext")
+               Assert.Empty(Meldungen)
+               Assert.Contains("Zeile 5: Die Ordnungszahl 1.2.x. entspricht nicht dem Format 11.22.PPPP.I.", fehler)
+               Assert.Equal(3, AddIn.OnGetItemCount(New Steuerelement("positionsauswahl")))
+
+               Dim lv = Zeilen(Path.Combine(ordner, "LV_Text.xls"))
+               Assert.Equal(3, lv.Count)
+               Assert.Equal({"1.2.30.", "Steckdose für Bad", 4.0, "Stk", 12.5, 50.0}, lv(1))
+               Assert.Equal({"1.2.40.", "Kabelkanal, weiß", 3.5, "m", 8.0, 28.0}, lv(2))
+           End Sub)
+    End Sub
+End Class
