@@ -327,7 +327,7 @@ Public Class RL
                     Try
                         rl.RaumEinfügen(raum)
                     Catch rlDraume As RL.RLDoppelteRäumeException
-                        i_strFehlerliste.Add("Zeile " + j.ToString + ", Raum " + raumNr + ": " + rlDraume.Message)
+                        i_strFehlerliste.Add("Zeile " + (j + 1).ToString + ", Raum " + raumNr + ": " + rlDraume.Message)
                         Nachrichtensteuerung.GetInstance.SendeDebugNachricht("RL RLEinlesen", rlDraume.Message, Nachrichtensteuerung.NachrichtenStil.Warnung)
                     End Try
                 End If

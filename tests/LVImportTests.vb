@@ -48,6 +48,15 @@ Public Class LVImportTests
                Dim lv = Zeilen(Path.Combine(ordner, "LV_GAEB.xls"))
                Assert.Equal({"1.2.10.", "Schalter für Küche, Maß 3 m²", 12.5, "m", 3.2, 40.0}, lv(1).Take(6))
                Assert.Equal("1.2.20.", lv(2)(0))
+
+               ' A file in no known format is refused and the LV stays.
+               Dim notiz As String = Path.Combine(ordner, "notiz.d81")
+               File.WriteAllText(notiz, "Kein LV")
+               Antworte(notiz)
+               Antworte(DialogResult.OK)
+               Klick("lvgaeb")
+               Assert.Equal("Unbehandelter Fehler: GAEBLVImportieren: Das Format der Datei konnte nicht ermittelt werden!", Meldungen.Single())
+               Assert.Equal(3, AddIn.OnGetItemCount(auswahl))
            End Sub)
     End Sub
 
@@ -80,6 +89,89 @@ Public Class LVImportTests
                Assert.Equal(3, lv.Count)
                Assert.Equal({"1.2.30.", "Steckdose für Bad", 4.0, "Stk", 12.5, 50.0}, lv(1))
                Assert.Equal({"1.2.40.", "Kabelkanal, weiß", 3.5, "m", 8.0, 28.0}, lv(2))
+           End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub LVPositionenInsAufmaßÜbernehmen()
+        Im(Sub()
+               NeuesProjekt("Übernahme")
+               Dim aufmaß As Excel.Workbook = App.ActiveWorkbook
+               Klick("lvzeigen")
+               Dim lv As Excel.Workbook = App.ActiveWorkbook
+               Assert.Equal("LV_Übernahme.xls", lv.Name)
+               CType(lv.Sheets(1), Excel.Worksheet).Range("A2:F3").Select()
+               Antworte(Of frmNutzerAuswahl)(Sub(f)
+                                                 Assert.Equal("Wo sollen die Positionen eingefügt werden?", f.lblPrompt.Text)
+                                                 f.cbxAuswahl.SelectedIndex = 1
+                                                 f.Button1.PerformClick()
+                                             End Sub)
+               Klick("lvuebernehmen")
+               Assert.Empty(Meldungen)
+               ' The Aufmaß is shown, the positions in its columns from D on: number, text, unit.
+               Assert.Same(aufmaß, App.ActiveWorkbook)
+               Dim ws As Excel.Worksheet = aufmaß.Sheets(1)
+               Assert.Equal("1.2.10.", ws.Range("D4").Value)
+               Assert.Equal("Kabel NYM-J 3x1,5 verlegen", ws.Range("D5").Value)
+               Assert.Equal("m", ws.Range("D6").Value)
+               Assert.Equal("1.2.20.", ws.Range("E4").Value)
+               Assert.Equal("psch", ws.Range("E6").Value)
+           End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub RaumlisteAusExcelImportieren()
+        Im(Sub()
+               Dim ordner As String = NeuesProjekt("Räume")
+               ' With a header row; the second 2.01 (row 4) is rejected and listed.
+               Antworte(Raumliste(NeuerOrdner(), "Nr.", "Raum", "2.01", "Küche", "2.02", "Bad", "2.01", "Flur"))
+               Antworte(DialogResult.Yes)
+               Antworte(DialogResult.Yes)
+               Dim fehler As String = Nothing
+               Antworte(Of frmFehlerliste)(Sub(f)
+                                               fehler = f.lblBeschreibung.Text & " " & f.txtFehler.Text
+                                               f.btnOK.PerformClick()
+                                           End Sub)
+               Klick("rlexcel")
+               Assert.Equal({"Es ist bereits eine Raumliste vorhanden. Soll die Raumliste überschrieben werden?",
+                             "Enthält die zu importierende Datei Spaltenüberschriften?"}, Meldungen)
+               Assert.StartsWith("Folgende Räume konnten nicht importiert werden: Zeile 4, Raum 2.01:", fehler)
+               Dim rl = Zeilen(Path.Combine(ordner, "RL_Räume.xls"))
+               Assert.Equal({"2.01", "Küche", "2.02", "Bad"}, rl.Skip(1).SelectMany(Function(z) z.Take(2)))
+
+               ' Without a header row the first row is a room.
+               Antworte(Raumliste(NeuerOrdner(), "3.01", "Lager", "3.02", "Technik"))
+               Antworte(DialogResult.Yes)
+               Antworte(DialogResult.No)
+               Klick("rlexcel")
+               rl = Zeilen(Path.Combine(ordner, "RL_Räume.xls"))
+               Assert.Equal({"3.01", "Lager", "3.02", "Technik"}, rl.Skip(1).SelectMany(Function(z) z.Take(2)))
+               Dim auswahl As New Steuerelement("raumauswahl")
+               Assert.Equal(3, AddIn.OnGetItemCount(auswahl))
+               Assert.Equal("3.01 - Lager", AddIn.OnGetItemLabel(auswahl, 1))
+           End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub RäumeInsAufmaßÜbernehmen()
+        Im(Sub()
+               NeuesProjekt("Raumübernahme")
+               Dim aufmaß As Excel.Workbook = App.ActiveWorkbook
+               Klick("rlzeigen")
+               Dim rl As Excel.Workbook = App.ActiveWorkbook
+               Assert.Equal("RL_Raumübernahme.xls", rl.Name)
+               CType(rl.Sheets(1), Excel.Worksheet).Range("A2:B3").Select()
+               Antworte(Of frmRäumeÜbernehmen)(Sub(f)
+                                                   f.lbxBlätter.SelectedIndex = 0
+                                                   f.Button1.PerformClick()
+                                               End Sub)
+               Klick("rluebernehmen")
+               Assert.Empty(Meldungen)
+               ' The rooms in the sheet's rows from 8 on: number and designation.
+               Assert.Same(aufmaß, App.ActiveWorkbook)
+               Dim ws As Excel.Worksheet = aufmaß.Sheets(1)
+               Assert.Equal({"1.01", "Flur", "1.02", "Büro"}, {ws.Range("A8").Value, ws.Range("B8").Value, ws.Range("A9").Value, ws.Range("B9").Value})
+               Assert.Null(ws.Range("A10").Value)
            End Sub)
     End Sub
 End Class
