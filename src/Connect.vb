@@ -34,6 +34,7 @@ Public Class Connect
     End Sub
     Public Sub OnStartupComplete(ByRef custom As System.Array) Implements Extensibility.IDTExtensibility2.OnStartupComplete
         m_logger.SendeDebugNachricht("AddIn", "OnStartupComplete", Nachrichtensteuerung.NachrichtenStil.Hinweis)
+        UpdateChecker.AutoUpdateCheck()
     End Sub
 
     '#End Region

@@ -170,4 +170,15 @@ Public MustInherit Class Umgebung
         Public Sub ActivateTabQ(ControlID As String, Namespc As String) Implements ComImport.IRibbonUI.ActivateTabQ
         End Sub
     End Class
+
+    ''' <summary>
+    ''' The add-in checks for updates when it starts, once a week (J41). The run counts as checked
+    ''' today, so its start shows no update dialog; the update tests start the check themselves.
+    ''' </summary>
+    Private Shared ReadOnly UpdateHeuteGeprüft As Boolean = UpdatePrüfungHeute()
+
+    Private Shared Function UpdatePrüfungHeute() As Boolean
+        SaveSetting("Aufmassmodul2", "Einstellungen", "LetzteUpdatePruefung", Date.Today.ToString("dd.MM.yyyy"))
+        Return True
+    End Function
 End Class
