@@ -1,7 +1,9 @@
 Imports System.Windows.Forms
+Imports Excel = Microsoft.Office.Interop.Excel
 
 ''' <summary>
-''' J38 program settings, J39 info, J40 activation, from the ribbon.
+''' J38 program settings, J39 info, J40 activation, from the ribbon. The add-in leaves its dialogs
+''' undisposed; Mono's finalizer of such a form can break the run, so the tests dispose them.
 ''' </summary>
 Public Class EinstellungenTests
     Inherits Umgebung
@@ -14,10 +16,14 @@ Public Class EinstellungenTests
     Public Sub EinstellungenWerdenGespeichertUndWiederGelesen()
         Im(Sub()
                Dim ordner As String = NeuerOrdner()
+               NeuesProjekt("Einstellungen")
+               Dim ws As Excel.Worksheet = App.ActiveWorkbook.Sheets(1)
                Dim gelesen As Decimal = -1
                Dim gelesenerOrdner As String = Nothing
+               Dim dialoge As New List(Of Form)
                Try
                    Antworte(Of frmProgrammOptionen)(Sub(f)
+                                                        dialoge.Add(f)
                                                         f.nudNachkommastellenMengen.Value = 3
                                                         f.nudNachkommastellenPreise.Value = 1
                                                         f.cbxEuroPreise.Checked = True
@@ -30,11 +36,13 @@ Public Class EinstellungenTests
                    Klick("epiceinstellungen")
                    ' Opened again, the dialog shows what was saved.
                    Antworte(Of frmProgrammOptionen)(Sub(f)
+                                                        dialoge.Add(f)
                                                         gelesen = f.nudNachkommastellenMengen.Value
                                                         gelesenerOrdner = f.txtStandardordner.Text
                                                         f.Button2.PerformClick()
                                                     End Sub)
                    Klick("epiceinstellungen")
+                   dialoge.ForEach(Sub(d) d.Dispose())
 
                    Assert.Empty(Meldungen)
                    Assert.Equal(3D, gelesen)
@@ -47,9 +55,11 @@ Public Class EinstellungenTests
                    Assert.Equal("False", Gespeichert("FormelnDrucken"))
                    Assert.Equal("False", Gespeichert("KommentareDrucken"))
                    Assert.Equal(ordner, Gespeichert("StandardOrdner"))
-                   ' The formats the jobs write take the new settings.
-                   Assert.Equal("#,##0.000", Benutzereinstellungen.GetInstance.GetNachkommaMengenFormatString)
-                   Assert.Equal("#,##0.0 €", Benutzereinstellungen.GetInstance.GetNachkommaPreiseFormatString)
+                   ' The open Aufmaß takes three places: format, and each quantity rounded to them in the sheet total.
+                   Assert.Equal("#,##0.000", CType(ws.Cells(8, 4), Excel.Range).NumberFormat)
+                   CType(ws.Cells(8, 4), Excel.Range).TypeIn("1,0006")
+                   CType(ws.Cells(9, 4), Excel.Range).TypeIn("1,0006")
+                   Assert.Equal(2.002, CDbl(CType(ws.Cells(32, 4), Excel.Range).Value), 9)
                Finally
                    Dim settings As Benutzereinstellungen = Benutzereinstellungen.GetInstance
                    settings.NachkommastellenMengen = 2
@@ -70,13 +80,16 @@ Public Class EinstellungenTests
                Dim version As String = Nothing
                Dim ablauf As String = Nothing
                Dim testversion As Boolean
+               Dim über As Form = Nothing
                Antworte(Of frmÜber)(Sub(f)
+                                        über = f
                                         version = f.lblVersion.Text
                                         ablauf = f.lblAblaufdatum.Text
                                         testversion = f.lblZeitlichBegrenzt.Visible AndAlso Not f.lblLizenziert.Visible
                                         f.Button1.PerformClick()
                                     End Sub)
                Klick("info")
+               über.Dispose()
 
                Assert.Equal("64Bit Version 1.0.0", version)
                ' A new user's trial: 7 days from the first start.
@@ -89,17 +102,20 @@ Public Class EinstellungenTests
     Public Sub FalscheUndLeereFreischaltdatenWerdenAbgewiesen()
         Im(Sub()
                Dim ungültig As String = "Die eingegebenen Freischaltdaten sind ungültig! Bitte überprüfen Sie die Korrektheit der angegeben Daten."
+               ' Mono closes the dialog on its OK button even after a refusal, so each attempt opens it.
                For Each eingabe In {({"Arbeitsplatz 1", "Elektro Muster", "ABCD-EFGH-IJKL-MNOP"}), ({"", "", ""})}
                    Meldungen.Clear()
-                   ' The click shows a message box, so it is posted to run after this answer.
+                   Dim dialog As Form = Nothing
                    Antworte(Of frmFreischaltung)(Sub(f)
+                                                     dialog = f
                                                      f.txtBenutzer.Text = eingabe(0)
                                                      f.txtFirma.Text = eingabe(1)
                                                      f.txtSchlüssel.Text = eingabe(2)
-                                                     f.BeginInvoke(New Action(AddressOf f.btnOK.PerformClick))
+                                                     f.btnOK.PerformClick()
                                                  End Sub)
                    Antworte(DialogResult.OK)
                    Klick("freischalten")
+                   dialog.Dispose()
 
                    Assert.Equal({ungültig}, Meldungen)
                Next
