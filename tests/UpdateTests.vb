@@ -62,12 +62,15 @@ Public Class UpdateTests
                              LetztePrüfungVorTagen(7)
                              Dim link As String = Nothing
                              Dim infos As String = Nothing
+                             Dim dialog As Form = Nothing
                              Antworte(Of frmUpdate)(Sub(f)
+                                                        dialog = f
                                                         link = If(f.lblUpdate.Visible, f.lblLink.Text, "")
                                                         infos = f.txtInfos.Text
                                                         f.btnSchließen.PerformClick()
                                                     End Sub)
                              AddIn.OnStartupComplete(New Object() {})
+                             dialog?.Dispose()
 
                              Assert.Equal("http://updates.example/setup.exe", link)
                              Assert.Equal("Neue Version 1.1.0" & vbNewLine & "- Schnellerer Import" & vbNewLine, infos)
