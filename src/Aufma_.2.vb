@@ -128,9 +128,9 @@ Partial Public Class AufmaßOffen
 #Region "Kommentare bearbeiten"
   ''' <summary>
   ''' In each sheet and each room label row, this takes the room number cell's comment. If that is
-  ''' empty, it takes the first comment found in the position columns of the row. Without overwrite,
-  ''' the existing value gets "*" and the comment appended, e.g. "R1" becomes "R1*Flur", and it
-  ''' appends again on every run.
+  ''' empty, it takes the first comment found in the position columns of the row, and writes it into
+  ''' the row's remark cell. Without overwrite, the existing remark gets "*" and the comment
+  ''' appended, e.g. "neu" becomes "neu*Flur", and it appends again on every run.
   ''' </summary>
   Public Sub KommentareInRaumfeldUebernehmen(ByVal ueberschreiben As Boolean)
     If Me.Abgeschlossen Then
@@ -166,7 +166,7 @@ Partial Public Class AufmaßOffen
         End If
         If sKommentar <> "" Then
           'Setzen
-          Dim apRange As Microsoft.Office.Interop.Excel.Range = sh.Cells.Item(index, iRaumnummerSpalte)
+          Dim apRange As Microsoft.Office.Interop.Excel.Range = sh.Cells.Item(index, Me.m_layout.GetZellBereich(AufmaßLayout.ZellArt.RaumBemerkung).StartSpalte)
           If ueberschreiben Then
             apRange.Value = sKommentar
           Else

@@ -224,4 +224,14 @@ Public MustInherit Class Umgebung
         Klick("neuesprojekt")
         Return Path.Combine(ordner, name)
     End Function
+
+    ''' <summary>
+    ''' The next message box is answered by pressing its button of this result, as Mono's message
+    ''' box knows it (its buttons carry no DialogResult); its text is kept in Meldungen.
+    ''' </summary>
+    Protected Shared Sub Quittiere(ByVal ergebnis As DialogResult)
+        Antworten.Add(New KeyValuePair(Of Func(Of Form, Boolean), Action(Of Form))(
+            Function(f) f.GetType.Name = "MessageBoxForm",
+            Sub(f) f.GetType.GetMethod(ergebnis.ToString() & "Click", BindingFlags.NonPublic Or BindingFlags.Instance Or BindingFlags.IgnoreCase).Invoke(f, {f, EventArgs.Empty})))
+    End Sub
 End Class

@@ -290,6 +290,9 @@ Namespace Microsoft.Office.Interop.Excel
         End Function
 
         Private Sub SetValues(ByVal value As Object, ByVal asFormula As Boolean)
+            ' A Range given as a value stands for its default member, its Value (VB writes a Range
+            ' passed ByRef from Cells.Item(r, c) back into that cell).
+            If TypeOf value Is Range Then value = CType(value, Range).Value
             Dim arr As Array = TryCast(value, Array)
             For Each a In Areas
                 If arr IsNot Nothing AndAlso arr.Rank = 2 Then
