@@ -7,6 +7,18 @@ Imports Excel = Microsoft.Office.Interop.Excel
 ''' </summary>
 Public Class AufmassBlattTests
     Inherits Umgebung
+    Implements IDisposable
+
+    ''' <summary>After each test its workbooks are closed unsaved, past the add-in.</summary>
+    Public Sub Dispose() Implements IDisposable.Dispose
+        Im(Sub()
+               App.EnableEvents = False
+               For Each wb As Excel.Workbook In App.Workbooks.Cast(Of Excel.Workbook).ToList()
+                   wb.Close(False)
+               Next
+               App.EnableEvents = True
+           End Sub)
+    End Sub
 
     Private Shared ReadOnly Positionen As New Steuerelement("positionsauswahl")
     Private Shared ReadOnly Räume As New Steuerelement("raumauswahl")
@@ -446,6 +458,47 @@ Public Class AufmassBlattTests
                Klick("blattloeschen")
                Assert.Equal("1,2,3", Blattnamen(wb))
                Assert.Equal(3.0, CType(wb.Sheets("2"), Excel.Worksheet).Range("D8").Value)
+           End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub PositionslisteBlättertNach997Einträgen()
+        Im(Sub()
+               ' A GAEB 90 LV of 1000 positions 1.2.1. … 1.2.1000., made from the sample's records.
+               Dim zeilen As String() = File.ReadAllLines(Datei("lv90.d81"))
+               Dim lv As New List(Of String)(zeilen.Take(2))
+               For i As Integer = 1 To 1000
+                   lv.Add(zeilen(2).Substring(0, 6) & i.ToString("0000") & zeilen(2).Substring(10))
+                   lv.Add(("25Leuchte " & i).PadRight(zeilen(3).Length))
+               Next
+               lv.Add(zeilen.Last)
+               Dim ordner As String = NeuerOrdner()
+               Dim grossesLV As String = Path.Combine(ordner, "gross.d81")
+               File.WriteAllLines(grossesLV, lv)
+               Benutzereinstellungen.GetInstance().StandardOrdner = ordner
+               Antworte(Of frmNeuesProjekt)(Sub(f)
+                                                Antworte(f.ofdLV, grossesLV)
+                                                f.btnLV.PerformClick()
+                                                f.txtAN2.Text = "Gross"
+                                                f.ValidateChildren()
+                                                f.btnOK.PerformClick()
+                                            End Sub)
+               Klick("neuesprojekt")
+
+               AddIn.OnChangePositionsFilter(New Steuerelement("positionsfilter"), "")
+               Dim seite As List(Of String) = Einträge(Positionen)
+               Assert.Equal(1000, seite.Count)
+               Assert.Equal("1.2.1. - Leuchte 1", seite(1))
+               Assert.Equal("1.2.998. - Leuchte 998", seite(998))
+               Assert.Equal("weitere Positionen...", seite(999))
+               Wähle(Positionen, "weitere Positionen...")
+               Assert.Equal({"Position wählen", "vorherige Positionen...", "1.2.999. - Leuchte 999", "1.2.1000. - Leuchte 1000"}, Einträge(Positionen))
+               Wähle(Positionen, "vorherige Positionen...")
+               Assert.Equal("1.2.1. - Leuchte 1", Einträge(Positionen)(1))
+               ' The filter narrows the list to matching short texts.
+               AddIn.OnChangePositionsFilter(New Steuerelement("positionsfilter"), "Leuchte 99")
+               Assert.Equal(12, Einträge(Positionen).Count)
+               AddIn.OnChangePositionsFilter(New Steuerelement("positionsfilter"), "")
            End Sub)
     End Sub
 End Class
