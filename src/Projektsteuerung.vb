@@ -486,7 +486,7 @@ Public Class Projektsteuerung
 
     ''' <summary>
     ''' i_AN and i_BV need at least two entries each, and only the first two are used. The project
-    ''' is registered under its first Aufmaß's folder, as every lookup reads it (i_wb.Path).
+    ''' is registered under its own Pfadname after the first Aufmaß is created.
     ''' </summary>
     Public Function NeuesProjekt(ByRef i_wb As Excel.Workbook, ByRef i_strProjektdatei As String, ByRef i_BV() As String, ByRef i_AN() As String, ByRef i_formatter As OZFormatter, ByRef i_vorlage As String, ByRef i_lv As LV, ByRef i_rl As RL, ByRef i_startblatt As Integer, ByRef i_rabatt As Double) As Projekt
         logger.SendeDebugNachricht("Projektsteuerung", "Neues Projekt " & i_strProjektdatei & " erstellen", Nachrichtensteuerung.NachrichtenStil.Hinweis)
@@ -499,7 +499,7 @@ Public Class Projektsteuerung
 
         prj.NeuesAufmaß(i_wb)
 
-        projekte.Add(i_wb.Path, prj)
+        projekte.Add(prj.Pfadname, prj)
 
         Return prj
 
