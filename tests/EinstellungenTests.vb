@@ -113,7 +113,7 @@ Public Class EinstellungenTests
                                                      f.txtSchlüssel.Text = eingabe(2)
                                                      f.btnOK.PerformClick()
                                                  End Sub)
-                   Antworte(DialogResult.OK)
+                   Quittiere(DialogResult.OK)
                    Klick("freischalten")
                    dialog.Dispose()
 

@@ -107,8 +107,7 @@ Public MustInherit Class Umgebung
             Function(f) f.GetType.Name = "MessageBoxForm",
             Sub(f)
                 Dim knöpfe As Button() = CType(f.GetType.GetField("buttons", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(f), Button())
-                ' Mono's message box buttons carry no DialogResult, only their text ("OK", "Yes", "No", ...).
-                knöpfe.First(Function(k) k IsNot Nothing AndAlso (k.DialogResult = ergebnis OrElse k.Text = ergebnis.ToString)).PerformClick()
+                knöpfe.First(Function(k) k IsNot Nothing AndAlso k.DialogResult = ergebnis).PerformClick()
             End Sub))
     End Sub
 
@@ -225,6 +224,16 @@ Public MustInherit Class Umgebung
         Klick("neuesprojekt")
         Return Path.Combine(ordner, name)
     End Function
+
+    ''' <summary>
+    ''' The next message box is answered by pressing its button of this result, as Mono's message
+    ''' box knows it (its buttons carry no DialogResult); its text is kept in Meldungen.
+    ''' </summary>
+    Protected Shared Sub Quittiere(ByVal ergebnis As DialogResult)
+        Antworten.Add(New KeyValuePair(Of Func(Of Form, Boolean), Action(Of Form))(
+            Function(f) f.GetType.Name = "MessageBoxForm",
+            Sub(f) f.GetType.GetMethod(ergebnis.ToString() & "Click", BindingFlags.NonPublic Or BindingFlags.Instance Or BindingFlags.IgnoreCase).Invoke(f, {f, EventArgs.Empty})))
+    End Sub
 
     ''' <summary>
     ''' The add-in checks for updates when it starts, once a week (J41). The run counts as checked

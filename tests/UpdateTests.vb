@@ -104,7 +104,7 @@ Public Class UpdateTests
                Proxy(FreierPort())
                Try
                    LetztePrüfungVorTagen(30)
-                   Antworte(DialogResult.OK)
+                   Quittiere(DialogResult.OK)
                    UpdateChecker.AutoUpdateCheck()
 
                    Assert.Single(Meldungen)
