@@ -181,7 +181,7 @@ Public Class GAEBTests
                For Each d In {"lv.x81", "lv90.d81", "lv2000.d81"}
                    Dim formatter As OZFormatter = New OZFormatter90("12PPPP")
                    Dim lv As New LV
-                   Antworte(DialogResult.No)
+                   Quittiere(DialogResult.No)
                    Assert.Throws(Of LVFabrik.LVFabrikIncompatibleFormatException)(Sub() LVFabrik.LVEinlesen(lv, Datei(d), formatter))
                    Assert.Equal("12PPPP", formatter.GetMaskStringGAEB)
                    Assert.Equal(0, lv.AnzahlPositionen)
@@ -190,7 +190,7 @@ Public Class GAEBTests
 
                ' Ja takes the file's mask.
                Dim neu As OZFormatter = New OZFormatter90("12PPPP")
-               Antworte(DialogResult.Yes)
+               Quittiere(DialogResult.Yes)
                Assert.Equal(2, Lies(Datei("lv2000.d81"), neu).Count)
                Assert.Equal("1122PPPPI", neu.GetMaskStringGAEB)
 
@@ -201,7 +201,7 @@ Public Class GAEBTests
                Dim numerisch As OZFormatter = New OZFormatter2000XML("1122PPPPI", "YYYN", "RRRL")
                Assert.Equal(2, Lies(Datei("lv90.d81"), numerisch).Count)
                Dim buchstaben As OZFormatter = New OZFormatter2000XML("1122PPPPI", "NYYN", "RRRL")
-               Antworte(DialogResult.No)
+               Quittiere(DialogResult.No)
                Assert.Throws(Of LVFabrik.LVFabrikIncompatibleFormatException)(Sub() LVFabrik.LVEinlesen(New LV, Datei("lv90.d81"), buchstaben))
            End Sub)
     End Sub
@@ -221,7 +221,7 @@ Public Class GAEBTests
                    Schreibe("preise2000.d84", "#begin[GAEB]", "[DP]84[end]", "#begin[LV]", "#end[LV]", "#end[GAEB]")}
                For Each d In ohneLV
                    Dim formatter As OZFormatter = Nothing
-                   Antworte(DialogResult.OK)
+                   Quittiere(DialogResult.OK)
                    Assert.Equal(0, LVFabrik.LVEinlesen(New LV, d, formatter))
                Next
                Assert.Equal(kein, Meldungen.Single())

@@ -53,7 +53,7 @@ Public Class LVImportTests
                Dim notiz As String = Path.Combine(ordner, "notiz.d81")
                File.WriteAllText(notiz, "Kein LV")
                Antworte(notiz)
-               Antworte(DialogResult.OK)
+               Quittiere(DialogResult.OK)
                Klick("lvgaeb")
                Assert.Equal("Unbehandelter Fehler: GAEBLVImportieren: Das Format der Datei konnte nicht ermittelt werden!", Meldungen.Single())
                Assert.Equal(3, AddIn.OnGetItemCount(auswahl))
@@ -125,8 +125,8 @@ Public Class LVImportTests
                Dim ordner As String = NeuesProjekt("Räume")
                ' With a header row; the second 2.01 (row 4) is rejected and listed.
                Antworte(Raumliste(NeuerOrdner(), "Nr.", "Raum", "2.01", "Küche", "2.02", "Bad", "2.01", "Flur"))
-               Antworte(DialogResult.Yes)
-               Antworte(DialogResult.Yes)
+               Quittiere(DialogResult.Yes)
+               Quittiere(DialogResult.Yes)
                Dim fehler As String = Nothing
                Antworte(Of frmFehlerliste)(Sub(f)
                                                fehler = f.lblBeschreibung.Text & " " & f.txtFehler.Text
@@ -141,8 +141,8 @@ Public Class LVImportTests
 
                ' Without a header row the first row is a room.
                Antworte(Raumliste(NeuerOrdner(), "3.01", "Lager", "3.02", "Technik"))
-               Antworte(DialogResult.Yes)
-               Antworte(DialogResult.No)
+               Quittiere(DialogResult.Yes)
+               Quittiere(DialogResult.No)
                Klick("rlexcel")
                rl = Zeilen(Path.Combine(ordner, "RL_Räume.xls"))
                Assert.Equal({"3.01", "Lager", "3.02", "Technik"}, rl.Skip(1).SelectMany(Function(z) z.Take(2)))
