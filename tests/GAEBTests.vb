@@ -20,10 +20,10 @@ Public Class GAEBTests
         Return zeile
     End Function
 
-    ''' <summary>A file of these lines, in the Windows code page as the GAEB programs write them.</summary>
+    ''' <summary>A file of these lines, in the DOS code page as GAEB 90 programs write them.</summary>
     Private Shared Function Schreibe(ByVal name As String, ByVal ParamArray zeilen As String()) As String
         Dim pfad As String = Path.Combine(NeuerOrdner(), name)
-        File.WriteAllLines(pfad, zeilen, System.Text.Encoding.GetEncoding(1252))
+        File.WriteAllLines(pfad, zeilen, System.Text.Encoding.GetEncoding(850))
         Return pfad
     End Function
 
@@ -84,6 +84,7 @@ Public Class GAEBTests
                    Satz(0, "25", 2, "verlegen"),
                    Satz(0, "23", 2, "01020010", 11, "00000001234", 22, "5", 23, "0000000015234"),
                    Satz(0, "21", 2, "01020020", 22, "5000", 34, "PSCH"),
+                   Satz(0, "25", 2, "Öl für Tür, Größe 5 °C, Ähre, Übergang"),
                    Satz(0, "23", 2, "01020030", 11, "00000009900", 23, "0000000009900"),
                    Satz(0, "31"),
                    Satz(0, "25", 2, "Text ohne Position"),
@@ -105,7 +106,8 @@ Public Class GAEBTests
                Dim psch = lv("1.2.20.")
                Assert.Equal(1.0, psch.MengeLV)
                Assert.Equal(0.0, psch.Einzelpreis)
-               Assert.Null(psch.KurzText)
+               ' The DOS umlauts are repaired.
+               Assert.Equal("Öl für Tür, Größe 5 °C, Ähre, Übergang", psch.KurzText)
                ' The second 1.2.10 is not taken and is listed.
                Assert.Equal(2, lv.Count)
                Assert.Equal("Folgende Positionen konnten nicht importiert werden: ", fehler(0))

@@ -46,7 +46,7 @@ Public Class LVImportTests
                Assert.Contains("Schalter für Küche", AddIn.OnGetItemLabel(auswahl, 1))
 
                Dim lv = Zeilen(Path.Combine(ordner, "LV_GAEB.xls"))
-               Assert.Equal({"1.2.10.", "Schalter für Küche, Maß 3 m²", 12.5, "m", 3.2, 40.0}, lv(1).Take(6))
+               Assert.Equal({"1.2.10.", "Schalter für Küche, Maß 3 m²", 12.5, "m", 3.2, 40.0}, lv(1))
                Assert.Equal("1.2.20.", lv(2)(0))
 
                ' A file in no known format is refused and the LV stays.
