@@ -107,8 +107,7 @@ Public MustInherit Class Umgebung
             Function(f) f.GetType.Name = "MessageBoxForm",
             Sub(f)
                 Dim knöpfe As Button() = CType(f.GetType.GetField("buttons", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(f), Button())
-                ' Mono's message box buttons carry no DialogResult, only their text ("OK", "Yes", "No", ...).
-                knöpfe.First(Function(k) k IsNot Nothing AndAlso (k.DialogResult = ergebnis OrElse k.Text = ergebnis.ToString)).PerformClick()
+                knöpfe.First(Function(k) k IsNot Nothing AndAlso k.DialogResult = ergebnis).PerformClick()
             End Sub))
     End Sub
 
@@ -240,4 +239,25 @@ Public MustInherit Class Umgebung
                 CType(GetType(FileDialog).GetField("openSaveButton", flags).GetValue(dialog), Button).PerformClick()
             End Sub))
     End Sub
+
+    ''' <summary>
+    ''' The next message box is answered by pressing its button of this result, as Mono's message
+    ''' box knows it (its buttons carry no DialogResult); its text is kept in Meldungen.
+    ''' </summary>
+    Protected Shared Sub Quittiere(ByVal ergebnis As DialogResult)
+        Antworten.Add(New KeyValuePair(Of Func(Of Form, Boolean), Action(Of Form))(
+            Function(f) f.GetType.Name = "MessageBoxForm",
+            Sub(f) f.GetType.GetMethod(ergebnis.ToString() & "Click", BindingFlags.NonPublic Or BindingFlags.Instance Or BindingFlags.IgnoreCase).Invoke(f, {f, EventArgs.Empty})))
+    End Sub
+
+    ''' <summary>
+    ''' The add-in checks for updates when it starts, once a week (J41). The run counts as checked
+    ''' today, so its start shows no update dialog; the update tests start the check themselves.
+    ''' </summary>
+    Private Shared ReadOnly UpdateHeuteGeprüft As Boolean = UpdatePrüfungHeute()
+
+    Private Shared Function UpdatePrüfungHeute() As Boolean
+        SaveSetting("Aufmassmodul2", "Einstellungen", "LetzteUpdatePruefung", Date.Today.ToString("dd.MM.yyyy"))
+        Return True
+    End Function
 End Class
