@@ -117,6 +117,10 @@ Public Class AuswertungTests
                Assert.Equal(-9.6, Wert(ws, "I7"))
                Assert.Equal("Summe Mengenmehrung/-minderung:", Text(ws, "A7"))
                Assert.Equal("GPMehrung/Minderung", Text(ws, "I4"))
+               ' Formatted as the class with Mehrung formats it: the grey column, the bold framed sum.
+               Assert.Equal(CDbl(RGB(210, 210, 210)), CDbl(ws.Range("I5").Interior.Color))
+               Assert.True(CBool(ws.Range("I7").Font.Bold))
+               Assert.Equal("$A$7:$H$7", ws.Range("A7").MergeArea.Address)
            End Sub)
     End Sub
 
