@@ -486,7 +486,8 @@ Public Class Projektsteuerung
 
     ''' <summary>
     ''' i_AN and i_BV need at least two entries each, and only the first two are used. The project
-    ''' is registered under its own Pfadname after the first Aufmaß is created.
+    ''' is registered after the first Aufmaß is created, under that workbook's folder as Excel shows
+    ''' it, the key every lookup uses.
     ''' </summary>
     Public Function NeuesProjekt(ByRef i_wb As Excel.Workbook, ByRef i_strProjektdatei As String, ByRef i_BV() As String, ByRef i_AN() As String, ByRef i_formatter As OZFormatter, ByRef i_vorlage As String, ByRef i_lv As LV, ByRef i_rl As RL, ByRef i_startblatt As Integer, ByRef i_rabatt As Double) As Projekt
         logger.SendeDebugNachricht("Projektsteuerung", "Neues Projekt " & i_strProjektdatei & " erstellen", Nachrichtensteuerung.NachrichtenStil.Hinweis)
@@ -499,7 +500,7 @@ Public Class Projektsteuerung
 
         prj.NeuesAufmaß(i_wb)
 
-        projekte.Add(prj.Pfadname, prj)
+        projekte.Add(i_wb.Path, prj)
 
         Return prj
 

@@ -224,4 +224,42 @@ Public MustInherit Class Umgebung
         Klick("neuesprojekt")
         Return Path.Combine(ordner, name)
     End Function
+
+    ''' <summary>
+    ''' The next message box is answered by pressing its button of this result, as Mono's message
+    ''' box knows it (its buttons carry no DialogResult); its text is kept in Meldungen.
+    ''' </summary>
+    Protected Shared Sub Quittiere(ByVal ergebnis As DialogResult)
+        Antworten.Add(New KeyValuePair(Of Func(Of Form, Boolean), Action(Of Form))(
+            Function(f) f.GetType.Name = "MessageBoxForm",
+            Sub(f) f.GetType.GetMethod(ergebnis.ToString() & "Click", BindingFlags.NonPublic Or BindingFlags.Instance Or BindingFlags.IgnoreCase).Invoke(f, {f, EventArgs.Empty})))
+    End Sub
+
+    ''' <summary>
+    ''' The next file dialog, whichever the add-in made, gets this file name and its open button is
+    ''' pressed.
+    ''' </summary>
+    Protected Shared Sub AntworteDatei(ByVal datei As String)
+        Antworten.Add(New KeyValuePair(Of Func(Of Form, Boolean), Action(Of Form))(
+            Function(f) f.GetType.Name = "DialogForm",
+            Sub(f)
+                Dim flags As BindingFlags = BindingFlags.NonPublic Or BindingFlags.Instance
+                Dim dialog As Object = f.GetType.GetField("owner", flags).GetValue(f)
+                CType(GetType(FileDialog).GetField("fileNameComboBox", flags).GetValue(dialog), Control).Text = datei
+                CType(GetType(FileDialog).GetField("openSaveButton", flags).GetValue(dialog), Button).PerformClick()
+            End Sub))
+    End Sub
+
+    ''' <summary>
+    ''' The next input box with this title (the add-in's InputBox, Excel's) gets this text and is
+    ''' confirmed with its OK button.
+    ''' </summary>
+    Protected Shared Sub AntworteEingabe(ByVal titel As String, ByVal eingabe As String)
+        Antworten.Add(New KeyValuePair(Of Func(Of Form, Boolean), Action(Of Form))(
+            Function(f) f.Text = titel,
+            Sub(f)
+                f.Controls.OfType(Of TextBox)().First().Text = eingabe
+                f.Controls.OfType(Of Button)().First(Function(k) k.Text = "OK").PerformClick()
+            End Sub))
+    End Sub
 End Class

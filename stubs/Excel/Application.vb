@@ -322,13 +322,23 @@ Namespace Microsoft.Office.Interop.Excel
         Public Function GetOpenFilename(Optional ByVal FileFilter As Object = Nothing, Optional ByVal FilterIndex As Object = Nothing,
                                         Optional ByVal Title As Object = Nothing, Optional ByVal ButtonText As Object = Nothing,
                                         Optional ByVal MultiSelect As Object = Nothing) As Object
-            Return InputDialog.Ask(If(TypeOf Title Is String, CStr(Title), "Öffnen"), "Dateiname:", "")
+            Return DialogOrdner(InputDialog.Ask(If(TypeOf Title Is String, CStr(Title), "Öffnen"), "Dateiname:", ""))
         End Function
 
         Public Function GetSaveAsFilename(Optional ByVal InitialFilename As Object = Nothing, Optional ByVal FileFilter As Object = Nothing,
                                           Optional ByVal FilterIndex As Object = Nothing, Optional ByVal Title As Object = Nothing,
                                           Optional ByVal ButtonText As Object = Nothing) As Object
-            Return InputDialog.Ask(If(TypeOf Title Is String, CStr(Title), "Speichern unter"), "Dateiname:", If(TypeOf InitialFilename Is String, CStr(InitialFilename), ""))
+            Return DialogOrdner(InputDialog.Ask(If(TypeOf Title Is String, CStr(Title), "Speichern unter"), "Dateiname:", If(TypeOf InitialFilename Is String, CStr(InitialFilename), "")))
+        End Function
+
+        ''' <summary>As Excel's file dialogs do, the folder of the chosen file becomes the current
+        ''' one (where a file saved under a bare name goes).</summary>
+        Private Shared Function DialogOrdner(ByVal answer As Object) As Object
+            If TypeOf answer Is String AndAlso CStr(answer) <> "" Then
+                Dim folder = NativePath(SplitPath(CStr(answer)).Item1)
+                If System.IO.Directory.Exists(folder) Then Environment.CurrentDirectory = folder
+            End If
+            Return answer
         End Function
 
         Public Function InputBox(ByVal Prompt As String, Optional ByVal Title As Object = Nothing, Optional ByVal [Default] As Object = Nothing,

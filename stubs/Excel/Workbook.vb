@@ -236,6 +236,13 @@ Namespace Microsoft.Office.Interop.Excel
             m_saved = True
         End Sub
 
+        ''' <summary>Host member (the Excel window, tests): the user's Save As. Excel first raises
+        ''' BeforeSave with SaveAsUI True and shows its own dialog only when no handler cancelled;
+        ''' answers whether to go on.</summary>
+        Public Function SaveAsByUser() As Boolean
+            Return Not RaiseBeforeSave(True)
+        End Function
+
         Public Sub SaveAs(Optional ByVal Filename As Object = Nothing, Optional ByVal FileFormat As Object = Nothing, Optional ByVal Password As Object = Nothing,
                           Optional ByVal WriteResPassword As Object = Nothing, Optional ByVal ReadOnlyRecommended As Object = Nothing,
                           Optional ByVal CreateBackup As Object = Nothing)

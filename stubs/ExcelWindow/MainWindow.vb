@@ -182,7 +182,7 @@ Public Class MainWindow
 
     Private Sub SpeichernUnter()
         Dim wb As Excel.Workbook = m_app.ActiveWorkbook
-        If wb Is Nothing Then Return
+        If wb Is Nothing OrElse Not wb.SaveAsByUser() Then Return
         Using dlg As New SaveFileDialog With {.Filter = "Excel-Dateien (*.xls)|*.xls|Alle Dateien (*.*)|*.*", .FileName = wb.Name}
             If dlg.ShowDialog(Me) = DialogResult.OK Then wb.SaveAs(dlg.FileName)
         End Using
