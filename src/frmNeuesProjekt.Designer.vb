@@ -73,7 +73,7 @@ Partial Class frmNeuesProjekt
         '
         'btnOK
         '
-        Me.btnOK.DialogResult = System.Windows.Forms.DialogResult.OK
+        Me.btnOK.DialogResult = System.Windows.Forms.DialogResult.None
         Me.btnOK.Location = New System.Drawing.Point(276, 617)
         Me.btnOK.Name = "btnOK"
         Me.btnOK.Size = New System.Drawing.Size(118, 23)

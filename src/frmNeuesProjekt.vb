@@ -206,8 +206,8 @@ Public Class frmNeuesProjekt
     Private Sub btnOK_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnOK.Click
         If Me.txtOrdner.Text = "" Then
             m_logger.SendeNutzerNachricht("Bitte geben Sie einen Speicherort für das Projekt an!", Nachrichtensteuerung.NachrichtenStil.Fehler)
-            ' btnOK has DialogResult OK. Resetting it to None keeps the dialog open after a failed
-            ' check.
+            ' btnOK closes the dialog with OK only after both checks (below); a failed check leaves
+            ' DialogResult None, so the dialog stays open.
             Me.DialogResult = Windows.Forms.DialogResult.None
             Exit Sub
         End If
@@ -225,6 +225,7 @@ Public Class frmNeuesProjekt
             Benutzereinstellungen.GetInstance().StandardOrdner = txtOrdner.Text
             Benutzereinstellungen.GetInstance().Speichern()
         End If
+        Me.DialogResult = Windows.Forms.DialogResult.OK
 
     End Sub
 

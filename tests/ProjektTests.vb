@@ -175,18 +175,16 @@ Public Class ProjektTests
     <Fact>
     Public Sub OhneSpeicherortBleibtDerDialogOffen()
         Im(Sub()
-               Dim offen As Boolean
                Benutzereinstellungen.GetInstance().StandardOrdner = ""
                Dim mappen As Integer = App.Workbooks.Count
                Antworte(Of frmNeuesProjekt)(Sub(f)
                                                 Quittiere(DialogResult.OK)
+                                                ' Still open after the message: the user cancels it.
+                                                Antworte(Of frmNeuesProjekt)(Sub(g) g.btnCancel.PerformClick())
                                                 f.btnOK.PerformClick()
-                                                offen = f.Visible
-                                                f.btnCancel.PerformClick()
                                             End Sub)
                Klick("neuesprojekt")
                Assert.Equal({"Bitte geben Sie einen Speicherort für das Projekt an!"}, Meldungen)
-               Assert.True(offen)
                Assert.Equal(mappen, App.Workbooks.Count)
            End Sub)
     End Sub
