@@ -21,7 +21,8 @@ Public Class ProjektTests
                Assert.Equal("Schule", ws.Range("B1").Value)
                Assert.Equal("B-4711", ws.Range("F1").Value)
                Assert.Equal("Haus A", ws.Range("J1").Value)
-               ' The new project is the workbook's project: its group shows.
+               ' The new Aufmaß belongs to the project, so the ribbon shows its groups.
+               Assert.True(Sichtbar("Aufmass.Group"))
                Assert.True(Sichtbar("Projekt.Group"))
                Schließe(ordner)
            End Sub)
@@ -276,7 +277,7 @@ Public Class ProjektTests
                                                         Quittiere(DialogResult.OK)
                                                         f.itemLöschen.PerformClick()
                                                         ' A file from elsewhere is copied in after it, as Aufmaß 2.
-                                                        AntworteDatei(fremd)
+                                                        Antworte(fremd)
                                                         Quittiere(DialogResult.OK)
                                                         f.itemEinfügenDanach.PerformClick()
                                                         ' Renamed, then Aufmaß 1 leaves the project and it moves up.

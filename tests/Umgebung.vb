@@ -226,6 +226,21 @@ Public MustInherit Class Umgebung
     End Function
 
     ''' <summary>
+    ''' The next file dialog, also one the add-in makes on the spot, gets this file name and its
+    ''' open or save button is pressed.
+    ''' </summary>
+    Protected Shared Sub Antworte(ByVal datei As String)
+        Antworten.Add(New KeyValuePair(Of Func(Of Form, Boolean), Action(Of Form))(
+            Function(f) f.GetType.Name = "DialogForm",
+            Sub(f)
+                Dim flags As BindingFlags = BindingFlags.NonPublic Or BindingFlags.Instance
+                Dim dialog As Object = f.GetType.GetField("owner", flags).GetValue(f)
+                CType(GetType(FileDialog).GetField("fileNameComboBox", flags).GetValue(dialog), Control).Text = datei
+                CType(GetType(FileDialog).GetField("openSaveButton", flags).GetValue(dialog), Button).PerformClick()
+            End Sub))
+    End Sub
+
+    ''' <summary>
     ''' The next message box is answered by pressing its button of this result, as Mono's message
     ''' box knows it (its buttons carry no DialogResult); its text is kept in Meldungen.
     ''' </summary>
@@ -236,19 +251,15 @@ Public MustInherit Class Umgebung
     End Sub
 
     ''' <summary>
-    ''' The next file dialog, whichever the add-in made, gets this file name and its open button is
-    ''' pressed.
+    ''' The add-in checks for updates when it starts, once a week (J41). The run counts as checked
+    ''' today, so its start shows no update dialog; the update tests start the check themselves.
     ''' </summary>
-    Protected Shared Sub AntworteDatei(ByVal datei As String)
-        Antworten.Add(New KeyValuePair(Of Func(Of Form, Boolean), Action(Of Form))(
-            Function(f) f.GetType.Name = "DialogForm",
-            Sub(f)
-                Dim flags As BindingFlags = BindingFlags.NonPublic Or BindingFlags.Instance
-                Dim dialog As Object = f.GetType.GetField("owner", flags).GetValue(f)
-                CType(GetType(FileDialog).GetField("fileNameComboBox", flags).GetValue(dialog), Control).Text = datei
-                CType(GetType(FileDialog).GetField("openSaveButton", flags).GetValue(dialog), Button).PerformClick()
-            End Sub))
-    End Sub
+    Private Shared ReadOnly UpdateHeuteGeprüft As Boolean = UpdatePrüfungHeute()
+
+    Private Shared Function UpdatePrüfungHeute() As Boolean
+        SaveSetting("Aufmassmodul2", "Einstellungen", "LetzteUpdatePruefung", Date.Today.ToString("dd.MM.yyyy"))
+        Return True
+    End Function
 
     ''' <summary>
     ''' The next input box with this title (the add-in's InputBox, Excel's) gets this text and is
