@@ -997,6 +997,38 @@ Partial Public MustInherit Class BenutzerOberflaeche
 
     Protected Sub IxdalinX31ImportClick()
 
+        If Eingabeprüfung() Then Exit Sub
+
+        m_logger.SendeDebugNachricht("GUI", "Menü: IXDALIN Import X31 Klick", Nachrichtensteuerung.NachrichtenStil.Hinweis)
+        GlobaleVariablen.g_ExcelApplication.EnableEvents = False
+
+        Try
+            Dim dialogIx31Filename As New Windows.Forms.OpenFileDialog
+
+            dialogIx31Filename.InitialDirectory = GlobaleVariablen.g_ExcelApplication.ActiveWorkbook.Path
+            dialogIx31Filename.Filter = "X31-Datei (*.x31)| *.x31| Alle Dateien(*.*)|*.*"
+
+            If dialogIx31Filename.ShowDialog() = Windows.Forms.DialogResult.Cancel Then
+                Exit Sub
+            End If
+
+            GlobaleVariablen.g_ExcelApplication.BildschirmRefresh()
+            GlobaleVariablen.g_ExcelApplication.ScreenUpdating = False
+            m_logger.ZeigeBerechnungsStatus()
+
+            m_controler.ImportiereIxdalinX31(GlobaleVariablen.g_ExcelApplication.ActiveWorkbook, dialogIx31Filename.FileName)
+
+        Catch ex As Exception
+            m_logger.SendeNutzerNachricht("Unbehandelter Fehler: IXDALIN X31Import: " & ex.Message, Nachrichtensteuerung.NachrichtenStil.Fehler)
+            m_logger.SendeDebugNachricht("GUI", "Menü: IXDALIN Import X31 Klick: " & ex.Message, Nachrichtensteuerung.NachrichtenStil.Fehler)
+            m_logger.SendeDebugException(ex)
+
+        Finally
+            GlobaleVariablen.g_ExcelApplication.EnableEvents = True
+            GlobaleVariablen.g_ExcelApplication.ScreenUpdating = True
+            m_logger.SchließeBerechnungsStatus()
+        End Try
+
     End Sub
     Protected Sub Auswertung_Click()
 

@@ -866,6 +866,84 @@ Public Class Projektsteuerung
         End If
     End Sub
 
+    ''' <summary>
+    ''' Reads an X31 file of the form ExportiereIxdalinX31 writes back into the Aufmaßblatt sheets:
+    ''' the sheet number of each takeoff row picks the sheet, the item number the column (row 11,
+    ''' columns I to Y), the location the row (column C, rows 14 to 46), where the quantity goes.
+    ''' </summary>
+    Public Sub ImportiereIxdalinX31(ByRef i_wb As Excel.Workbook, i_dateiname As String)
+        logger.SendeDebugNachricht("Projektsteuerung ImportiereIxdalinX31", i_dateiname & " nach " & i_wb.Name & " importieren", Nachrichtensteuerung.NachrichtenStil.Hinweis)
+        logger.AktualisiereBerechnungsStatus("Aufmaß wird importiert")
+
+        Dim blätter As New List(Of Excel.Worksheet)
+        For Each ws As Excel.Worksheet In i_wb.Sheets
+            If ws.Name.Contains("Aufmaßblatt") Then blätter.Add(ws)
+        Next
+
+        Dim doc As New System.Xml.XmlDocument
+        doc.Load(i_dateiname)
+        Dim ns As New System.Xml.XmlNamespaceManager(doc.NameTable)
+        ns.AddNamespace("g", "http://www.gaeb.de/GAEB_DA_XML/DA31/3.2")
+
+        For Each item As System.Xml.XmlElement In doc.SelectNodes("//g:Item", ns)
+            ' The component number is the RNoPart of every enclosing BoQCtgy and of the item.
+            Dim teile As New List(Of String)
+            For Each teil As System.Xml.XmlElement In item.SelectNodes("ancestor-or-self::*[@RNoPart]", ns)
+                teile.Add(teil.GetAttribute("RNoPart"))
+            Next
+            Dim bauteil As String = String.Join(".", teile)
+
+            For Each qdeterm As System.Xml.XmlElement In item.SelectNodes("g:QtyDeterm/g:QDetermItem", ns)
+                Dim row As String = qdeterm.SelectSingleNode("g:QTakeoff/@Row", ns).Value
+                Dim menge As Double = CDbl(row.Substring(31).Split("="c)(0).Trim)
+                Dim ws As Excel.Worksheet = blätter(CInt(row.Substring(69, 4)) - 1)
+                Dim ortKnoten As System.Xml.XmlNode = qdeterm.SelectSingleNode("g:CtlgAssign/g:CtlgCode", ns)
+                Dim ort As String = ""
+                If ortKnoten IsNot Nothing Then ort = ortKnoten.InnerText
+
+                ' The column of this component number, else the first one without a number.
+                Dim spalte As Integer = 0
+                For s As Integer = 9 To 25
+                    If WorksheetFunktionen.GetCellValueAsString(ws, 11, s).TrimEnd("."c) = bauteil Then
+                        spalte = s
+                        Exit For
+                    End If
+                Next
+                If spalte = 0 Then
+                    For s As Integer = 9 To 25
+                        If WorksheetFunktionen.GetCellValueAsString(ws, 11, s) = "" Then
+                            spalte = s
+                            ws.Cells(11, spalte).Value = bauteil
+                            Exit For
+                        End If
+                    Next
+                End If
+
+                ' The first row of this location with the column still free, else a row without
+                ' location whose column is free.
+                Dim zeile As Integer = 0
+                For z As Integer = 14 To 46
+                    If WorksheetFunktionen.GetCellValueAsString(ws, z, 3) = ort And WorksheetFunktionen.GetCellValueAsString(ws, z, spalte) = "" Then
+                        zeile = z
+                        Exit For
+                    End If
+                Next
+                If zeile = 0 Then
+                    For z As Integer = 14 To 46
+                        If WorksheetFunktionen.GetCellValueAsString(ws, z, 3) = "" And WorksheetFunktionen.GetCellValueAsString(ws, z, spalte) = "" Then
+                            zeile = z
+                            ws.Cells(zeile, 3).Value = ort
+                            Exit For
+                        End If
+                    Next
+                End If
+
+                ws.Cells(zeile, spalte).Value = menge
+            Next
+        Next
+
+    End Sub
+
     Public Sub ExportiereIxdalinX31(ByRef i_wb As Excel.Workbook, i_dateiname As String, i_kommentar As Boolean, i_formel As Boolean, i_2009 As Boolean, i_nullen As Boolean)
         logger.SendeDebugNachricht("Projektsteuerung ExportiereIxdalinX31", "Aufmaß zu " & i_wb.Name & " exportieren", Nachrichtensteuerung.NachrichtenStil.Hinweis)
 

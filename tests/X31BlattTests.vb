@@ -77,4 +77,40 @@ Public Class X31BlattTests
                Assert.Equal("Ebene 2", XDocument.Load(datei).Descendants(G + "Name1").Last().Value)
            End Sub)
     End Sub
+
+    <Fact>
+    Public Sub X31WirdInDieAufmaßblätterZurückgelesen()
+        Im(Sub()
+               Dim ordner As String = NeuerOrdner()
+               Mappe(ordner)
+               Dim datei As String = Path.Combine(ordner, "Fremd.x31")
+               Antworte(datei)
+               Klick("boschx31export")
+               ' An empty workbook of two Aufmaßblatt sheets takes the quantities back.
+               Dim wb As Excel.Workbook = App.Workbooks.Add()
+               Dim ws1 As Excel.Worksheet = wb.Sheets(1)
+               ws1.Name = "Aufmaßblatt 1"
+               Dim ws2 As Excel.Worksheet = wb.Sheets.Add(After:=ws1)
+               ws2.Name = "Aufmaßblatt 2"
+               wb.SaveAs(Path.Combine(ordner, "Neu.xls"))
+               ws1.Activate()
+               Antworte(datei)
+               Klick("boschx31import")
+               Assert.Empty(Meldungen)
+               Assert.Equal("1.2.10", ws2.Cells(11, 9).Value)
+               Assert.Equal("1.03", ws2.Cells(14, 3).Value)
+               Assert.Equal(4.0, ws2.Cells(14, 9).Value)
+               Dim wieder As String = Path.Combine(ordner, "Neu.x31")
+               Antworte(wieder)
+               Klick("boschx31export")
+               Assert.Equal(Mengen(datei), Mengen(wieder))
+               ' A takeoff row of a sheet the workbook lacks is refused with the handler's message.
+               ws2.Delete()
+               Antworte(datei)
+               Quittiere(DialogResult.OK)
+               Klick("boschx31import")
+               Assert.Single(Meldungen)
+               Assert.StartsWith("Unbehandelter Fehler: IXDALIN X31Import: ", Meldungen(0))
+           End Sub)
+    End Sub
 End Class
