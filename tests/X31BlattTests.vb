@@ -113,4 +113,28 @@ Public Class X31BlattTests
                Assert.StartsWith("Unbehandelter Fehler: IXDALIN X31Import: ", Meldungen(0))
            End Sub)
     End Sub
+
+    <Fact>
+    Public Sub X31ZeilenUndNichtZahlen()
+        Im(Sub()
+               Dim ordner As String = NeuerOrdner()
+               Dim wb As Excel.Workbook = Mappe(ordner)
+               Dim datei As String = Path.Combine(ordner, "Fremd.x31")
+               Antworte(datei)
+               Klick("boschx31export")
+               ' 80 characters, "91" at 29, the sheet, then a letter per component on the sheet and a
+               ' digit per row of the component.
+               Dim zeilen As List(Of String) = XDocument.Load(datei).Descendants(G + "QTakeoff").Select(Function(q) q.Attribute("Row").Value).ToList()
+               Assert.All(zeilen, Sub(z) Assert.Equal(80, z.Length))
+               Assert.All(zeilen, Sub(z) Assert.Equal("91", z.Substring(29, 2)))
+               Assert.Equal({"0001A0", "0001A1", "0002A0", "0001B0"}, zeilen.Select(Function(z) z.Substring(69, 6)))
+               ' A quantity that is no number stops the export with the handler's message.
+               CType(wb.Sheets(1), Excel.Worksheet).Cells(16, 9).Value = "viel"
+               Antworte(Path.Combine(ordner, "Viel.x31"))
+               Quittiere(DialogResult.OK)
+               Klick("boschx31export")
+               Assert.Single(Meldungen)
+               Assert.StartsWith("Unbehandelter Fehler: IXDALIN X31Export: ", Meldungen(0))
+           End Sub)
+    End Sub
 End Class
