@@ -260,4 +260,17 @@ Public MustInherit Class Umgebung
         SaveSetting("Aufmassmodul2", "Einstellungen", "LetzteUpdatePruefung", Date.Today.ToString("dd.MM.yyyy"))
         Return True
     End Function
+
+    ''' <summary>
+    ''' The next input box with this title (the add-in's InputBox, Excel's) gets this text and is
+    ''' confirmed with its OK button.
+    ''' </summary>
+    Protected Shared Sub AntworteEingabe(ByVal titel As String, ByVal eingabe As String)
+        Antworten.Add(New KeyValuePair(Of Func(Of Form, Boolean), Action(Of Form))(
+            Function(f) f.Text = titel,
+            Sub(f)
+                f.Controls.OfType(Of TextBox)().First().Text = eingabe
+                f.Controls.OfType(Of Button)().First(Function(k) k.Text = "OK").PerformClick()
+            End Sub))
+    End Sub
 End Class
