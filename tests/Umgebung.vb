@@ -98,19 +98,6 @@ Public MustInherit Class Umgebung
         Antworten.Add(New KeyValuePair(Of Func(Of Form, Boolean), Action(Of Form))(Function(f) TypeOf f Is T, Sub(f) antwort(CType(f, T))))
     End Sub
 
-    ''' <summary>
-    ''' The next message box is answered with the button of this result; its text is kept in
-    ''' Meldungen.
-    ''' </summary>
-    Protected Shared Sub Antworte(ByVal ergebnis As DialogResult)
-        Antworten.Add(New KeyValuePair(Of Func(Of Form, Boolean), Action(Of Form))(
-            Function(f) f.GetType.Name = "MessageBoxForm",
-            Sub(f)
-                Dim knöpfe As Button() = CType(f.GetType.GetField("buttons", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(f), Button())
-                knöpfe.First(Function(k) k IsNot Nothing AndAlso k.DialogResult = ergebnis).PerformClick()
-            End Sub))
-    End Sub
-
     Private Shared Sub Antworten_Tick(ByVal sender As Object, ByVal e As EventArgs)
         For Each f As Form In Application.OpenForms.Cast(Of Form).ToList()
             If Not f.Visible Then Continue For
