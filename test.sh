@@ -8,8 +8,11 @@ runner="$(find ~/.nuget/packages/xunit.runner.console/2.9.3/tools/net472 -name x
 cd tests/bin/Release/net48
 set +e
 log="$(mktemp)"
-HOME="$(mktemp -d)" MONO_IOMAP=all LANG=de_DE.UTF-8 xvfb-run -a mono "$runner" AufmassAddIn.Tests.dll -noshadow "$@" | tee "$log"
+# Mono may hang while shutting down the forms after the runner has finished: the run is ended
+# after a time limit, and the runner's summary decides.
+HOME="$(mktemp -d)" MONO_IOMAP=all LANG=de_DE.UTF-8 xvfb-run -a timeout 2400 mono "$runner" AufmassAddIn.Tests.dll -noshadow "$@" | tee "$log"
 code=${PIPESTATUS[0]}
+if grep -q "Errors: 0, Failed: 0" "$log"; then code=0; elif [ "$code" = 0 ]; then code=1; fi
 # The runner's summary as the plain closing line "N passed, N failed".
 sed -n 's/.*Total: \([0-9]*\), Errors: \([0-9]*\), Failed: \([0-9]*\), Skipped: \([0-9]*\).*/\1 \2 \3 \4/p' "$log" |
   awk '{ print $1 - $2 - $3 - $4 " passed, " $2 + $3 " failed" }'
