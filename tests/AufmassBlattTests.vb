@@ -477,7 +477,7 @@ Public Class AufmassBlattTests
                File.WriteAllLines(grossesLV, lv)
                Benutzereinstellungen.GetInstance().StandardOrdner = ordner
                Antworte(Of frmNeuesProjekt)(Sub(f)
-                                                Antworte(f.ofdLV, grossesLV)
+                                                Antworte(grossesLV)
                                                 f.btnLV.PerformClick()
                                                 f.txtAN2.Text = "Gross"
                                                 f.ValidateChildren()

@@ -199,7 +199,7 @@ Public Class ProjektTests
                Schließe(Path.Combine(ordner, "Halle 3_A_B"))
                ' The same name again in the same folder: the folder holds a project, so _1.
                Antworte(Of frmNeuesProjekt)(Sub(f)
-                                                Antworte(f.ofdLV, Datei("lv90.d81"))
+                                                Antworte(Datei("lv90.d81"))
                                                 f.btnLV.PerformClick()
                                                 f.txtAN2.Text = "Halle 3/A:B"
                                                 f.ValidateChildren()

@@ -160,19 +160,6 @@ Public MustInherit Class Umgebung
     End Class
 
     ''' <summary>
-    ''' The next file dialog gets this file name and its open button is pressed.
-    ''' </summary>
-    Protected Shared Sub Antworte(ByVal dialog As FileDialog, ByVal datei As String)
-        Antworten.Add(New KeyValuePair(Of Func(Of Form, Boolean), Action(Of Form))(
-            Function(f) f.GetType.Name = "DialogForm",
-            Sub(f)
-                Dim flags As BindingFlags = BindingFlags.NonPublic Or BindingFlags.Instance
-                CType(GetType(FileDialog).GetField("fileNameComboBox", flags).GetValue(dialog), Control).Text = datei
-                CType(GetType(FileDialog).GetField("openSaveButton", flags).GetValue(dialog), Button).PerformClick()
-            End Sub))
-    End Sub
-
-    ''' <summary>
     ''' A room list workbook as a user keeps one: room number and designation, one room a row.
     ''' </summary>
     Protected Shared Function Raumliste(ByVal ordner As String, ByVal ParamArray räume As String()) As String
@@ -197,9 +184,9 @@ Public MustInherit Class Umgebung
         Dim räume As String = Raumliste(ordner, "1.01", "Flur", "1.02", "Büro")
         Benutzereinstellungen.GetInstance().StandardOrdner = ordner
         Antworte(Of frmNeuesProjekt)(Sub(f)
-                                         Antworte(f.ofdLV, Datei("lv90.d81"))
+                                         Antworte(Datei("lv90.d81"))
                                          f.btnLV.PerformClick()
-                                         Antworte(f.ofdLV, räume)
+                                         Antworte(räume)
                                          f.btnRL.PerformClick()
                                          f.txtBV1.Text = "Haus A"
                                          f.txtBV2.Text = "Meier"
