@@ -191,6 +191,11 @@ Public Class Forecast
         nachrichtensteuerung.SendeDebugNachricht("ForecastEinlesenGeschlossen", "ADODB-Verbindung steht", Nachrichtensteuerung.NachrichtenStil.Hinweis)
 
         Dim row_max As Integer = connection.LetzteBelegteZeile("")
+        ' An empty forecast file, as a project without an LV has, reads as an empty forecast.
+        If row_max < 2 Then
+            connection.Close()
+            Return
+        End If
 
         ' The last bound grows by two columns per measurement. With 3 measurements it is 8 + 6 + 1
         ' = 15.

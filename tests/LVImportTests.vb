@@ -1,4 +1,4 @@
-Imports System.Windows.Forms
+﻿Imports System.Windows.Forms
 Imports Excel = Microsoft.Office.Interop.Excel
 
 ''' <summary>
@@ -57,6 +57,27 @@ Public Class LVImportTests
                Klick("lvgaeb")
                Assert.Equal("Unbehandelter Fehler: GAEBLVImportieren: Das Format der Datei konnte nicht ermittelt werden!", Meldungen.Single())
                Assert.Equal(3, AddIn.OnGetItemCount(auswahl))
+           End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub LVAusGAEBInEinProjektOhneLV()
+        Im(Sub()
+               ' A project with the OZ format set by hand has no LV and an empty Forecast file.
+               Dim ordner As String = NeuerOrdner()
+               Benutzereinstellungen.GetInstance().StandardOrdner = ordner
+               Antworte(Of frmNeuesProjekt)(Sub(f)
+                                                f.cbxFormatArt.SelectedIndex = 1
+                                                f.txtAN2.Text = "Leer"
+                                                f.ValidateChildren()
+                                                f.btnOK.PerformClick()
+                                            End Sub)
+               Klick("neuesprojekt")
+               Antworte(Datei("lv90.d81"))
+               Klick("lvgaeb")
+               Assert.Empty(Meldungen)
+               Assert.Equal(3, AddIn.OnGetItemCount(New Steuerelement("positionsauswahl")))
+               Assert.Equal("1.2.10.", Zeilen(Path.Combine(ordner, "Leer", "LV_Leer.xls"))(1)(0))
            End Sub)
     End Sub
 
