@@ -411,11 +411,22 @@ Namespace Microsoft.Office.Interop.Excel
         ''' <summary>A formula as German Excel takes it typed in (decimal comma, ";" between
         ''' arguments, German function names) in the English form.</summary>
         Public Function FromGerman(ByVal formula As String) As String
+            Return Translate(formula, False)
+        End Function
+
+        ''' <summary>A formula in the English form as German Excel shows it for editing
+        ''' (FormulaLocal).</summary>
+        Public Function ToGerman(ByVal formula As String) As String
+            Return Translate(formula, True)
+        End Function
+
+        Private Function Translate(ByVal formula As String, ByVal toGerman As Boolean) As String
             Dim names As New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase) From {
                 {"SUMME", "SUM"}, {"SUMMENPRODUKT", "SUMPRODUCT"}, {"RUNDEN", "ROUND"}, {"AUFRUNDEN", "ROUNDUP"},
                 {"ABRUNDEN", "ROUNDDOWN"}, {"WENN", "IF"}, {"MITTELWERT", "AVERAGE"}, {"ANZAHL", "COUNT"},
                 {"ANZAHL2", "COUNTA"}, {"WURZEL", "SQRT"}, {"GANZZAHL", "INT"}, {"UND", "AND"}, {"ODER", "OR"},
                 {"NICHT", "NOT"}, {"WAHR", "TRUE"}, {"FALSCH", "FALSE"}, {"POTENZ", "POWER"}}
+            If toGerman Then names = names.ToDictionary(Function(p) p.Value, Function(p) p.Key, StringComparer.OrdinalIgnoreCase)
             Dim sb As New StringBuilder
             Dim i As Integer = 0
             Dim s As String = formula
@@ -434,11 +445,11 @@ Namespace Microsoft.Office.Interop.Excel
                     If j < 0 Then j = s.Length - 1
                     sb.Append(s, i, j - i + 1)
                     i = j + 1
-                ElseIf ch = ";"c Then
-                    sb.Append(","c)
+                ElseIf ch = If(toGerman, ","c, ";"c) Then
+                    sb.Append(If(toGerman, ";"c, ","c))
                     i += 1
-                ElseIf ch = ","c Then
-                    sb.Append("."c)
+                ElseIf ch = If(toGerman, "."c, ","c) Then
+                    sb.Append(If(toGerman, ","c, "."c))
                     i += 1
                 ElseIf Char.IsLetter(ch) Then
                     Dim m = RegularExpressions.Regex.Match(s.Substring(i), "^[A-Za-z0-9_\u00C0-\u017F]+")

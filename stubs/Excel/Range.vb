@@ -416,6 +416,19 @@ Namespace Microsoft.Office.Interop.Excel
             End Get
         End Property
 
+        ''' <summary>The first cell's formula or constant as German Excel shows it for editing.</summary>
+        Public ReadOnly Property FormulaLocal As Object
+            Get
+                Dim a = First
+                Dim cd = Sheet.GetCell(a.R1, a.C1)
+                If cd Is Nothing Then Return ""
+                If cd.Formula IsNot Nothing Then Return FormulaEngine.ToGerman(cd.Formula)
+                If TypeOf cd.Value Is Double Then Return CDbl(cd.Value).ToString(CultureInfo.GetCultureInfo("de-DE"))
+                If TypeOf cd.Value Is Boolean Then Return If(CBool(cd.Value), "WAHR", "FALSCH")
+                Return FormulaOf(a.R1, a.C1)
+            End Get
+        End Property
+
         Public Sub ClearContents()
             For Each key In ExistingCoords()
                 Sheet.CheckWritable(key.Item1, key.Item2)

@@ -207,6 +207,13 @@ Public Class MainWindow
     End Sub
 
     ''' <summary>
+    ''' A click into the sheet gives it the keys, as in Excel (Mono's grid does not take the focus).
+    ''' </summary>
+    Private Sub Angeklickt(ByVal sender As Object, ByVal e As MouseEventArgs) Handles m_tabelle.MouseDown
+        m_tabelle.Focus()
+    End Sub
+
+    ''' <summary>
     ''' Selecting cells selects them in the sheet: one range, or a union of the selected runs of each
     ''' row when the selection is not a rectangle.
     ''' </summary>
@@ -331,9 +338,14 @@ Public Class MainWindow
         m_tabelle.Invalidate()
     End Sub
 
+    ''' <summary>
+    ''' A cell shows its text; the cell being edited shows its formula, as in Excel.
+    ''' </summary>
     Private Sub ZelleGebraucht(ByVal sender As Object, ByVal e As DataGridViewCellValueEventArgs) Handles m_tabelle.CellValueNeeded
         Try
-            e.Value = CStr(m_app.ActiveSheet.Cells(e.RowIndex + 1, e.ColumnIndex + 1).Text)
+            Dim zelle As Excel.Range = m_app.ActiveSheet.Cells(e.RowIndex + 1, e.ColumnIndex + 1)
+            Dim bearbeitet As Boolean = m_tabelle.IsCurrentCellInEditMode AndAlso m_tabelle.CurrentCellAddress = New Point(e.ColumnIndex, e.RowIndex)
+            e.Value = CStr(If(bearbeitet, zelle.FormulaLocal, zelle.Text))
         Catch ex As Exception
             e.Value = "#" & ex.Message
         End Try
