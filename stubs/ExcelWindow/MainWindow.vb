@@ -113,8 +113,8 @@ Public Class MainWindow
     End Sub
 
     ''' <summary>
-    ''' Closes the workbooks as Excel does on exit (a workbook's BeforeClose may cancel), then
-    ''' disconnects the add-in.
+    ''' Closes the workbooks as Excel does on exit, activating each before closing it (a workbook's
+    ''' BeforeClose may cancel), then disconnects the add-in.
     ''' </summary>
     Protected Overrides Sub OnFormClosing(ByVal e As FormClosingEventArgs)
         MyBase.OnFormClosing(e)
@@ -125,6 +125,7 @@ Public Class MainWindow
                 mappen.Add(wb)
             Next
             For Each wb As Excel.Workbook In mappen
+                wb.Activate()
                 wb.Close()
             Next
         Catch ex As Exception
