@@ -56,16 +56,20 @@ Public Class ProjektTests
                wb.Save()
                Assert.True(wb.Saved)
                Assert.True(File.Exists(Path.Combine(ordner, "Rathaus.amxml.bak")))
-               ' Save As into the project folder under a new name, added to the project.
-               AntworteEingabe("Speichern unter", wb.Path & "\Rathaus_Nachtrag.xls")
-               Quittiere(DialogResult.Yes)
-               Assert.False(wb.SaveAsByUser())
-               Assert.Contains("Soll die Datei unter dem Namen Rathaus_Nachtrag.xls dem Projekt hinzugefügt werden?", Meldungen)
-               Assert.Equal("Rathaus_Nachtrag.xls", wb.Name)
-               Assert.True(File.Exists(Path.Combine(ordner, "Rathaus_Nachtrag.xls")))
-               Dim amxml As String = File.ReadAllText(Path.Combine(ordner, "Rathaus.amxml"))
-               Assert.Contains("<Datei>Rathaus_Nachtrag.xls</Datei>", amxml)
-               Assert.DoesNotContain("<Datei>Rathaus_Aufmaß1.xls</Datei>", amxml)
+               ' Save As into the project folder under a new name, added to the project: typed as a
+               ' path of this system, then as a bare name (in the folder the dialog opens in).
+               For Each eingabe In {Path.Combine(ordner, "Rathaus_Nachtrag.xls"), "Rathaus_Zweit.xls"}
+                   Dim name As String = Path.GetFileName(eingabe)
+                   AntworteEingabe("Speichern unter", eingabe)
+                   Quittiere(DialogResult.Yes)
+                   Assert.False(wb.SaveAsByUser())
+                   Assert.Contains("Soll die Datei unter dem Namen " & name & " dem Projekt hinzugefügt werden?", Meldungen)
+                   Assert.Equal(name, wb.Name)
+                   Assert.True(File.Exists(Path.Combine(ordner, name)))
+                   Dim amxml As String = File.ReadAllText(Path.Combine(ordner, "Rathaus.amxml"))
+                   Assert.Contains("<Datei>" & name & "</Datei>", amxml)
+                   Assert.DoesNotContain("<Datei>Rathaus_Aufmaß1.xls</Datei>", amxml)
+               Next
                Schließe(ordner)
            End Sub)
     End Sub

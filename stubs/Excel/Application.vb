@@ -328,7 +328,16 @@ Namespace Microsoft.Office.Interop.Excel
         Public Function GetSaveAsFilename(Optional ByVal InitialFilename As Object = Nothing, Optional ByVal FileFilter As Object = Nothing,
                                           Optional ByVal FilterIndex As Object = Nothing, Optional ByVal Title As Object = Nothing,
                                           Optional ByVal ButtonText As Object = Nothing) As Object
-            Return DialogOrdner(InputDialog.Ask(If(TypeOf Title Is String, CStr(Title), "Speichern unter"), "Dateiname:", If(TypeOf InitialFilename Is String, CStr(InitialFilename), "")))
+            Dim initial As String = If(TypeOf InitialFilename Is String, CStr(InitialFilename), "")
+            Dim answer = InputDialog.Ask(If(TypeOf Title Is String, CStr(Title), "Speichern unter"), "Dateiname:", initial)
+            If TypeOf answer Is String AndAlso CStr(answer) <> "" Then
+                ' Excel answers the full path in its form; a bare name is in the folder the dialog
+                ' opened in, the initial file's.
+                Dim folder As String = If(initial = "", Environment.CurrentDirectory, NativePath(SplitPath(initial).Item1))
+                Dim parts = SplitPath(System.IO.Path.Combine(folder, NativePath(CStr(answer))))
+                answer = parts.Item1 & "\" & parts.Item2
+            End If
+            Return DialogOrdner(answer)
         End Function
 
         ''' <summary>As Excel's file dialogs do, the folder of the chosen file becomes the current
