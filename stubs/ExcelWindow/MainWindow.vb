@@ -113,8 +113,8 @@ Public Class MainWindow
     End Sub
 
     ''' <summary>
-    ''' Closes the workbooks as Excel does on exit (a workbook's BeforeClose may cancel), then
-    ''' disconnects the add-in.
+    ''' Closes the workbooks as Excel does on exit, activating each before closing it (a workbook's
+    ''' BeforeClose may cancel), then disconnects the add-in.
     ''' </summary>
     Protected Overrides Sub OnFormClosing(ByVal e As FormClosingEventArgs)
         MyBase.OnFormClosing(e)
@@ -125,6 +125,7 @@ Public Class MainWindow
                 mappen.Add(wb)
             Next
             For Each wb As Excel.Workbook In mappen
+                wb.Activate()
                 wb.Close()
             Next
         Catch ex As Exception
@@ -204,6 +205,13 @@ Public Class MainWindow
     Private Sub Eingetragen(ByVal sender As Object, ByVal e As DataGridViewCellValueEventArgs) Handles m_tabelle.CellValuePushed
         Dim text As String = If(e.Value Is Nothing, "", CStr(e.Value))
         Ausführen(Sub() m_app.ActiveSheet.Cells(e.RowIndex + 1, e.ColumnIndex + 1).TypeIn(text))
+    End Sub
+
+    ''' <summary>
+    ''' A click into the sheet gives it the keys, as in Excel (Mono's grid does not take the focus).
+    ''' </summary>
+    Private Sub Angeklickt(ByVal sender As Object, ByVal e As MouseEventArgs) Handles m_tabelle.MouseDown
+        m_tabelle.Focus()
     End Sub
 
     ''' <summary>
@@ -331,9 +339,14 @@ Public Class MainWindow
         m_tabelle.Invalidate()
     End Sub
 
+    ''' <summary>
+    ''' A cell shows its text; the cell being edited shows its formula, as in Excel.
+    ''' </summary>
     Private Sub ZelleGebraucht(ByVal sender As Object, ByVal e As DataGridViewCellValueEventArgs) Handles m_tabelle.CellValueNeeded
         Try
-            e.Value = CStr(m_app.ActiveSheet.Cells(e.RowIndex + 1, e.ColumnIndex + 1).Text)
+            Dim zelle As Excel.Range = m_app.ActiveSheet.Cells(e.RowIndex + 1, e.ColumnIndex + 1)
+            Dim bearbeitet As Boolean = m_tabelle.IsCurrentCellInEditMode AndAlso m_tabelle.CurrentCellAddress = New Point(e.ColumnIndex, e.RowIndex)
+            e.Value = CStr(If(bearbeitet, zelle.FormulaLocal, zelle.Text))
         Catch ex As Exception
             e.Value = "#" & ex.Message
         End Try
