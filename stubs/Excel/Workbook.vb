@@ -127,6 +127,8 @@ Namespace Microsoft.Office.Interop.Excel
             End While
             Dim copy = ws.Duplicate(target, name)
             target.InsertSheet(copy, before, after)
+            ' The copy becomes the active sheet of the active workbook, also in another workbook.
+            target.Activate()
         End Sub
 
         Friend Sub RaiseSheetChange(ByVal ws As Worksheet, ByVal target As Range)
