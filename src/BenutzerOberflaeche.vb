@@ -1093,8 +1093,8 @@ Partial Public MustInherit Class BenutzerOberflaeche
                 End If
 
                 ' Importing sheets from the file that is already the active workbook is refused.
-                ' The comparison is made on the full path text.
-                If dlg.FileName = GlobaleVariablen.g_ExcelApplication.ActiveWorkbook.FullName Then
+                ' The comparison is made on the full path text, with slashes as backslashes.
+                If dlg.FileName.Replace("/", "\") = GlobaleVariablen.g_ExcelApplication.ActiveWorkbook.FullName Then
                     m_logger.SendeNutzerNachricht("Die ausgewählte Datei ist das aktuelle Aufmaß. Nutzen Sie die Funktion ""Blatt kopieren"", um Blätter aus dem aktuellen Aufmaß erneut einzufügen.", Nachrichtensteuerung.NachrichtenStil.Fehler)
                     Exit Sub
                 End If
