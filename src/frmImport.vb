@@ -88,7 +88,7 @@ Public Class frmImport
             Me.Cursor = Cursors.WaitCursor
 
             If dgvTabelle.Rows.Item(0).Cells(1).Value.ToString <> "[Doppelklicken zur Dateiauswahl]" Then ' Erster Eintrag
-                datei_links = dgvTabelle.Rows.Item(0).Cells(1).Value.ToString
+                datei_links = dgvTabelle.Rows.Item(0).Cells(1).Value.ToString.Replace("/", "\")
                 Verzeichnis_Pos = InStrRev(datei_links, "\")
 
                 ' Position of the last "1" in the path, and 524 of the last "01"; both are
