@@ -17,7 +17,6 @@ Class DA11Importeur
         Try
             'lesen bis 00 oder 11
             lastline = sr.ReadLine
-            lastlinenr += 1
             If lastline Is Nothing Then GoTo abbruch
 
             Dim Z11 As ZeileDA11 = ZeileDA11Fabrik.LeseZeile(lastline)
@@ -34,6 +33,7 @@ Class DA11Importeur
                 End If
                 'nächste Zeile 
                 lastline = sr.ReadLine
+                lastlinenr += 1
             End If
 
             Dim posliste As List(Of AuswertePosition) = i_daten.GetDaten
