@@ -362,11 +362,6 @@ Public Class ZeileDA11Fabrik
 
         If i_E Then
             Try
-                ' With any remark attribute present, the room field is blanked. An empty remark
-                ' therefore leaves both room and explanation empty on 1E lines.
-                If Not strErläuterung = "#null#" Then
-                    strRaum = ""
-                End If
                 CType(zeilen(index), ZeileDA11ZA1E).Raum = strRaum
             Catch ex As ZeileDAException
                 i_fehlerliste.Add(ex.Message)
