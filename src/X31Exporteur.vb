@@ -71,9 +71,7 @@ Public Class X31Exporteur
         l_xml_writer.WriteStartElement("GAEBInfo")
         l_xml_writer.WriteElementString("Version", "3.2")
         l_xml_writer.WriteElementString("VersDate", "2012-01")
-        ' ToShortDateString follows the current culture and only dots are replaced, so other
-        ' separators or field orders pass through unchanged.
-        l_xml_writer.WriteElementString("Date", Date.Now.ToShortDateString.Replace(".", "-"))
+        l_xml_writer.WriteElementString("Date", Date.Now.ToString("yyyy-MM-dd"))
         l_xml_writer.WriteElementString("Time", Date.Now.ToLongTimeString)
         ' Uses Major.Minor.Build of the executing assembly; the revision is left out.
         l_xml_writer.WriteElementString("ProgSystem", "EPIC 64Bit Aufmaßmodul " & l_assembly_name.Version.Major.ToString & "." & l_assembly_name.Version.Minor.ToString & "." & l_assembly_name.Version.Build.ToString)
@@ -460,8 +458,6 @@ Public Class X31Exporteur
             If wechselposition Then
                 wechselposition = False
             Else
-                Dim zeile As ZeileDA11ZA11() = ZeileDA11Fabrik.ErzeugeZeile11(l_auswertePosition, l_posHorizontal, l_startZeile, l_startSpalte, i_fehlerliste, False, False, True)
-
                 '\\GAEB\QtyDeterm\BoQ\BoQBody\Itemlist\Item\QtyDeterm
                 l_Stufentrennung = l_auswertePosition.GetAttribut(Of AttributOrdnungszahlFormat).Wert.Split("."c)
                 Dim l_freeze_level As Integer = -1
