@@ -11,13 +11,7 @@ Public Class AufmassBlattTests
 
     ''' <summary>After each test its workbooks are closed unsaved, past the add-in.</summary>
     Public Sub Dispose() Implements IDisposable.Dispose
-        Im(Sub()
-               App.EnableEvents = False
-               For Each wb As Excel.Workbook In App.Workbooks.Cast(Of Excel.Workbook).ToList()
-                   wb.Close(False)
-               Next
-               App.EnableEvents = True
-           End Sub)
+        SchließeAlleMappen()
     End Sub
 
     Private Shared ReadOnly Positionen As New Steuerelement("positionsauswahl")

@@ -12,13 +12,7 @@ Public Class ExportTests
 
     ''' <summary>After each test its workbooks are closed unsaved, past the add-in.</summary>
     Public Sub Dispose() Implements IDisposable.Dispose
-        Im(Sub()
-               App.EnableEvents = False
-               For Each wb As Excel.Workbook In App.Workbooks.Cast(Of Excel.Workbook).ToList()
-                   wb.Close(False)
-               Next
-               App.EnableEvents = True
-           End Sub)
+        SchließeAlleMappen()
     End Sub
 
     Private Shared ReadOnly G As XNamespace = "http://www.gaeb.de/GAEB_DA_XML/DA31/3.2"

@@ -247,4 +247,18 @@ Public MustInherit Class Umgebung
                 f.Controls.OfType(Of Button)().First(Function(k) k.Text = "OK").PerformClick()
             End Sub))
     End Sub
+
+    ''' <summary>
+    ''' Closes every open workbook unsaved, past the add-in: the end of each test of a class that
+    ''' leaves its projects open.
+    ''' </summary>
+    Protected Shared Sub SchließeAlleMappen()
+        Im(Sub()
+               App.EnableEvents = False
+               For Each wb As Excel.Workbook In App.Workbooks.Cast(Of Excel.Workbook).ToList()
+                   wb.Close(False)
+               Next
+               App.EnableEvents = True
+           End Sub)
+    End Sub
 End Class
