@@ -15,8 +15,6 @@ Public Class ExportTests
         SchließeAlleMappen()
     End Sub
 
-    Private Shared ReadOnly G As XNamespace = "http://www.gaeb.de/GAEB_DA_XML/DA31/3.2"
-
     ''' <summary>
     ''' A new project whose Aufmaß has 1.2.10 in D and 1.2.20 in E: 2,5 in room 1.01, and in room
     ''' 1.02 =2*3,5 and 1. Returns the project folder.
@@ -154,6 +152,8 @@ Public Class ExportTests
                Assert.Equal("99", zeilen(4))
            End Sub)
     End Sub
+
+    Private Shared ReadOnly G As XNamespace = "http://www.gaeb.de/GAEB_DA_XML/DA31/3.2"
 
     ''' <summary>The element names of one element's children.</summary>
     Private Shared Function Kinder(ByVal e As XElement) As String
