@@ -178,7 +178,12 @@ Public Class ADODBVerbindung
             strSQL = "SELECT COUNT(*) FROM [" & i_tabellenBlatt & "$];"
             ' Counts the rows of the used area. Any error, including counts above 32767, returns 0
             ' like an empty sheet.
-            LetzteBelegteZeile = Convert.ToInt16(m_connection.Execute(strSQL).Fields(0).Value)
+            Dim rs As ADODB.Recordset = m_connection.Execute(strSQL)
+            Try
+                LetzteBelegteZeile = Convert.ToInt16(rs.Fields(0).Value)
+            Finally
+                rs.Close()
+            End Try
         Catch
             Nachrichtensteuerung.GetInstance.SendeDebugNachricht("LetzteBelegteZeile Fehler", "ADODB Verbindung", Nachrichtensteuerung.NachrichtenStil.Fehler)
             Return (0)
@@ -201,8 +206,11 @@ Public Class ADODBVerbindung
             rs = m_connection.Execute(strSql)
             Dim arRange As Object(,)
             ' GetRows returns the array as (column, row).
-            arRange = rs.GetRows(rs.RecordCount)
-            rs.Close()
+            Try
+                arRange = rs.GetRows(rs.RecordCount)
+            Finally
+                rs.Close()
+            End Try
             Return (arRange)
         Catch ex As Exception
             Throw New System.Exception("Wert konnt nicht eingelesen werden aus Tabelle Nr. " & i_tabellenName & _
@@ -234,9 +242,12 @@ Public Class ADODBVerbindung
             Dim rs As ADODB.Recordset
             rs = m_connection.Execute(strSql)
             iEbene = iEbene + 1
-            objWert = rs.Fields(0).Value
-            iEbene = iEbene + 1
-            rs.Close()
+            Try
+                objWert = rs.Fields(0).Value
+                iEbene = iEbene + 1
+            Finally
+                rs.Close()
+            End Try
             iEbene = iEbene + 1
             Return (objWert)
         Catch ex As Exception
