@@ -238,15 +238,16 @@ Partial Public Class AufmaßOffen
         ' Leading and trailing empty lines are dropped. Empty input removes the existing comment
         ' and adds none.
         s = s.Trim(Chr(10))
+        i_sh.Unprotect()
         If s = "" Then
             If Not oKommentar Is Nothing Then i_target.Comment.Delete()
+            i_sh.Protect()
             Exit Sub
         End If
 
         ' The old comment is deleted first, because AddComment raises an error on a cell that
         ' already has one.
         If Not oKommentar Is Nothing Then i_target.Comment.Delete()
-        i_sh.Unprotect()
         i_target.AddComment(s)
         ' AutoSize lets the comment box grow to fit the wrapped lines.
         i_target.Comment.Shape.TextFrame.AutoSize = True

@@ -1572,7 +1572,9 @@ Public Class Projekt
                         End Select
                         'Dieser Code entfernt das Kommentarfeld dass beim Einfügen einer Position als Kommentar erzeigt wurde.
                         If Not cll.Comment Is Nothing Then
+                            i_sh.Unprotect()
                             cll.Comment.Delete()
+                            i_sh.Protect()
                         End If
                     Next
 
