@@ -242,13 +242,14 @@ Public Class AufmaßLayout
             l_schritt = 1
             Dim l_deserializer As XmlSerializer = New XmlSerializer(GetType(AufmaßLayout))
             l_schritt = 2
-            Dim l_streamReader As New System.IO.StreamReader(i_vorlage)
-            l_schritt = 3
-            Dim l_datenNeu As AufmaßLayout
-            l_datenNeu = l_deserializer.Deserialize(l_streamReader)
-            l_schritt = 4
-            l_datenNeu.m_vorlage = WorksheetFunktionen.EntferneDateiEndung(WorksheetFunktionen.ExtrahiereDateiName(i_vorlage))
-            Return l_datenNeu
+            Using l_streamReader As New System.IO.StreamReader(i_vorlage)
+                l_schritt = 3
+                Dim l_datenNeu As AufmaßLayout
+                l_datenNeu = l_deserializer.Deserialize(l_streamReader)
+                l_schritt = 4
+                l_datenNeu.m_vorlage = WorksheetFunktionen.EntferneDateiEndung(WorksheetFunktionen.ExtrahiereDateiName(i_vorlage))
+                Return l_datenNeu
+            End Using
         Catch e As Exception
             Nachrichtensteuerung.GetInstance.SendeNutzerNachricht("Fehler beim Deserialisieren der Datei " & i_vorlage & ": Nr. " & l_schritt.ToString & ", " & e.Message, Nachrichtensteuerung.NachrichtenStil.Fehler)
             Throw e
@@ -259,10 +260,11 @@ Public Class AufmaßLayout
     ''' </summary>
     Public Sub XMLSerialize(ByVal i_dateiname As String)
         Dim l_serializer = New XmlSerializer(Me.GetType)
-        Dim l_writer = New System.IO.StreamWriter(i_dateiname)
-        l_serializer.Serialize(l_writer, Me)
-        l_writer.Flush()
-        l_writer.Close()
+        Using l_writer = New System.IO.StreamWriter(i_dateiname)
+            l_serializer.Serialize(l_writer, Me)
+            l_writer.Flush()
+            l_writer.Close()
+        End Using
     End Sub
     Public Sub New()
         m_posInfoBereich = New ZeileSpalteBereich
@@ -556,6 +558,8 @@ Public Class AufmaßLayout
             Return ZellArt.BlattKommentar
         ElseIf m_zeilenZaehlerBereich.IstTargetInBereich(i_target) Then
             Return ZellArt.KommentarZeilenZaehler
+        ElseIf m_AufmaßKommentarBereich.IstTargetInBereich(i_target) Then
+            Return ZellArt.AufmaßKommentar
         ElseIf m_AufmaßDatumBereich.IstTargetInBereich(i_target) Then  ' überlappt mit m_AufmaßNrBereich, deshalb m_AufmaßNr zuletzt testen.
             Return ZellArt.AufmaßDatum
         ElseIf m_AufmaßNrBereich.IstTargetInBereich(i_target) Then
@@ -653,14 +657,19 @@ Public Class AufmaßLayout
         Return {m_projektNameBereich.GetRangeString, m_AN1Bereich.GetRangeString, m_AN2Bereich.GetRangeString, m_BV1Bereich.GetRangeString, m_BV2Bereich.GetRangeString, m_AufmaßDatumBereich.GetRangeString, m_AufmaßNrBereich.GetRangeString, m_AufmaßKommentarBereich.GetRangeString}
     End Function
     ''' <summary>
-    ''' Writes the elements in the order ReadXml expects. BlattKommentar, KommentarZeilenZaehler,
-    ''' Uebertrag, LaufendeMengenSumme and AufmaßKommentar are not written here. ReadXml treats
-    ''' these as optional, so after saving and loading again they hold their empty defaults. The
-    ''' template name is not written either.
+    ''' Writes the elements in the order ReadXml expects, including the optional BlattKommentar,
+    ''' KommentarZeilenZaehler, Uebertrag, LaufendeMengenSumme and AufmaßKommentar. The
+    ''' template name is not written.
     ''' </summary>
     Public Sub WriteXml(ByVal writer As System.Xml.XmlWriter) Implements IXmlSerializable.WriteXml
         writer.WriteStartElement("AufmaßNr")
         m_AufmaßNrBereich.WriteXml(writer)
+        writer.WriteEndElement()
+        writer.WriteStartElement("BlattKommentar")
+        m_blattKommentarBereich.WriteXml(writer)
+        writer.WriteEndElement()
+        writer.WriteStartElement("KommentarZeilenZaehler")
+        m_zeilenZaehlerBereich.WriteXml(writer)
         writer.WriteEndElement()
         writer.WriteElementString("PositionenInSpalten", m_posInSpalten.ToString)
         writer.WriteStartElement("Positionen")
@@ -674,6 +683,8 @@ Public Class AufmaßLayout
         writer.WriteElementString("PositionsKurztext", m_posKurztextZeileSpalte.ToString)
         writer.WriteElementString("PositionsEinheit", m_posEinheitZeileSpalte.ToString)
         writer.WriteElementString("PositionsEinzelpreis", m_posEinzelpreisZeileSpalte.ToString)
+        writer.WriteElementString("Uebertrag", m_übertragZeileSpalte.ToString)
+        writer.WriteElementString("LaufendeMengenSumme", m_laufendeMengeZeileSpalte.ToString)
         writer.WriteElementString("PositionsAnzahlLV", m_posAnzahlLVZeileSpalte.ToString)
         writer.WriteElementString("PositionsGesamtpreisLV", m_posGesamtpreisLVZeileSpalte.ToString)
         writer.WriteElementString("RaumBezeichnung", m_raumBezeichnungZeileSpalte.ToString)
@@ -697,6 +708,9 @@ Public Class AufmaßLayout
         writer.WriteEndElement()
         writer.WriteStartElement("Datum")
         m_AufmaßDatumBereich.WriteXml(writer)
+        writer.WriteEndElement()
+        writer.WriteStartElement("AufmaßKommentar")
+        m_AufmaßKommentarBereich.WriteXml(writer)
         writer.WriteEndElement()
     End Sub
     ''' <summary>
