@@ -222,6 +222,7 @@ Partial Public Class AufmaßOffen
 
         'Wenn Kopieren fehlschlägt
         If Ergebnis = KopierResultat.Stopp Then
+            m_wb.Protect()
             Return Ergebnis
         End If
 
@@ -418,6 +419,7 @@ Partial Public Class AufmaßOffen
 
         'Wenn Kopieren gestoppt wurde
         If ergebnis = KopierResultat.Stopp Then
+            m_wb.Protect()
             Return ergebnis
         End If
 
