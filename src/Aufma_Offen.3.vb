@@ -178,6 +178,8 @@ Partial Public Class AufmaßOffen
                     Catch exNoOpt As Exception
                         m_logger.SendeNutzerNachricht("Kopiere Bereich von " & rangeKopie & " auf " & rangeZiel & " ist fehlgeschlagen!", Nachrichtensteuerung.NachrichtenStil.Fehler)
                     End Try
+                Finally
+                    i_ws.Protect()
                 End Try
             End If
         End If
@@ -194,6 +196,8 @@ Partial Public Class AufmaßOffen
             'Wenn die Zellen für Etage, Raum und Stromkreis in der Vorlage und im Originaldokument verschieden sind, funktioniert das nicht!!...
             i_ws.Range("J3:L3").Value = i_wsimport.Range("M3:O3").Value()
         Catch ex As Exception
+            m_logger.SendeDebugNachricht("AufmaßOffen", "Kopiere Etage, Raum und Stromkreis fehlgeschlagen", Nachrichtensteuerung.NachrichtenStil.Fehler)
+            m_logger.SendeDebugException(ex)
         End Try
 
         Try
