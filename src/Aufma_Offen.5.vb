@@ -20,6 +20,7 @@ Partial Public Class AufmaßOffen
         Dim l_FormelnDrucken As Boolean = Benutzereinstellungen.GetInstance().FormelnDrucken
         Dim l_UebertraegeAusblenden As Boolean = Benutzereinstellungen.GetInstance().UebertraegeAusblenden
         Dim l_NeueRowheigtht As Double = 0
+        Dim l_Zeilenhoehen As New Dictionary(Of String, Double)
         Dim wsKommentare As Worksheet = Nothing
 
         Dim rngMenge As Range, l_rngDummy As Range
@@ -217,13 +218,13 @@ Partial Public Class AufmaßOffen
                                     ' current culture.
                                     oZelle.Value = oZelle.Value.ToString() & oZelle.Formula.ToString()
                                     l_rngDummy = oZelle.EntireRow
-                                    If l_NeueRowheigtht = 0 Then l_NeueRowheigtht = CType(l_rngDummy.RowHeight, Double)
+                                    If Not l_Zeilenhoehen.ContainsKey(.Name & "!" & oZelle.Row.ToString()) Then l_Zeilenhoehen(.Name & "!" & oZelle.Row.ToString()) = CType(l_rngDummy.RowHeight, Double)
                                     l_rngDummy.AutoFit()
                                 End If
                             Next
-                            .Protect()
                         End If
                     End If
+                    .Protect()
                 End With
             Next
         End If
@@ -302,18 +303,19 @@ Partial Public Class AufmaßOffen
                             ' that sheet is skipped.
                             l_rngDummy = rngMenge.SpecialCells(Excel.XlCellType.xlCellTypeConstants)
                         Catch ex As Exception
+                            .Protect()
                             Continue For
                         End Try
 
                         For Each oZelle As Range In l_rngDummy
-                            If oZelle.NumberFormat.ToString() = "@" Then
+                            If oZelle.NumberFormat.ToString() = "@" AndAlso oZelle.Value.ToString().IndexOf("=") >= 0 Then
                                 oZelle.NumberFormat = Benutzereinstellungen.GetInstance().GetNachkommaMengenFormatString
                                 oZelle.Formula = oZelle.Value.ToString().Substring(oZelle.Value().ToString().IndexOf("="))
-                                oZelle.EntireRow.RowHeight = l_NeueRowheigtht
+                                If l_Zeilenhoehen.TryGetValue(.Name & "!" & oZelle.Row.ToString(), l_NeueRowheigtht) Then oZelle.EntireRow.RowHeight = l_NeueRowheigtht
                             End If
                         Next
-                        .Protect()
                     End If
+                    .Protect()
                 End With
             Next
 
