@@ -463,7 +463,7 @@ Partial Public Class AufmaßOffen
                         If Not Name = "" Then
                             DirectCast(m_wb.Sheets(i_blatt), Excel.Worksheet).Range(Name).ClearContents()
                         End If
-                    Else
+                    ElseIf i_blatt > m_wb.Sheets.Count Then
                         'Neues Blatt anlegen
                         xresult = NeuesBlatt(i_warnung, True)
                         If xresult = KopierResultat.Stopp Then
