@@ -31,7 +31,7 @@ Partial Public Class AufmaßOffen
 
         ' Aktives Sheet auf Nummer 1. Dadurch wird vermieden, dass
         ' das Zellformat immer aktiv implementiert wird
-        CType(m_wb.ActiveSheet, Excel.Worksheet).Select()
+        CType(m_wb.Sheets(1), Excel.Worksheet).Select()
 
         ' Formats are applied to every sheet as soon as the object is built. Each sheet is
         ' unprotected and protected again along the way.
@@ -199,9 +199,10 @@ Partial Public Class AufmaßOffen
                     Try
                         lvBlatt.Unprotect()
                         constRange = raspan.SpecialCells(Excel.XlCellType.xlCellTypeConstants)
-                        lvBlatt.Protect()
                     Catch ex As Exception
                         constRange = raspan
+                    Finally
+                        lvBlatt.Protect()
                     End Try
 
                     ' Only the first cell with a matching room number is used.
@@ -248,9 +249,10 @@ Partial Public Class AufmaßOffen
                 Try
                     lvBlatt2.Unprotect()
                     posrange = pospan.SpecialCells(Excel.XlCellType.xlCellTypeConstants)
-                    lvBlatt2.Protect()
                 Catch ex As Exception
                     posrange = pospan
+                Finally
+                    lvBlatt2.Protect()
                 End Try
 
                 ' Unlike the room search, there is no Exit For here. Every cell carrying the
