@@ -79,6 +79,7 @@ Partial Public Class AufmaßOffen
         Dim _sheet As Excel.Worksheet
         Dim _neuesSheet As Excel.Worksheet
         Dim count As Integer
+        Dim ziel As Integer = 0
         ' Deserialized once and passed to every copy below.
         Dim altesLayout As AufmaßLayout = AufmaßLayout.XMLDeserialize(GlobaleVariablen.g_ExcelApplication.GetAltesAufmaßVorlageXML())
 
@@ -91,14 +92,15 @@ Partial Public Class AufmaßOffen
             ' LV and RL sheets are not measurement sheets and are not imported.
             If _sheet.Name = "LV" Then Continue For
             If _sheet.Name = "RL" Then Continue For
+            ziel += 1
             ' The first sheet already exists; each further one is created. Stopp ends the import
             ' with the sheets copied so far.
-            If count > 1 Then
+            If ziel > 1 Then
                 If (NeuesBlatt(False, False) = KopierResultat.Stopp) Then Exit For
             End If
 
-            ' The target sheet is taken at the same index as the source sheet.
-            _neuesSheet = m_wb.Sheets(count)
+            ' The target sheet is taken at the index of the imported measurement sheet.
+            _neuesSheet = m_wb.Sheets(ziel)
 
             KopiereBereich(_neuesSheet, _sheet, AufmaßLayout.ZellArt.LVPosition, altesLayout)
             KopiereBereich(_neuesSheet, _sheet, AufmaßLayout.ZellArt.LVKurzbeschreibung, altesLayout)
@@ -141,6 +143,7 @@ Partial Public Class AufmaßOffen
         Dim arr() As Integer
 
         verbindung = New ADODBVerbindung(i_dateiname)
+        Try
         ' count2 is the target sheet index; n names the source sheet in the closed file.
         count2 = 1
         arr = verbindung.BlattNummernArray()
@@ -158,7 +161,9 @@ Partial Public Class AufmaßOffen
 
             count2 += 1
         Next
-        verbindung.Close()
+        Finally
+            verbindung.Close()
+        End Try
     End Sub
 
 
