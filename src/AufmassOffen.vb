@@ -148,6 +148,7 @@ Partial Public Class AufmaßOffen
                         rangeMengeForm = Nothing
                     End If
                     If rangeMengeConst Is Nothing AndAlso rangeMengeForm Is Nothing Then
+                        xlSheet.Protect()
                         Continue For
                     End If
 
@@ -162,6 +163,7 @@ Partial Public Class AufmaßOffen
                         rangeMengeConstForm = m_wb.Application.Union(rangeMengeConst, rangeMengeForm)
                     End If
                 Else
+                    xlSheet.Protect()
                     Continue For
                 End If
             End With
