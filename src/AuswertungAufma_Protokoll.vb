@@ -40,7 +40,7 @@ Public Class AuswertungAufmaßProtokoll
         Dim anzahlSpalten As Integer = 6
         ' The array reserves 20 rows per item for headers, subtotals, remark lines and the
         ' signature block. It has 7 columns, indices 0 to 6.
-        Dim schnittstellenArray(Liste.Count * 20, anzahlSpalten) As Object
+        Dim schnittstellenArray(Math.Max(Liste.Count, 1) * 20, anzahlSpalten) As Object
 
         schnittstellenArray(0, 0) = "Projekt:"
         schnittstellenArray(0, 2) = i_projekt.AN2
@@ -127,7 +127,9 @@ Public Class AuswertungAufmaßProtokoll
                 schnittstellenArray(outputIndex, 4) = "=" & AufmaßPos.GetAttribut(Of AttributFormelAufmaß)().Wert
             Else
                 schnittstellenArray(outputIndex, 3) = "91"
-                schnittstellenArray(outputIndex, 4) = "=" & AufmaßPos.GetAttribut(Of AttributMengeAufmaß)().Wert
+                If AufmaßPos.GetAttribut(Of AttributMengeAufmaß)() IsNot Nothing Then
+                    schnittstellenArray(outputIndex, 4) = "=" & AufmaßPos.GetAttribut(Of AttributMengeAufmaß)().Wert
+                End If
             End If
             If AufmaßPos.GetAttribut(Of AttributMengeAufmaß)() IsNot Nothing Then
                 schnittstellenArray(outputIndex, 5) = AufmaßPos.GetAttribut(Of AttributMengeAufmaß)().Wert
@@ -140,8 +142,12 @@ Public Class AuswertungAufmaßProtokoll
                 Dim bemerkungssplit As String() = AufmaßPos.GetAttribut(Of AttributKommentarMenge)().Wert.Split(vbLf)
                 ' The fifth character of the DA11 address is read as a column letter (A=1, via Asc
                 ' minus 64) and the sixth as a one-digit row; remark rows continue from there.
-                Dim spalte As Integer = Asc(AufmaßPos.GetAttribut(Of AttributAdresseDA11)().Wert.Substring(4, 1).ToUpper) - 64
-                Dim zeile As Integer = CType(AufmaßPos.GetAttribut(Of AttributAdresseDA11)().Wert.Substring(5, 1), Integer)
+                Dim spalte As Integer
+                Dim zeile As Integer
+                If AufmaßPos.GetAttribut(Of AttributAdresseDA11)() IsNot Nothing Then
+                    spalte = Asc(AufmaßPos.GetAttribut(Of AttributAdresseDA11)().Wert.Substring(4, 1).ToUpper) - 64
+                    zeile = CType(AufmaßPos.GetAttribut(Of AttributAdresseDA11)().Wert.Substring(5, 1), Integer)
+                End If
                 For Each Mengenbemerkung As String In bemerkungssplit
                     outputIndex += 1
                     ' Remark rows repeat the OZ and carry "*" in B. A filled B keeps them from
@@ -157,7 +163,9 @@ Public Class AuswertungAufmaßProtokoll
                         spalte = spalte + 1
                         zeile = 0
                     End If
-                    schnittstellenArray(outputIndex, 6) = AufmaßPos.GetAttribut(Of AttributAdresseDA11)().Wert.Substring(0, 4) & AufmaßLayout.KonvSpaltenNrInBuchstabe(spalte) & zeile.ToString
+                    If AufmaßPos.GetAttribut(Of AttributAdresseDA11)() IsNot Nothing Then
+                        schnittstellenArray(outputIndex, 6) = AufmaßPos.GetAttribut(Of AttributAdresseDA11)().Wert.Substring(0, 4) & AufmaßLayout.KonvSpaltenNrInBuchstabe(spalte) & zeile.ToString
+                    End If
                 Next
             End If
 
