@@ -189,7 +189,7 @@ Public Class AuswertungAufmaßePositionen
                 With .Range("A1:" & mengenspalte & "2").Font
                     .Size = 8
                     .Bold = False
-                    .FontStyle = "Arial"
+                    .Name = "Arial"
                 End With
                 .Range("A1").Font.Bold = True
 

@@ -83,6 +83,16 @@ Namespace Microsoft.Office.Interop.Excel
             End Set
         End Property
 
+        Public Property Name As Object
+            Get
+                Return Current.FontName
+            End Get
+            Set(ByVal value As Object)
+                Dim v = CStr(value)
+                Apply(Sub(s) s.FontName = v)
+            End Set
+        End Property
+
         Public Property FontStyle As Object
             Get
                 Return Current.FontStyle

@@ -25,6 +25,7 @@ Namespace Microsoft.Office.Interop.Excel
         Public Size As Double = 10
         Public FontColorIndex As Integer = 1
         Public FontStyle As String = "Standard"
+        Public FontName As String = "Arial"
         Public HAlign As Integer = 1
         Public VAlign As Integer = XlVAlign.xlVAlignBottom
         Public WrapText As Boolean

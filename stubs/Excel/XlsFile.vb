@@ -130,6 +130,7 @@ Namespace Microsoft.Office.Interop.Excel
             s.Italic = f.IsItalic
             s.Subscript = f.TypeOffset = FontSuperScript.Sub
             s.Size = f.FontHeightInPoints
+            s.FontName = f.FontName
             s.FontColorIndex = If(f.Color >= 8 AndAlso f.Color <= 63, f.Color - 7, 1)
             Select Case hs.Alignment
                 Case HorizontalAlignment.Left : s.HAlign = XlHAlign.xlHAlignLeft
@@ -312,18 +313,18 @@ Namespace Microsoft.Office.Interop.Excel
         End Function
 
         Private Function StyleFor(ByVal hwb As HSSFWorkbook, ByVal s As CellStyle, ByVal cache As Dictionary(Of String, ICellStyle), ByVal fonts As Dictionary(Of String, IFont)) As ICellStyle
-            Dim key As String = String.Join("|", s.NumberFormat, s.Bold, s.Italic, s.Subscript, s.Size, s.FontColorIndex, s.HAlign, s.VAlign, s.WrapText,
+            Dim key As String = String.Join("|", s.NumberFormat, s.FontName, s.Bold, s.Italic, s.Subscript, s.Size, s.FontColorIndex, s.HAlign, s.VAlign, s.WrapText,
                                             s.ShrinkToFit, s.IndentLevel, s.Locked, s.InteriorColor, s.InteriorColorIndex,
                                             String.Join(",", s.Borders.Select(Function(b) BorderOf(b).ToString)))
             Dim hs As ICellStyle = Nothing
             If cache.TryGetValue(key, hs) Then Return hs
             hs = hwb.CreateCellStyle()
             If s.NumberFormat <> "General" Then hs.DataFormat = hwb.CreateDataFormat().GetFormat(s.NumberFormat)
-            Dim fkey As String = String.Join("|", s.Bold, s.Italic, s.Subscript, s.Size, s.FontColorIndex)
+            Dim fkey As String = String.Join("|", s.FontName, s.Bold, s.Italic, s.Subscript, s.Size, s.FontColorIndex)
             Dim f As IFont = Nothing
             If Not fonts.TryGetValue(fkey, f) Then
                 f = hwb.CreateFont()
-                f.FontName = "Arial"
+                f.FontName = s.FontName
                 f.IsBold = s.Bold
                 f.IsItalic = s.Italic
                 If s.Subscript Then f.TypeOffset = FontSuperScript.Sub
