@@ -435,9 +435,9 @@ Public Class AuswertungFormatierer
     End Sub
     Public Shared Sub VerbindeLeereZellen(ByVal i_ws As Worksheet, ByVal i_range As Range, ByVal i_text As String)
         For Each row As Range In i_range.Rows
-            ' Count counts only numeric cells, so a row with text but no numbers also counts as
+            ' CountA counts every non-empty cell, so only a row without any values counts as
             ' empty; its first cell is overwritten and the row is merged.
-            If i_ws.Application.WorksheetFunction.Count(row) = 0 Then
+            If i_ws.Application.WorksheetFunction.CountA(row) = 0 Then
                 row.Cells(1, 1).Value = i_text
                 row.Merge()
             End If
