@@ -175,7 +175,7 @@ Public Class AuswertungPositionenAufmaße
           ' left; the relative reference fills down, so for column 8 (H) row 5 gets =E5*G5 and row
           ' 6 gets =E6*G6.
           .Range(.Cells(5, aufmaßSpalte), .Cells(letzteZeile, aufmaßSpalte)).Formula = "=E5*" & AufmaßLayout.KonvSpaltenNrInBuchstabe(aufmaßSpalte - 1) & "5"
-          .Cells(letzteZeile + 1, aufmaßSpalte).Formula = "=Sum(" & AufmaßLayout.KonvSpaltenNrInBuchstabe(aufmaßSpalte) & "5:" & AufmaßLayout.KonvSpaltenNrInBuchstabe(aufmaßSpalte) & letzteZeile.ToString
+          .Cells(letzteZeile + 1, aufmaßSpalte).Formula = "=Sum(" & AufmaßLayout.KonvSpaltenNrInBuchstabe(aufmaßSpalte) & "5:" & AufmaßLayout.KonvSpaltenNrInBuchstabe(aufmaßSpalte) & letzteZeile.ToString & ")"
         Next
 
         'Render total sum
