@@ -186,7 +186,8 @@ Public Class AuswertungPositionenMaßkette
 
             ' Raising i moves past the inserted spacer row, so the heading that was pushed down is
             ' the row being formatted.
-            For i As Integer = 3 To .UsedRange.Rows.Count
+            Dim i As Integer = 3
+            Do While i <= .UsedRange.Rows.Count
                 ' Column A filled and C empty marks an item heading, which gets a blank spacer row
                 ' above it.
                 If WorksheetFunktionen.GetCellValueAsString(i_ws, i, 1) <> "" AndAlso WorksheetFunktionen.GetCellValueAsString(i_ws, i, 3) = "" Then
@@ -270,7 +271,8 @@ Public Class AuswertungPositionenMaßkette
                         .Range("A" + i.ToString).IndentLevel = 1
                     End If
                 End If
-            Next
+                i += 1
+            Loop
 
             .Columns("A:B").AutoFit()
             .Columns("D").AutoFit()
