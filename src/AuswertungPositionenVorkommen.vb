@@ -52,7 +52,7 @@ Public Class AuswertungPositionenVorkommen
         Dim PivotMatrix As String(,) = AuswertungFormatierer.TableToStringMatrix(PivotErgebnis)
 
         '2)Abstand in Kopfzeile
-        Dim MaxSpaltenanzahl As Integer = 0
+        Dim MaxSpaltenanzahl As Integer = 2
         For index As Integer = 3 To PivotMatrix.GetUpperBound(1)
             PivotMatrix(1, index) = ""
         Next
