@@ -59,6 +59,7 @@ Public Class AuswertungRäumePositionen
 
         Dim stopUhr As Stopwatch = New Stopwatch()
         Dim stopUhr2 As Stopwatch = New Stopwatch()
+        stopUhr2.Start()
 
         Dim aufmaßWerteStrMatrix(,) As String = AuswertungFormatierer.TableToStringMatrix(aufmaßTable)
         Dim spaltenZahlIndex As Integer = 0
@@ -245,7 +246,7 @@ Public Class AuswertungRäumePositionen
                 With .Range("A1:" & lastColumnLetter & "2").Font
                     .Size = 8
                     .Bold = False
-                    .FontStyle = "Arial"
+                    .Name = "Arial"
                 End With
 
                 .Range("A1").Font.Bold = True
