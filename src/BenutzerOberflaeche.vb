@@ -448,13 +448,13 @@ Partial Public MustInherit Class BenutzerOberflaeche
                             Try
                                 'text nicht valide --> färben in rot
 
-                                i_target.Font.ColorIndex = 3
+                                cell.Font.ColorIndex = 3
 
 
                             Catch
                                 'Prüfe ob geschützt --> Entschützen und färben in rot
                                 sheet.Unprotect()
-                                i_target.Font.ColorIndex = 3
+                                cell.Font.ColorIndex = 3
                                 sheet.Protect()
 
                             End Try
@@ -462,12 +462,12 @@ Partial Public MustInherit Class BenutzerOberflaeche
                         Else
                             Try
                                 'text valide --> Standardfarbe
-                                i_target.Font.ColorIndex = 1
+                                cell.Font.ColorIndex = 1
 
                             Catch
                                 'Prüfe ob geschützt --> Entschützen und Standardfarbe setzen
                                 sheet.Unprotect()
-                                i_target.Font.ColorIndex = 1
+                                cell.Font.ColorIndex = 1
                                 sheet.Protect()
 
                             End Try
@@ -809,10 +809,11 @@ Partial Public MustInherit Class BenutzerOberflaeche
 
         Dim klimaStopUhr As New System.Diagnostics.Stopwatch()
         GlobaleVariablen.g_ExcelApplication.EnableEvents = False
+        Dim frm As frmImport = Nothing
 
         Try
 
-            Dim frm As New frmImport
+            frm = New frmImport
             Dim resultat As System.Windows.Forms.DialogResult = frm.ShowDialog()
 
             If resultat = Windows.Forms.DialogResult.Cancel Then Exit Sub
@@ -929,6 +930,7 @@ Partial Public MustInherit Class BenutzerOberflaeche
             m_logger.SendeDebugNachricht("GUI", "Menü: Aufmaß Importieren Klick: " & ex.Message, Nachrichtensteuerung.NachrichtenStil.Fehler)
             m_logger.SendeDebugException(ex)
         Finally
+            If frm IsNot Nothing Then frm.Dispose()
             GlobaleVariablen.g_ExcelApplication.EnableEvents = True
             GlobaleVariablen.g_ExcelApplication.ScreenUpdating = True
             m_logger.SchließeBerechnungsStatus()
@@ -2088,13 +2090,13 @@ Partial Public MustInherit Class BenutzerOberflaeche
                 End If
 
                 'Überprüfung ob Ordner Existiert
-                strXMLPfad = strPfad.Trim("\"c) & "\" & projektname
+                strXMLPfad = strPfad.TrimEnd("\"c) & "\" & projektname
 
                 Dim suffix As String
                 Dim tmpPfad As String
 
 
-                ' The folder is the chosen Ordner, with backslashes removed from both ends, joined
+                ' The folder is the chosen Ordner, with trailing backslashes removed, joined
                 ' to the project name. For example, Ordner "D:\Projekte\" and name "Halle 3" give
                 ' "D:\Projekte\Halle 3". If that folder holds an .amxml file, the next candidates
                 ' are "Halle 3_1", "Halle 3_2" and so on.
