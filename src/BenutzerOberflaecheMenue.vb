@@ -985,10 +985,10 @@ Partial Public Class BenutzerOberflaecheMenue
 
             End If
 
-        Catch
-
+        Catch ex As Exception
+            Me.m_logger.SendeDebugNachricht("Positionsauswahl", ex.Message, Nachrichtensteuerung.NachrichtenStil.Fehler)
         Finally
-            ' Also runs after the empty Catch. An exception from the controller is dropped, but
+            ' Also runs after the Catch. An exception from the controller is logged, and
             ' events are still switched back on and the prompt is restored.
             If rng IsNot Nothing AndAlso Runtime.InteropServices.Marshal.IsComObject(rng) Then Runtime.InteropServices.Marshal.ReleaseComObject(rng)
             If ws IsNot Nothing AndAlso Runtime.InteropServices.Marshal.IsComObject(ws) Then Runtime.InteropServices.Marshal.ReleaseComObject(ws)

@@ -69,6 +69,7 @@ Partial Public Class BenutzerOberflaecheRibbon
         Try
             m_controler.Positionsauswahl(m, b, r, selectedId)
         Catch ex As Exception
+            m_logger.SendeDebugNachricht("Positionsauswahl", ex.Message, Nachrichtensteuerung.NachrichtenStil.Fehler)
         Finally
             ' Releases the references in reverse order of acquisition, on every path out of the
             ' Try.
