@@ -75,7 +75,7 @@ Public Class Connect
     ''' </summary>
     Public Function OnGetSelectedItemIndex(ByVal Ctrl As Office.ComImport.IRibbonControl) As Integer
         If TypeOf GUI Is BenutzerOberflaecheRibbon Then
-            CType(GUI, BenutzerOberflaecheRibbon).OnGetSelectedItemIndex(Ctrl)
+            Return CType(GUI, BenutzerOberflaecheRibbon).OnGetSelectedItemIndex(Ctrl)
         Else
             Throw New Exception(m_ExcelRibbonException)
         End If
