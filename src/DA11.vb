@@ -184,7 +184,7 @@ Public Class ZeileDA11ZA1E
             ' The shortened room is stored before the exception below, so a caller that catches it
             ' still exports the cut value.
             m_raum = strRaum.PadRight(33).Substring(0, 33)
-            If Value.Length > 33 Then
+            If strRaum.Length > 33 Then
                 Throw New ZeileDAException("Die Raumnummer '" & strRaum & "' ist zu lang und wurde auf 33 Stellen zu '" & m_raum & "' gekürzt.")
             End If
         End Set
@@ -389,9 +389,10 @@ Public Class ZeileDA11Fabrik
                 If strWerte.Length >= 38 Then
                     While strWerte.Length >= 38
                         Dim strTeil As String = strWerte.Substring(0, 38)
-                        While Not strTeil.Substring(strTeil.Length - 1) Like "[+(-)(*)/()]" OrElse (strWerte.Length > strTeil.Length AndAlso strWerte.Substring(strTeil.Length, 1) = "*") 'Multiplikationszeichen darf nicht am Anfang der Folgezeile stehen
+                        While strTeil.Length > 0 AndAlso (Not strTeil.Substring(strTeil.Length - 1) Like "[+(-)(*)/()]" OrElse (strWerte.Length > strTeil.Length AndAlso strWerte.Substring(strTeil.Length, 1) = "*")) 'Multiplikationszeichen darf nicht am Anfang der Folgezeile stehen
                             strTeil = strTeil.Substring(0, strTeil.Length - 1)
                         End While
+                        If strTeil.Length = 0 Then strTeil = strWerte.Substring(0, 38)
                         strWerte = strWerte.Substring(strTeil.Length)
                         zeilen(index).Werte = strTeil
                         index += 1
