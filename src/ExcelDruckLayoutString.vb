@@ -51,7 +51,7 @@ Public Class ExcelDruckLayoutString
             End If
         Else
             If m_schriftdeko <> ExcelDruckLayoutDekoration.Kein Then
-                schriftart &= m_dekorationenArray(m_schriftdeko)
+                schriftart &= "-," & m_dekorationenArray(m_schriftdeko)
             End If
         End If
 
