@@ -265,9 +265,11 @@ Imports System.Xml.Serialization
         Next key
         With xlSheet
             ' Data starts in row 2 below the header, so n positions fill rows 2 to n+1.
-            With .Range(.Cells(2, 1), .Cells(m_lv.Count + 1, 6))
-                .Value = arrValuesLV
-            End With
+            If m_lv.Count > 0 Then
+                With .Range(.Cells(2, 1), .Cells(m_lv.Count + 1, 6))
+                    .Value = arrValuesLV
+                End With
+            End If
             'die Option Trennzeichen funktionierte nicht mehr, derartig dürfe der Effekt gewesen sein, 
             'dass Zahlen auch dann exportiert werden, faltls das Trennzeichen von Hand eigegeben wird
             .Columns(3).TextToColumns()

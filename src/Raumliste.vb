@@ -487,7 +487,7 @@ Public Class RL
                 .NumberFormat = "@"
             End With
 
-            .Range(.Cells(2, 1), .Cells(m_rl.Count + 1, 2)).Value = raumListe
+            If m_rl.Count > 0 Then .Range(.Cells(2, 1), .Cells(m_rl.Count + 1, 2)).Value = raumListe
         End With
     End Sub
 
