@@ -46,6 +46,7 @@ Public Class LVFabrikDA1990
         Dim zaZeilen70gefunden As Boolean = False
         Dim strLängsteOZZA70 As String = ""
         Dim zuFormatierenderFormatter70 As OZFormatter2000XML = Nothing
+        Dim gelesenZeilen As Integer = 1
 
         strZeile = i_srdLV.ReadLine
         ' In phase 84 and when appending, the LV passed in is kept and filled; otherwise the
@@ -54,9 +55,8 @@ Public Class LVFabrikDA1990
         Do Until strZeile = Nothing
             Select Case strZeile.Substring(0, 2)
                 Case "31"
-                    ' In phase 84 positions are committed only at the next 23 or at 99, so here a
-                    ' 31 just drops the pending one.
-                    If i_strPhase <> "84" AndAlso Not newPos Is Nothing Then
+                    ' A 31 commits the pending position in every phase.
+                    If Not newPos Is Nothing Then
                         Try
                             PositionUebernehmen(i_LV90, newPos, i_strPhase, i_posAnhängen)
                         Catch ex As LV.LVException
@@ -108,10 +108,19 @@ Public Class LVFabrikDA1990
                         ' file.
                         If m_logger.ErwarteNutzerAntwort("Das LV enthält die Zeilenart 70. Sollen die Ordnungszahlen aus dieser Zeilenart verwendet werden?", Nachrichtensteuerung.AntwortArt.JaNein) = Nachrichtensteuerung.Antwort.Ja Then
                             useZA70 = True
-                            ' The scan reads the stream to its end, and rewinding the base stream
-                            ' makes the following reads continue from the start of the file.
+                            ' The scan reads the stream to its end; rewinding the base stream and
+                            ' skipping the lines already read (the caller's up to the 00 line,
+                            ' then this method's) lets the following reads continue after this line.
                             strLängsteOZZA70 = FindeLängsteOZZA70(i_srdLV)
+                            Dim ozDieseZeile As String = strZeile.Substring(16, 20).Trim.Trim("."c)
+                            If ozDieseZeile.Length >= strLängsteOZZA70.Length Then strLängsteOZZA70 = ozDieseZeile
                             i_srdLV.BaseStream.Seek(0, IO.SeekOrigin.Begin)
+                            i_srdLV.DiscardBufferedData()
+                            Do Until i_srdLV.ReadLine Like "00*"
+                            Loop
+                            For i As Integer = 1 To gelesenZeilen
+                                i_srdLV.ReadLine()
+                            Next
                         Else
                             useZA70 = False
                         End If
@@ -137,6 +146,7 @@ Public Class LVFabrikDA1990
                     End If
             End Select
             strZeile = i_srdLV.ReadLine
+            gelesenZeilen += 1
         Loop
         i_srdLV.Close()
 
