@@ -168,12 +168,11 @@ Public Class LVFabrikDA2000
     End Function
 
     ''' <summary>
-    ''' Swaps the decimal point for a comma and relies on VB's string-to-Double conversion, which
-    ''' follows the current culture. "12.50" becomes 12.5 only where the comma is the decimal
-    ''' separator. An empty value throws.
+    ''' Accepts a point or a comma as decimal separator and parses independently of the current
+    ''' culture, so "12.50" becomes 12.5 everywhere. An empty value throws.
     ''' </summary>
     Private Function NumToDouble(ByRef i_num As String) As Double
-        Return i_num.Replace("."c, ","c)
+        Return Double.Parse(i_num.Replace(","c, "."c), Globalization.NumberStyles.Float, Globalization.CultureInfo.InvariantCulture)
     End Function
 
     ''' <summary>
@@ -334,9 +333,10 @@ Public Class LVFabrikDA2000
         If (Not lvPos.KurzText Is Nothing AndAlso lvPos.KurzText.Length > 5) Then
             If lvPos.KurzText.Substring(0, 5).ToLower = "{\rtf" Then
                 Try
-                    Dim rtbLV As New RichTextBox
-                    rtbLV.Rtf = lvPos.KurzText
-                    lvPos.KurzText = rtbLV.Text.Replace(vbCrLf, " ").Replace(vbCr, " ").Replace(vbLf, " ").Trim
+                    Using rtbLV As New RichTextBox
+                        rtbLV.Rtf = lvPos.KurzText
+                        lvPos.KurzText = rtbLV.Text.Replace(vbCrLf, " ").Replace(vbCr, " ").Replace(vbLf, " ").Trim
+                    End Using
                 Catch
                 End Try
             End If
