@@ -231,7 +231,7 @@ Public Class LVFabrikDA2000XML
                     End If
 
                     ' Mengeneinheit
-                    nodeTemp = .Select("//def:Item[@ID=" & MarkupRef & "]/QU", nsMgr)
+                    nodeTemp = .Select("//def:Item[@ID='" & MarkupRef & "']/def:QU", nsMgr)
                     If nodeTemp.MoveNext Then
                         newLVPos.Einheit = nodeTemp.Current.Value
                     End If
