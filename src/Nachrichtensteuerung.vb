@@ -185,6 +185,7 @@ Public Class Nachrichtensteuerung
         Catch
             Return i_default
         Finally
+            l_form.Dispose()
             Application.DoEvents()
             ' Runs on every path, including the early returns above, so the caller's screen
             ' updating state is always restored.
@@ -217,6 +218,7 @@ Public Class Nachrichtensteuerung
             End If
         Catch
         Finally
+            l_form.Dispose()
             Application.DoEvents()
             GlobaleVariablen.g_ExcelApplication.ScreenUpdating() = origScreenUpdating
         End Try
@@ -250,6 +252,7 @@ Public Class Nachrichtensteuerung
         Catch
             Return Nothing
         Finally
+            l_form.Dispose()
             Application.DoEvents()
             GlobaleVariablen.g_ExcelApplication.ScreenUpdating() = origScreenUpdating
         End Try
@@ -298,6 +301,7 @@ Public Class Nachrichtensteuerung
 
         ' The list window is modal; the method returns only after the user has closed it.
         form.ShowDialog()
+        form.Dispose()
 
         Application.DoEvents()
         GlobaleVariablen.g_ExcelApplication.ScreenUpdating() = origScreenUpdating
