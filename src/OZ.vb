@@ -45,6 +45,7 @@ Public Class OZFormatter2000XML
         m_OZMaskeGAEB = strFormat
 
         'Maskeninformationen aktualisieren
+        m_OZMaskeFormat = ""
         maskeNum = maskeNumerisch
         ' Arrays are reference types, so the formatter keeps the caller's arrays. Later changes to
         ' them, or to the arrays returned by GetMaskNumArray/GetMaskAlignRightArray, change this
@@ -83,7 +84,7 @@ Public Class OZFormatter2000XML
                 If i = 0 Then
                     'Erste Ebene aufgrund des obligatorischen Anfangspunktes = [\d]
                     If maskeNum(i) = False Then
-                        m_regExpMusterFormat &= "[\da-zA-z]{1," & m_stellenProEbeneArray(i).ToString & "}[\.]"
+                        m_regExpMusterFormat &= "[\da-zA-Z]{1," & m_stellenProEbeneArray(i).ToString & "}[\.]"
                     Else
                         m_regExpMusterFormat &= "[\d]{1," & m_stellenProEbeneArray(i).ToString & "}[\.]"
                     End If
@@ -92,7 +93,7 @@ Public Class OZFormatter2000XML
                     '2. - 6. Ebene
                     If maskeNum(i) = False Then
                         'alphanumerisch
-                        m_regExpMusterFormat &= "[\da-zA-z\s_]{0," & m_stellenProEbeneArray(i).ToString & "}[\.]"
+                        m_regExpMusterFormat &= "[\da-zA-Z\s_]{0," & m_stellenProEbeneArray(i).ToString & "}[\.]"
                     Else
                         'Sonderzeichen ausblenden, da diese später gesondert interpretiert werden
                         'numerisch
@@ -252,7 +253,7 @@ Public Class OZFormatter2000XML
         Dim aZeichen As Char() = {"1"c, "2"c, "3"c, "4"c, "5"c, "P"c, "I"c}
 
         'Formatstring prüfen
-        If Regex.Match(strFormat, "1*2*3*4*5*P+I?0*").Length <> strFormat.Length Then
+        If Regex.Match(strFormat, "1*2*3*4*5*P+I?0*").Length <> strFormat.Length OrElse strFormat.Length > MAXSTELLEN Then
             Throw New InvalidFormatException("Das Format der OZ-Maske ist unzulässig!")
         End If
         m_OZMaskeGAEB = strFormat

@@ -331,6 +331,7 @@ Public Class OZFormatter2000
         'Variablen setzen
         m_anzEbenen = 0
         m_regExpMusterFormat = ""
+        m_OZMaskeFormat = ""
         m_OZMaskeGAEB = strFormat
 
         'Sortieren neuen Formatstring
