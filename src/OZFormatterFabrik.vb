@@ -24,7 +24,7 @@ Public Class OZFormatterFabrik
                 ' The element name must be a fully qualified type name, because Type.GetType
                 ' resolves it by name alone.
                 Dim formatterType As System.Type = System.Type.GetType(reader.LocalName)
-                If formatterType IsNot Nothing AndAlso Not GetType(OZFormatter).IsAssignableFrom(formatterType) Then
+                If formatterType Is Nothing OrElse Not GetType(OZFormatter).IsAssignableFrom(formatterType) Then
                     Throw New InvalidCastException()
                 End If
                 result = CType(formatterType.Assembly.CreateInstance(reader.LocalName), OZFormatter)
