@@ -208,7 +208,7 @@ Public NotInheritable Class PivotTabelle
                             Next
                             ' Substring(1) strips the leading "/" or the single space. An empty
                             ' remainder leaves the cell unchanged.
-                            If wert.Substring(1) = "" Then
+                            If wert.Length <= 1 Then
                                 Exit For
                             End If
                             dataTable.Rows(position).Item(i) = wert.Substring(1)
