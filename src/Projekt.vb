@@ -379,10 +379,10 @@ Public Class Projekt
         'Erzeugen der Raumfeld-Excel-Datei mit GET RF Klasse und abspeichern unter RL_Projektname.xls
         Dim raumliste_wb As Workbook = GlobaleVariablen.g_ExcelApplication.Workbooks.Add()
 
-        i_rl.PrintToWorksheet(raumliste_wb.Sheets(1))
+        m_rl.PrintToWorksheet(raumliste_wb.Sheets(1))
         raumliste_wb.SaveAs(WorksheetFunktionen.ExtrahierePfadName(m_strProjektdatei) & "\" & "RL" & "_" & Me.ProjektName & ".xls")
         'Verweise setzen
-        i_rl.Dateiname = raumliste_wb.Name
+        m_rl.Dateiname = raumliste_wb.Name
         raumliste_wb.Close(False)
 
         ' Here the layout path is passed in whole, unlike ReadXml, which builds it from the
@@ -1072,10 +1072,11 @@ Public Class Projekt
 
     Public Shared Function XmlDeserialize(ByVal Dateiname As String) As Projekt
         Dim Deserializer As New XmlSerializer(GetType(Projekt))
-        Dim fileReader As New IO.StreamReader(Dateiname)
         Dim projekt As Projekt
 
-        projekt = CType(Deserializer.Deserialize(fileReader), Projekt)
+        Using fileReader As New IO.StreamReader(Dateiname)
+            projekt = CType(Deserializer.Deserialize(fileReader), Projekt)
+        End Using
         ' The path is not part of the XML, so it is set from the file that was read.
         projekt.m_strProjektdatei = Dateiname
 
@@ -1159,8 +1160,8 @@ Public Class Projekt
 
 
 
-        ElseIf Not FindeAufmaßGeschlossen(i_aufmaß.GetDateiname) Is Nothing Then    'also kann Aufmaß nicht als AufmaßGeschlossen geöffnet bzw. als Aufmaß offen geöffnet werden. 
-            m_logger.SendeDebugNachricht("Projekt", "Aufmaß " & i_aufmaß.GetDateiname & " als GESCHLOSSEN in Liste vorhanden!", Nachrichtensteuerung.NachrichtenStil.Fehler)
+        ElseIf m_aufmaße.Contains(i_aufmaß.GetDateiname) Then    'also kann Aufmaß nicht als AufmaßGeschlossen geöffnet bzw. als Aufmaß offen geöffnet werden. 
+            m_logger.SendeDebugNachricht("Projekt", "Aufmaß " & i_aufmaß.GetDateiname & " als OFFEN in Liste vorhanden!", Nachrichtensteuerung.NachrichtenStil.Fehler)
             Exit Sub
         Else
             m_logger.SendeDebugNachricht("Projekt", "Aufmaß " & i_aufmaß.GetDateiname & " nicht in Liste vorhanden!", Nachrichtensteuerung.NachrichtenStil.Hinweis)
@@ -2353,6 +2354,9 @@ Public Class Projekt
                         Dim unzulässigeRäume As New List(Of String)
                         aufm.PrüfeRäume(m_rl, unzulässigeRäume)
                         aufm.PrüfePositionen(m_formatter, m_lv, unzulässigeRäume)
+                        If unzulässigeRäume.Count > 0 Then
+                            m_logger.SendeNutzerFehlerlisteNachricht("Folgende Räume und Positionen im Aufmaß sind unzulässig:", unzulässigeRäume, Nothing)
+                        End If
 
                         If Benutzereinstellungen.GetInstance().ÜbertragsVersion AndAlso _
                         m_aufmaßLayout.GetZellBereich(AufmaßLayout.ZellArt.Übertrag).StartSpalte > 0 AndAlso _
