@@ -400,17 +400,17 @@ Public Class SeitenEinrichter
                     Dim leftHead As String = i_layout.LeftHeader.ToTextString().Replace("""""", """")
                     Dim centerHead As String = i_layout.CenterHeader.ToTextString().Replace("""""", """")
                     Dim rightHead As String = i_layout.RightHeader.ToTextString().Replace("""""", """")
-                    If leftHead.Length + centerHead.Length + rightHead.Length > 250 Then
+                    If leftHead.Length + centerHead.Length + rightHead.Length > 245 Then
                         ' Left and right each get half of what the centre leaves out of 245
                         ' characters. The centre itself is never shortened. Example: a
                         ' 45-character centre gives 100 per side, and a 180-character left header
                         ' becomes 97 characters plus "...".
                         Dim maxEach As Integer = (245 - centerHead.Length) \ 2
                         If rightHead.Length > maxEach Then
-                            rightHead = rightHead.Substring(0, maxEach - 3) + "..."
+                            rightHead = If(maxEach < 3, rightHead.Substring(0, Math.Max(maxEach, 0)), rightHead.Substring(0, maxEach - 3) + "...")
                         End If
                         If leftHead.Length > maxEach Then
-                            leftHead = leftHead.Substring(0, maxEach - 3) + "..."
+                            leftHead = If(maxEach < 3, leftHead.Substring(0, Math.Max(maxEach, 0)), leftHead.Substring(0, maxEach - 3) + "...")
                         End If
 
                     End If
