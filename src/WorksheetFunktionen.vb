@@ -114,8 +114,8 @@ Public Class WorksheetFunktionen
                         'Wenn im Excel die deutschen Ländereinstellungen gewählt sind, ist der AddIn-DecimalSeparator immer ".", so dass immer eine
                         'Fehlermeldung angezeigt wurde, obwohl der Wert im Excel das richtige Format (z.B. 12,5) hatte und nichts geändert werden musste
                     ElseIf .Value2.ToString.Contains(".") AndAlso Not .Value2.ToString.Contains(",") AndAlso l_decimalSeparator = "," Then
-                        ' "12.5" becomes "12,5" before conversion when Excel uses a comma.
-                        Return CType(.Value2.ToString.Replace(".", ","), Double)
+                        ' "12.5" is read with the dot as decimal separator, whatever the add-in culture.
+                        Return Double.Parse(.Value2.ToString, System.Globalization.CultureInfo.InvariantCulture)
                     ElseIf .Value2.ToString.Contains(".") AndAlso l_decimalSeparator = "." Then
                         Return CType(.Value2, Double)
                     ElseIf .Value2.ToString.Contains(",") AndAlso Not .Value2.ToString.Contains(".") AndAlso l_decimalSeparator = "." Then
