@@ -45,7 +45,7 @@ Public Class ZeileDA11ZA11
         ' the padded string.
         If i_string.Length < 80 Then i_string = i_string.PadRight(80)
 
-        ' Each start index is the previous start plus the previous width. For example, werte
+        ' Each start index except that of kommentar is the previous start plus the previous width. For example, werte
         ' starts at 31 and is 38 wide, so blattNr starts at 69.
         m_kennung = i_string.Substring(0, 2)
         m_OZ = i_string.Substring(2, 9)
@@ -60,6 +60,7 @@ Public Class ZeileDA11ZA11
         m_zeile = i_string.Substring(73, 1)
         m_index = i_string.Substring(74, 1)
         m_besondVerw = i_string.Substring(75, 5)
+        m_kommentar = i_string.Substring(13, 56)
 
     End Sub
 
