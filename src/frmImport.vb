@@ -155,8 +155,11 @@ Public Class frmImport
                             Catch
                             End Try
                             dgvTabelle.Rows.Item(aktuellerIndex - 1).Cells(1).Value = dateipfad
-                            FülleComboBoxen(aktuellerIndex - 1, verbindung.HatBlattName("LV"), verbindung.HatBlattName("RL"))
-                            verbindung.Close()
+                            Try
+                                FülleComboBoxen(aktuellerIndex - 1, verbindung.HatBlattName("LV"), verbindung.HatBlattName("RL"))
+                            Finally
+                                verbindung.Close()
+                            End Try
                         End If
                     End If
 
@@ -177,16 +180,21 @@ Public Class frmImport
                             Catch
                             End Try
                             dgvTabelle.Rows.Item(aktuellerIndex - 1).Cells(1).Value = dateipfad
-                            FülleComboBoxen(aktuellerIndex - 1, verbindung.HatBlattName("LV"), verbindung.HatBlattName("RL"))
-                            verbindung.Close()
+                            Try
+                                FülleComboBoxen(aktuellerIndex - 1, verbindung.HatBlattName("LV"), verbindung.HatBlattName("RL"))
+                            Finally
+                                verbindung.Close()
+                            End Try
                         End If
                     End If
 
                     ' A row that is still the placeholder means neither candidate was found. This
                     ' ends the loop instead of leaving a gap.
                     If dgvTabelle.Rows.Item(aktuellerIndex - 1).Cells(1).Value.ToString <> row0(1) Then
-                        dgvTabelle.Rows.Add(row0)
-                        dgvTabelle.Rows.Item(dgvTabelle.Rows.Count - 1).Cells(0).Value = dgvTabelle.Rows.Count.ToString
+                        If aktuellerIndex = dgvTabelle.Rows.Count Then
+                            dgvTabelle.Rows.Add(row0)
+                            dgvTabelle.Rows.Item(dgvTabelle.Rows.Count - 1).Cells(0).Value = dgvTabelle.Rows.Count.ToString
+                        End If
                         Continue While
                     Else
                         istFehler = True
@@ -348,7 +356,11 @@ Public Class frmImport
                 End Try
 
                 dgvTabelle.Rows.Item(e.RowIndex).Cells(1).Value = aufmaßdatei
-                FülleComboBoxen(e.RowIndex, verbindung.HatBlattName("LV"), verbindung.HatBlattName("RL"))
+                Try
+                    FülleComboBoxen(e.RowIndex, verbindung.HatBlattName("LV"), verbindung.HatBlattName("RL"))
+                Catch ex As Exception
+                    fehlerListe.Add(ex.Message)
+                End Try
                 ' A new placeholder is only appended when the last row was filled, so picking a
                 ' file for an earlier row keeps the row count.
                 If e.RowIndex = dgvTabelle.Rows.Count - 1 Then
@@ -413,9 +425,9 @@ Public Class frmImport
 
 
     Private Sub LöscheComboBoxen(ByVal index As Integer)
-        ' When the LV list holds no more than its empty entry, both lists are rebuilt with only
-        ' their empty entries. Only the LV count decides this.
-        If cbxNrLV.Items.Count <= 1 Then
+        ' When neither list holds more than its empty entry, both lists are rebuilt with only
+        ' their empty entries. Both counts decide this.
+        If cbxNrLV.Items.Count <= 1 AndAlso cbxNrRL.Items.Count <= 1 Then
             cbxNrLV.Items.Clear()
             cbxNrRL.Items.Clear()
             cbxNrLV.Items.Add("Leeres LV")
