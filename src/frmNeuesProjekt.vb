@@ -286,8 +286,8 @@ Public Class frmNeuesProjekt
         If txtRabatt.Text = "" Then
             rabatt = 0
         Else        'das Ziffernformat soll unabhängig von
-            ' A point is turned into a comma, so "12.5" and "12,5" give the same value.
-            txtRabatt.Text = txtRabatt.Text.Replace("."c, ","c)    'von Ländereinstellungen funktionieren.
+            ' A point or comma is turned into the locale's decimal separator, so "12.5" and "12,5" give the same value.
+            txtRabatt.Text = txtRabatt.Text.Replace(",", ".").Replace(".", Globalization.CultureInfo.CurrentCulture.NumberFormat.NumberDecimalSeparator)    'von Ländereinstellungen funktionieren.
             If IsNumeric(txtRabatt.Text) Then   'Prüfung auf Numerik
                 rabatt = txtRabatt.Text
                 ' Values outside 0..100 or non-numeric text are reported and reset to 0. For
