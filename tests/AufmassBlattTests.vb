@@ -219,6 +219,18 @@ Public Class AufmassBlattTests
     End Sub
 
     <Fact>
+    Public Sub DruckvorschauLässtJedesBlattGeschützt()
+        Im(Sub()
+               NeuesProjekt("Druckschutz")
+               Dim wb As Excel.Workbook = App.ActiveWorkbook
+               Klick("neuesblatt")
+               Klick("aufmassdrucken")
+               Assert.Empty(Meldungen)
+               Assert.All(wb.Sheets.Cast(Of Excel.Worksheet), Sub(b) Assert.True(b.ProtectContents, b.Name))
+           End Sub)
+    End Sub
+
+    <Fact>
     Public Sub KommentarWirdEingefügtGeändertUndEntfernt()
         Im(Sub()
                NeuesProjekt("Kommentar")
@@ -327,6 +339,15 @@ Public Class AufmassBlattTests
                Assert.Equal("1,2", Blattnamen(wb))
                ' The sheets' own protection refuses typing into a quantity.
                Assert.ThrowsAny(Of Exception)(Sub() ws.Range("D8").TypeIn("1"))
+               ' A refused sheet copy leaves the workbook protected.
+               Antworte(Of frmBlattKopieren)(Sub(f)
+                                                 f.cbxAuswahl.SelectedItem = "2"
+                                                 f.Button1.PerformClick()
+                                             End Sub)
+               Quittiere(DialogResult.OK)
+               Klick("blattkopieren")
+               Assert.True(wb.ProtectStructure)
+               Assert.Equal("1,2", Blattnamen(wb))
                AddIn.ToggleButtonHandler(Sperren, False)
                ws.Range("D8").TypeIn("1")
                Assert.Equal(1.0, ws.Range("D8").Value)

@@ -195,4 +195,30 @@ Public Class LVImportTests
                Assert.Null(ws.Range("A10").Value)
            End Sub)
     End Sub
+
+    <Fact>
+    Public Sub RäumeLaufenInsVorhandeneNächsteBlatt()
+        Im(Sub()
+               NeuesProjekt("Raumüberlauf")
+               Dim aufmaß As Excel.Workbook = App.ActiveWorkbook
+               Klick("neuesblatt")
+               Dim eins As Excel.Worksheet = aufmaß.Sheets(1)
+               eins.Activate()
+               eins.Range("A9:A31").Select()
+               AddIn.OnActionDropDown(New Steuerelement("raumauswahl"), "1.01 - Flur", 1)
+               Klick("rlzeigen")
+               CType(App.ActiveWorkbook.Sheets(1), Excel.Worksheet).Range("A2:B3").Select()
+               Antworte(Of frmRäumeÜbernehmen)(Sub(f)
+                                                   f.lbxBlätter.SelectedIndex = 0
+                                                   f.cbxDuplizieren.Checked = False
+                                                   f.Button1.PerformClick()
+                                               End Sub)
+               Klick("rluebernehmen")
+               Assert.Empty(Meldungen)
+               ' 1.01 takes the free row 8; 1.02 goes on in the existing sheet 2, and no sheet is added.
+               Assert.Equal(2, aufmaß.Sheets.Count)
+               Assert.Equal("1.01", eins.Range("A8").Value)
+               Assert.Equal("1.02", CType(aufmaß.Sheets(2), Excel.Worksheet).Range("A8").Value)
+           End Sub)
+    End Sub
 End Class
