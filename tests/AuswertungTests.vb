@@ -216,6 +216,8 @@ Public Class AuswertungTests
                Assert.Equal({"Gesamtsumme", "19,5"}, {Text(ws, "C10"), Text(ws, "D10")})
                Assert.Equal({"Bl. 4:", "0,5"}, {Text(ws, "B15"), Text(ws, "D15")})
                Assert.Equal(1.5, Wert(ws, "D17"))
+               ' The last total, below the rows inserted above the headings, is formatted too.
+               Assert.True(CBool(ws.Range("D17").Font.Bold))
            End Sub)
     End Sub
 
@@ -478,6 +480,21 @@ Public Class AuswertungTests
                Assert.Equal({"Summe 1.2.10.", "10"}, {Text(ws, "C7"), Text(ws, "F7")})
                Assert.Equal({"1.2.20.", "1.02", "0,5"}, {Text(ws, "A9"), Text(ws, "C9"), Text(ws, "F9")})
                Assert.Equal({"Summe 1.2.20.", "0,5"}, {Text(ws, "C10"), Text(ws, "F10")})
+           End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub AufmaßprotokollEinesLeerenAufmaßes()
+        Im(Sub()
+               Dim ordner As String = NeuesProjekt("AwProtokollLeer")
+               Antworte(Of frmDA11)(Sub(f) f.Button1.PerformClick())
+               Antworte(Path.Combine(ordner, "Aufmaß1.d11"))
+               Quittiere(DialogResult.Yes)
+               Antworte(Datei("lv90.d81"))
+               Klick("da11lang")
+               ' No quantities: the protocol has its head and the signature block only.
+               Dim ws As Excel.Worksheet = CType(App.ActiveWorkbook.Sheets("Aufmaßprotokoll Nr. 1"), Excel.Worksheet)
+               Assert.Equal({"Projekt:", "OZ", "Aufgestellt:"}, {Text(ws, "A1"), Text(ws, "A3"), Text(ws, "A10")})
            End Sub)
     End Sub
 
