@@ -111,6 +111,14 @@ Public Class AufmassBlattTests
                Assert.Equal("=2*3", ws.Range("D9").Formula)
                Assert.Equal(8.5, ws.Range("D32").Value)
                Assert.Equal(2, Meldungen.Count)
+
+               ' Two OZ pasted at once, the first not in the LV: each cell keeps its own colour.
+               ws.Range("E4").Value = "9.9.99."
+               ws.Range("F4").Value = "1.2.20."
+               Quittiere(DialogResult.OK)
+               GetType(Excel.Workbook).GetMethod("RaiseSheetChange", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).
+                   Invoke(App.ActiveWorkbook, {ws, ws.Range("E4:F4")})
+               Assert.Equal({3, 1}, {ws.Range("E4").Font.ColorIndex, ws.Range("F4").Font.ColorIndex})
            End Sub)
     End Sub
 
