@@ -144,6 +144,7 @@ Public Class ImportTests
                ws.Range("E4").TypeIn("1.2.20.")
                ws.Range("A9").TypeIn("1.02")
                ws.Range("E9").TypeIn("7")
+               ws.Range("A10").Value = "7.77"
                wb.Save()
                Dim anderes As String = Path.Combine(NeuerOrdner(), "Altes Aufmaß.xls")
                File.Copy(Path.Combine(ordner, "Blätter_Aufmaß1.xls"), anderes)
@@ -156,8 +157,12 @@ Public Class ImportTests
                                                  Assert.Equal("wie Zielaufmaß (Layout klassisch)", f.cbxAuswahl.Text)
                                                  f.Button1.PerformClick()
                                              End Sub)
+               ' The room 7.77 is not in the room list: listed after the import.
+               Dim fehler As List(Of String) = Fehlerliste()
                Klick("blaetterimportieren")
                Assert.Empty(Meldungen)
+               Assert.Equal("Folgende Räume und Positionen im Aufmaß sind unzulässig:", fehler.FirstOrDefault())
+               Assert.Contains(fehler, Function(z) z.Contains("7.77"))
                ' Both arrive after the last used sheet.
                Assert.Equal(4, wb.Sheets.Count)
                ws = wb.Sheets(3)
@@ -172,6 +177,25 @@ Public Class ImportTests
                Assert.Equal({"Die ausgewählte Datei ist das aktuelle Aufmaß. Nutzen Sie die Funktion ""Blatt kopieren"", um Blätter aus dem aktuellen Aufmaß erneut einzufügen."}, Meldungen)
                Assert.Equal(4, wb.Sheets.Count)
                Schließe(wb)
+           End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub ZweimalAutomatischFüllenLässtEineLeereZeile()
+        Im(Sub()
+               Dim ordner As String = NeuerOrdner()
+               Dim erste As String = AltesAufmaß(ordner, 1)
+               AltesAufmaß(ordner, 2)
+               Dim zeilen As Integer = 0
+               Antworte(Of frmImport)(Sub(f)
+                                          Wähle(f, 0, erste)
+                                          f.btnAutomFuellen.PerformClick()
+                                          f.btnAutomFuellen.PerformClick()
+                                          zeilen = f.dgvTabelle.Rows.Count
+                                          f.btnAbbr.PerformClick()
+                                      End Sub)
+               Klick("projektimportieren")
+               Assert.Equal(3, zeilen)
            End Sub)
     End Sub
 
