@@ -130,6 +130,12 @@ Public Class ExportTests
                              "1S01020010   1.02            912*3,5=                                0001B0",
                              "99"}, Ohne80(Exportiere(ordner, "da11siemens", "Siemens.d1S")))
                Assert.Empty(Meldungen)
+               ' A long formula with no + * / ( ) to break at is cut at 38 characters.
+               Tippe("A10", "1.01", "D10", "=12,5-0,8-0,8-1,01-0,76-0,76-1,26-0,88-0,5")
+               Assert.Equal({"1S01020010   1.01            9112,5-0,8-0,8-1,01-0,76-0,76-1,26-0,88-0001C0",
+                             "1S01020010   1.01            910,5=                                  0001C0"},
+                            Ohne80(Exportiere(ordner, "da11siemens", "Lang.d1S")).Skip(4).Take(2))
+               Assert.Empty(Meldungen)
            End Sub)
     End Sub
 

@@ -241,6 +241,16 @@ Public Class GAEBTests
                Assert.Equal(12.5, neu("1.2.10.").MengeLV)
                Assert.Equal("Kabel NYM-J 3x1,5 verlegen", neu("1.2.10.").KurzText)
                Assert.Contains("1.2.90.", fehler(1))
+
+               ' A section record between two prices keeps the price before it.
+               Dim bereiche = Lies(Schreibe("bereiche.d84",
+                   Satz(0, "00", 10, "84", 62, "1122PPPPI90"),
+                   Satz(0, "23", 2, "01020010", 11, "00000000300", 23, "0000000003750"),
+                   Satz(0, "31", 2, "0103"),
+                   Satz(0, "23", 2, "01020020", 11, "00000010000", 23, "0000000010000"),
+                   Satz(0, "99")), f, lv)
+               Assert.Equal(3.0, bereiche("1.2.10.").Einzelpreis)
+               Assert.Equal(100.0, bereiche("1.2.20.").Gesamtpreis)
            End Sub)
     End Sub
 End Class

@@ -73,6 +73,8 @@ Public Class LVImportTests
                                                 f.btnOK.PerformClick()
                                             End Sub)
                Klick("neuesprojekt")
+               Assert.Equal({"Position", "Kurzbezeichnung", "Anzahl", "Einheit", "Einzelpreis", "Gesamtpreis"},
+                            Zeilen(Path.Combine(ordner, "Leer", "LV_Leer.xls"))(0))
                Antworte(Datei("lv90.d81"))
                Klick("lvgaeb")
                Assert.Empty(Meldungen)
