@@ -53,6 +53,7 @@ Namespace Microsoft.Office.Interop.Excel
         End Property
 
         Public Sub Delete()
+            If m_sheet.IsProtected Then Throw XlError("Die Delete-Methode des Comment-Objektes konnte nicht ausgeführt werden.")
             Dim r = Cell()
             Dim cd = m_sheet.GetCell(r.Row, r.Column)
             If cd IsNot Nothing AndAlso cd.Comment Is Me Then cd.Comment = Nothing
