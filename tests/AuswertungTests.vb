@@ -270,6 +270,19 @@ Public Class AuswertungTests
     End Sub
 
     <Fact>
+    Public Sub EinLeeresBlattBleibtNachDerAuswertungGeschützt()
+        Im(Sub()
+               NeuesProjekt("AwLeeresBlatt")
+               Dim aufmaß As Excel.Workbook = App.ActiveWorkbook
+               Tippe(aufmaß.Sheets(1), "D4", "1.2.10.", "A8", "1.01", "D8", "3")
+               Klick("neuesblatt")
+               Dim ws As Excel.Worksheet = Auswerten("nach Räumen und Positionen")
+               Assert.Equal(3, Wert(ws, "B4"))
+               Assert.True(CType(aufmaß.Sheets(2), Excel.Worksheet).ProtectContents)
+           End Sub)
+    End Sub
+
+    <Fact>
     Public Sub NachRäumenKompakt()
         Im(Sub()
                ZweiAufmaße("AwRäumeKompakt")
