@@ -14,7 +14,7 @@ Public Class ImportTests
     ''' Altbau0n.xls: its number, contractor and site in the head, one position measured in one
     ''' room, n times 10; the first also has its LV and RL sheets.
     ''' </summary>
-    Private Shared Function AltesAufmaß(ByVal ordner As String, ByVal nummer As Integer) As String
+    Private Shared Function AltesAufmaß(ByVal ordner As String, ByVal nummer As Integer, Optional ByVal blattHinterRL As Boolean = False) As String
         Dim wb As Excel.Workbook = App.Workbooks.Add()
         Dim ws As Excel.Worksheet = wb.Sheets(1)
         Dim zellen As Object() = {"M1", nummer, "F1", "B-0815", "F2", "Elektro Nord", "J1", "Altbau", "J2", "Müller",
@@ -30,6 +30,13 @@ Public Class ImportTests
             Dim rl As Excel.Worksheet = wb.Sheets.Add(After:=lv)
             rl.Name = "RL"
             rl.Range("A1:B1").Value = New Object() {"1.01", "Flur"}
+            ' A sheet added later lands behind LV and RL.
+            If blattHinterRL Then
+                Dim ws2 As Excel.Worksheet = wb.Sheets.Add(After:=rl)
+                ws2.Range("D4").Value = "1.2.10."
+                ws2.Range("A8").Value = "1.01"
+                ws2.Range("D8").Value = 7
+            End If
         End If
         Dim datei As String = Path.Combine(ordner, "Altbau0" & nummer & ".xls")
         wb.SaveAs(datei)
@@ -196,6 +203,28 @@ Public Class ImportTests
                                       End Sub)
                Klick("projektimportieren")
                Assert.Equal(3, zeilen)
+           End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub EinBlattHinterLVUndRLWirdImportiert()
+        Im(Sub()
+               Dim erste As String = AltesAufmaß(NeuerOrdner(), 1, True)
+               Dim ziel As String = NeuerOrdner()
+               Antworte(Of frmImport)(Sub(f)
+                                          Wähle(f, 0, erste)
+                                          f.cbxNrLV.SelectedIndex = 1
+                                          f.cbxNrRL.SelectedIndex = 1
+                                          f.txtOrdner.Text = ziel
+                                          f.btnStart.PerformClick()
+                                      End Sub)
+               Klick("projektimportieren")
+               Assert.Empty(Meldungen)
+               Dim wb As Excel.Workbook = App.ActiveWorkbook
+               Assert.Equal(2, wb.Sheets.Count)
+               Dim ws As Excel.Worksheet = wb.Sheets(2)
+               Assert.Equal({"1.2.10.", "1.01", "7"}, {ws.Range("D4").Text, ws.Range("A8").Text, ws.Range("D8").Text})
+               Schließe(wb)
            End Sub)
     End Sub
 
