@@ -111,6 +111,14 @@ Public Class AufmassBlattTests
                Assert.Equal("=2*3", ws.Range("D9").Formula)
                Assert.Equal(8.5, ws.Range("D32").Value)
                Assert.Equal(2, Meldungen.Count)
+
+               ' Two OZ pasted at once, the first not in the LV: each cell keeps its own colour.
+               ws.Range("E4").Value = "9.9.99."
+               ws.Range("F4").Value = "1.2.20."
+               Quittiere(DialogResult.OK)
+               GetType(Excel.Workbook).GetMethod("RaiseSheetChange", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).
+                   Invoke(App.ActiveWorkbook, {ws, ws.Range("E4:F4")})
+               Assert.Equal({3, 1}, {ws.Range("E4").Font.ColorIndex, ws.Range("F4").Font.ColorIndex})
            End Sub)
     End Sub
 
@@ -215,6 +223,18 @@ Public Class AufmassBlattTests
                Assert.Equal(6.0, ws.Range("D33").Value)
                Assert.DoesNotContain(ws.Shapes.Cast(Of Excel.Shape), Function(s) s.Name.StartsWith("KommNr"))
                Assert.Equal("an der Wand entlang", ws.Range("D8").Comment.Text())
+           End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub DruckvorschauLässtJedesBlattGeschützt()
+        Im(Sub()
+               NeuesProjekt("Druckschutz")
+               Dim wb As Excel.Workbook = App.ActiveWorkbook
+               Klick("neuesblatt")
+               Klick("aufmassdrucken")
+               Assert.Empty(Meldungen)
+               Assert.All(wb.Sheets.Cast(Of Excel.Worksheet), Sub(b) Assert.True(b.ProtectContents, b.Name))
            End Sub)
     End Sub
 
@@ -327,6 +347,15 @@ Public Class AufmassBlattTests
                Assert.Equal("1,2", Blattnamen(wb))
                ' The sheets' own protection refuses typing into a quantity.
                Assert.ThrowsAny(Of Exception)(Sub() ws.Range("D8").TypeIn("1"))
+               ' A refused sheet copy leaves the workbook protected.
+               Antworte(Of frmBlattKopieren)(Sub(f)
+                                                 f.cbxAuswahl.SelectedItem = "2"
+                                                 f.Button1.PerformClick()
+                                             End Sub)
+               Quittiere(DialogResult.OK)
+               Klick("blattkopieren")
+               Assert.True(wb.ProtectStructure)
+               Assert.Equal("1,2", Blattnamen(wb))
                AddIn.ToggleButtonHandler(Sperren, False)
                ws.Range("D8").TypeIn("1")
                Assert.Equal(1.0, ws.Range("D8").Value)

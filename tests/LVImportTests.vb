@@ -73,6 +73,8 @@ Public Class LVImportTests
                                                 f.btnOK.PerformClick()
                                             End Sub)
                Klick("neuesprojekt")
+               Assert.Equal({"Position", "Kurzbezeichnung", "Anzahl", "Einheit", "Einzelpreis", "Gesamtpreis"},
+                            Zeilen(Path.Combine(ordner, "Leer", "LV_Leer.xls"))(0))
                Antworte(Datei("lv90.d81"))
                Klick("lvgaeb")
                Assert.Empty(Meldungen)
@@ -193,6 +195,32 @@ Public Class LVImportTests
                Dim ws As Excel.Worksheet = aufmaß.Sheets(1)
                Assert.Equal({"1.01", "Flur", "1.02", "Büro"}, {ws.Range("A8").Value, ws.Range("B8").Value, ws.Range("A9").Value, ws.Range("B9").Value})
                Assert.Null(ws.Range("A10").Value)
+           End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub RäumeLaufenInsVorhandeneNächsteBlatt()
+        Im(Sub()
+               NeuesProjekt("Raumüberlauf")
+               Dim aufmaß As Excel.Workbook = App.ActiveWorkbook
+               Klick("neuesblatt")
+               Dim eins As Excel.Worksheet = aufmaß.Sheets(1)
+               eins.Activate()
+               eins.Range("A9:A31").Select()
+               AddIn.OnActionDropDown(New Steuerelement("raumauswahl"), "1.01 - Flur", 1)
+               Klick("rlzeigen")
+               CType(App.ActiveWorkbook.Sheets(1), Excel.Worksheet).Range("A2:B3").Select()
+               Antworte(Of frmRäumeÜbernehmen)(Sub(f)
+                                                   f.lbxBlätter.SelectedIndex = 0
+                                                   f.cbxDuplizieren.Checked = False
+                                                   f.Button1.PerformClick()
+                                               End Sub)
+               Klick("rluebernehmen")
+               Assert.Empty(Meldungen)
+               ' 1.01 takes the free row 8; 1.02 goes on in the existing sheet 2, and no sheet is added.
+               Assert.Equal(2, aufmaß.Sheets.Count)
+               Assert.Equal("1.01", eins.Range("A8").Value)
+               Assert.Equal("1.02", CType(aufmaß.Sheets(2), Excel.Worksheet).Range("A8").Value)
            End Sub)
     End Sub
 End Class
