@@ -153,7 +153,7 @@ Public Class AttributOrdnungszahlFormat
     End Sub
 
     Public Overrides Function GetFormatierung() As ExcelZellenFormat
-        Return New ExcelZellenFormat(-4131, "@")
+        Return New ExcelZellenFormat(Microsoft.Office.Interop.Excel.XlHAlign.xlHAlignLeft, "@")
     End Function
 
     Public Overrides Function Clone() As Attribut
@@ -171,7 +171,7 @@ Public Class AttributRaumNummer
     End Sub
 
     Public Overrides Function GetFormatierung() As ExcelZellenFormat
-        Return New ExcelZellenFormat(-4131, "General")
+        Return New ExcelZellenFormat(Microsoft.Office.Interop.Excel.XlHAlign.xlHAlignLeft, "General")
     End Function
 
     Public Overrides Function Clone() As Attribut
@@ -193,7 +193,7 @@ Public Class AttributAufmaßNummer
 
     Public Overrides Function GetFormatierung() As ExcelZellenFormat
         ' "#" shows the number without decimals, and a zero shows as an empty cell.
-        Return New ExcelZellenFormat(-4108, "#")
+        Return New ExcelZellenFormat(Microsoft.Office.Interop.Excel.XlHAlign.xlHAlignCenter, "#")
     End Function
 
     Public Overrides Function Clone() As Attribut
@@ -225,7 +225,7 @@ Public Class AttributAufmaßNummerSchlüssel
     End Function
 
     Public Overrides Function GetFormatierung() As ExcelZellenFormat
-        Return New ExcelZellenFormat(-4108, "#")
+        Return New ExcelZellenFormat(Microsoft.Office.Interop.Excel.XlHAlign.xlHAlignCenter, "#")
     End Function
 
     Public Overrides Function Clone() As Attribut
@@ -248,7 +248,7 @@ Public Class AttributBlattNummer
 
 
     Public Overrides Function GetFormatierung() As ExcelZellenFormat
-        Return New ExcelZellenFormat(-4108, "#")
+        Return New ExcelZellenFormat(Microsoft.Office.Interop.Excel.XlHAlign.xlHAlignCenter, "#")
     End Function
 
     Public Overrides Function Clone() As Attribut
@@ -274,7 +274,7 @@ Public Class AttributBlattNummerSchlüssel
 
 
     Public Overrides Function GetFormatierung() As ExcelZellenFormat
-        Return New ExcelZellenFormat(-4108, "#")
+        Return New ExcelZellenFormat(Microsoft.Office.Interop.Excel.XlHAlign.xlHAlignCenter, "#")
     End Function
 
     Public Overrides Function GetÜberschrift() As Überschrift
@@ -296,7 +296,7 @@ Public Class AttributFormelAufmaß
 
 
     Public Overrides Function GetFormatierung() As ExcelZellenFormat
-        Return New ExcelZellenFormat(-4108, "@")
+        Return New ExcelZellenFormat(Microsoft.Office.Interop.Excel.XlHAlign.xlHAlignCenter, "@")
     End Function
 
     Public Overrides Function Clone() As Attribut
@@ -314,7 +314,7 @@ Public Class AttributAdresseDA11
 
 
     Public Overrides Function GetFormatierung() As ExcelZellenFormat
-        Return New ExcelZellenFormat(-4108, "@")
+        Return New ExcelZellenFormat(Microsoft.Office.Interop.Excel.XlHAlign.xlHAlignCenter, "@")
     End Function
 
     Public Overrides Function Clone() As Attribut
@@ -346,7 +346,7 @@ Public Class AttributMengeAufmaß
 
     Public Overrides Function GetFormatierung() As ExcelZellenFormat
         ' Always shows two decimals, whatever NachkommastellenMengen is set to.
-        Return New ExcelZellenFormat(-4108, "0.00")
+        Return New ExcelZellenFormat(Microsoft.Office.Interop.Excel.XlHAlign.xlHAlignCenter, "0.00")
     End Function
 
     Public Overrides Function Clone() As Attribut
@@ -372,7 +372,7 @@ Public Class AttributGesamtpreisAufmaß
 
     Public Overrides Function GetFormatierung() As ExcelZellenFormat
         ' Right-aligned. "0.00" shows two decimals regardless of NachkommastellenPreise.
-        Return New ExcelZellenFormat(-4152, "0.00")
+        Return New ExcelZellenFormat(Microsoft.Office.Interop.Excel.XlHAlign.xlHAlignRight, "0.00")
     End Function
 
     Public Overrides Function Clone() As Attribut
@@ -390,7 +390,7 @@ Public Class AttributEinzelpreisLV
 
 
     Public Overrides Function GetFormatierung() As ExcelZellenFormat
-        Return New ExcelZellenFormat(-4152, "0.00")
+        Return New ExcelZellenFormat(Microsoft.Office.Interop.Excel.XlHAlign.xlHAlignRight, "0.00")
     End Function
 
 
@@ -410,7 +410,7 @@ Public Class AttributMengeLV
 
 
     Public Overrides Function GetFormatierung() As ExcelZellenFormat
-        Return New ExcelZellenFormat(-4108, "0.00")
+        Return New ExcelZellenFormat(Microsoft.Office.Interop.Excel.XlHAlign.xlHAlignCenter, "0.00")
     End Function
 
 
@@ -429,7 +429,7 @@ Public Class AttributGesamtpreisLV
     End Sub
 
     Public Overrides Function GetFormatierung() As ExcelZellenFormat
-        Return New ExcelZellenFormat(-4152, "0.00")
+        Return New ExcelZellenFormat(Microsoft.Office.Interop.Excel.XlHAlign.xlHAlignRight, "0.00")
     End Function
 
     Public Overrides Function Clone() As Attribut
@@ -452,7 +452,7 @@ Public Class AttributKommentarMenge
 
 
     Public Overrides Function GetFormatierung() As ExcelZellenFormat
-        Return New ExcelZellenFormat(-4131, "General")
+        Return New ExcelZellenFormat(Microsoft.Office.Interop.Excel.XlHAlign.xlHAlignLeft, "General")
     End Function
 
 
@@ -471,7 +471,7 @@ Public Class AttributKurztextLV
 
 
     Public Overrides Function GetFormatierung() As ExcelZellenFormat
-        Return New ExcelZellenFormat(-4131, "@")
+        Return New ExcelZellenFormat(Microsoft.Office.Interop.Excel.XlHAlign.xlHAlignLeft, "@")
     End Function
 
     Public Overrides Function Clone() As Attribut
@@ -488,7 +488,7 @@ Public Class AttributEinheitLV
 
 
     Public Overrides Function GetFormatierung() As ExcelZellenFormat
-        Return New ExcelZellenFormat(-4108, "@")
+        Return New ExcelZellenFormat(Microsoft.Office.Interop.Excel.XlHAlign.xlHAlignCenter, "@")
     End Function
 
 
@@ -505,7 +505,7 @@ Public Class AttributRaumbezeichnung
     End Sub
 
     Public Overrides Function GetFormatierung() As ExcelZellenFormat
-        Return New ExcelZellenFormat(-4131, "General")
+        Return New ExcelZellenFormat(Microsoft.Office.Interop.Excel.XlHAlign.xlHAlignLeft, "General")
     End Function
 
     Public Overrides Function Clone() As Attribut
@@ -522,7 +522,7 @@ Public Class AttributRaumbemerkung
     End Sub
 
     Public Overrides Function GetFormatierung() As ExcelZellenFormat
-        Return New ExcelZellenFormat(-4131, "General")
+        Return New ExcelZellenFormat(Microsoft.Office.Interop.Excel.XlHAlign.xlHAlignLeft, "General")
     End Function
 
     Public Overrides Function Clone() As Attribut
@@ -542,7 +542,7 @@ Public Class AttributSpalte
 
 
     Public Overrides Function GetFormatierung() As ExcelZellenFormat
-        Return New ExcelZellenFormat(-4131, "General")
+        Return New ExcelZellenFormat(Microsoft.Office.Interop.Excel.XlHAlign.xlHAlignLeft, "General")
     End Function
 
 
@@ -562,7 +562,7 @@ Public Class AttributZeile
     End Sub
 
     Public Overrides Function GetFormatierung() As ExcelZellenFormat
-        Return New ExcelZellenFormat(-4131, "General")
+        Return New ExcelZellenFormat(Microsoft.Office.Interop.Excel.XlHAlign.xlHAlignLeft, "General")
     End Function
 
     Public Overrides Function Clone() As Attribut

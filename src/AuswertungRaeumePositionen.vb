@@ -383,7 +383,7 @@ Public Class AuswertungRäumePositionen
                             .ShrinkToFit = False
                         End With
 
-                        .Rows(rowCount + 1).PageBreak = -4142
+                        .Rows(rowCount + 1).PageBreak = XlPageBreak.xlPageBreakNone
                         ' A manual break below the Gesamtsumme row so that nothing prints after
                         ' the totals on the same page.
                         .HPageBreaks.Add(.Cells(rowCount + 3, 1))
