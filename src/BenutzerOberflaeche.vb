@@ -1616,14 +1616,14 @@ Partial Public MustInherit Class BenutzerOberflaeche
 
                 'Abfrage Optionen für DA11
                 Dim i_2009 As Boolean = True
-                Dim i_Kommentar As Boolean = True
-                Dim i_formel As Boolean = False
+                Dim i_nullen As Boolean = True
+                Dim i_kommentar As Boolean = False
 
-                Dim i_nullen As Boolean = False
+                Dim i_formel As Boolean = False
 
 
                 ' DA11S shows no options dialog and exports with the defaults set just above.
-                If Not i_da11S AndAlso Not GetDA11ExportOptionen(GlobaleVariablen.g_ExcelApplication.ActiveWorkbook, i_2009, i_Kommentar, i_formel, i_nullen, i_mitRaum) _
+                If Not i_da11S AndAlso Not GetDA11ExportOptionen(GlobaleVariablen.g_ExcelApplication.ActiveWorkbook, i_2009, i_nullen, i_kommentar, i_formel, i_mitRaum) _
                     Then Exit Sub
 
 
@@ -1667,13 +1667,13 @@ Partial Public MustInherit Class BenutzerOberflaeche
 
                 If i_da11S Then
                     m_controler.ExportiereDA11S(GlobaleVariablen.g_ExcelApplication.ActiveWorkbook, _
-                                                 strDateiname, i_2009, i_Kommentar)
+                                                 strDateiname, i_2009, i_nullen)
                 ElseIf i_DA11 Then
                     m_controler.ExportiereDA11(GlobaleVariablen.g_ExcelApplication.ActiveWorkbook, _
-                                                 strDateiname, i_mitRaum, i_2009, i_Kommentar, i_formel, i_nullen)
+                                                 strDateiname, i_mitRaum, i_2009, i_nullen, i_kommentar, i_formel)
                 Else
                     m_controler.ExportiereDA11E(GlobaleVariablen.g_ExcelApplication.ActiveWorkbook, _
-                                                strDateiname, i_mitRaum, i_2009, i_Kommentar, i_formel)
+                                                strDateiname, i_mitRaum, i_2009, i_nullen, i_kommentar)
                 End If
 
             Catch ex As Exception
