@@ -30,8 +30,7 @@ Partial Public Class AufmaßOffen
             'Zuerst alle Kommentare einmal durchwandern und in die Datenliste übertragen
             Dim colKommentare As ArrayList = New ArrayList()
             For Each l_ws As Worksheet In m_wb.Sheets
-                Dim l_Wsh As Worksheet = l_ws
-                With l_Wsh
+                With l_ws
                     .Unprotect()
                     .Select()
                     Dim rPos As Range
@@ -195,8 +194,7 @@ Partial Public Class AufmaßOffen
             ' sums that depend on them showing their old results in the preview.
             GlobaleVariablen.g_ExcelApplication.Calculation = Excel.XlCalculation.xlCalculationManual
             For Each l_ws As Worksheet In m_wb.Sheets
-                Dim l_Wsh As Worksheet = l_ws
-                With l_Wsh
+                With l_ws
                     .Unprotect()
 
                     'Formeln finden und in das Zellgewicht schreiben
@@ -232,21 +230,20 @@ Partial Public Class AufmaßOffen
         'Name von "Übertragstexte" muss wieder an das aktuelle Aufmaßformat angepasst werden
         If l_UebertraegeAusblenden Then
             For Each l_ws As Worksheet In m_wb.Sheets
-                Dim l_Wsh As Worksheet = l_ws
-                With l_Wsh
-                    l_Wsh.Unprotect()
-                    With l_Wsh
+                With l_ws
+                    l_ws.Unprotect()
+                    With l_ws
                         Dim ubrString As String = m_layout.GetRangeString(ZellArt.Übertrag)
                         If ubrString <> "" Then
                             ' A format of three empty sections shows nothing for positive,
                             ' negative, zero or text values. The cells keep their contents.
-                            l_Wsh.Range(ubrString).NumberFormat = Chr(59) & Chr(59) & Chr(59)
-                            CType(l_Wsh.Rows(m_layout.GetZellBereich(ZellArt.LaufendeMengenSumme).StartZeile), Range).RowHeight = 0
-                            CType(l_Wsh.Rows(m_layout.GetZellBereich(ZellArt.LVMenge).StartZeile), Range).RowHeight = 1
+                            l_ws.Range(ubrString).NumberFormat = Chr(59) & Chr(59) & Chr(59)
+                            CType(l_ws.Rows(m_layout.GetZellBereich(ZellArt.LaufendeMengenSumme).StartZeile), Range).RowHeight = 0
+                            CType(l_ws.Rows(m_layout.GetZellBereich(ZellArt.LVMenge).StartZeile), Range).RowHeight = 1
                         End If
 
                     End With
-                    l_Wsh.Protect()
+                    l_ws.Protect()
                 End With
             Next
         End If
@@ -271,8 +268,7 @@ Partial Public Class AufmaßOffen
                 m_wb.Protect()
             End If
             For Each l_ws As Worksheet In m_wb.Sheets
-                Dim l_Wsh As Worksheet = l_ws
-                With l_Wsh
+                With l_ws
                     .Unprotect()
                     .Select()
                     For Each l_Shape As Excel.Shape In .Shapes
@@ -289,8 +285,7 @@ Partial Public Class AufmaßOffen
         If l_FormelnDrucken Then
             For Each l_ws As Worksheet In m_wb.Sheets
 
-                Dim l_Wsh As Worksheet = l_ws
-                With l_Wsh
+                With l_ws
                     .Unprotect()
 
                     'Formeln wieder berechnen und Formeln wieder einsetzen
@@ -324,18 +319,17 @@ Partial Public Class AufmaßOffen
 
         If l_UebertraegeAusblenden Then
             For Each l_ws As Worksheet In m_wb.Sheets
-                Dim l_Wsh As Worksheet = l_ws
-                With l_Wsh
+                With l_ws
                     .Unprotect()
-                    With l_Wsh
+                    With l_ws
                         Dim ubrString As String = m_layout.GetRangeString(ZellArt.Übertrag)
                         If ubrString <> "" Then
                             ' The carry-over cells get the quantity number format afterwards,
                             ' whatever format they had before.
-                            l_Wsh.Range(ubrString).NumberFormat = Benutzereinstellungen.GetInstance().GetNachkommaMengenFormatString
+                            l_ws.Range(ubrString).NumberFormat = Benutzereinstellungen.GetInstance().GetNachkommaMengenFormatString
                             '22.05.2008 eigene Zeile AutoFit einführen wg LVText
-                            CType(l_Wsh.Rows(m_layout.GetZellBereich(ZellArt.LaufendeMengenSumme).StartZeile), Range).AutoFit()
-                            CType(l_Wsh.Rows(m_layout.GetZellBereich(ZellArt.LVMenge).StartZeile), Range).AutoFit()
+                            CType(l_ws.Rows(m_layout.GetZellBereich(ZellArt.LaufendeMengenSumme).StartZeile), Range).AutoFit()
+                            CType(l_ws.Rows(m_layout.GetZellBereich(ZellArt.LVMenge).StartZeile), Range).AutoFit()
                         End If
                     End With
                     .Protect()

@@ -441,18 +441,16 @@ Partial Public Class AufmaßOffen
             i_neuesBlatt.Activate()
         End If
 
-        Dim i_zielBlatt As Excel.Worksheet = i_neuesBlatt
-
         Dim kopierZellArten As AufmaßLayout.ZellArt() = i_layout.GetKopierZellArten()
 
         ' Each cell kind the import layout marks for copying is transferred from the import sheet
         ' to the target sheet.
         For Each z As AufmaßLayout.ZellArt In kopierZellArten
-            KopiereBereich(i_zielBlatt, i_importSheet, z, i_layout)
+            KopiereBereich(i_neuesBlatt, i_importSheet, z, i_layout)
         Next
 
         ' Aktive Zelle auf die erste Zelle setzen
-        i_zielBlatt.Range("A1").Select()
+        i_neuesBlatt.Range("A1").Select()
 
         DIRTYFLAG = True
 

@@ -285,8 +285,7 @@ Partial Public Class AufmaßOffen
       ' Each array element maps by index to a field type. A zero row or column means the layout
       ' has no such field, and it is skipped.
       If iIndex(0) > 0 AndAlso iIndex(1) > 0 Then
-        Dim liScratchSheet As Microsoft.Office.Interop.Excel.Worksheet = i_sh
-        liScratchSheet.Unprotect()
+        i_sh.Unprotect()
         'Setze einzeln, um Comments in diesen Feldern zu erhalten
         czelle = CType(i_sh.Cells.Item(iIndex(0), iIndex(1)), Microsoft.Office.Interop.Excel.Range)
         With czelle
@@ -294,15 +293,12 @@ Partial Public Class AufmaßOffen
           ' ColorIndex 1 is black in the default palette.
           .Font.ColorIndex = 1
         End With
-        liScratchSheet.Protect()
+        i_sh.Protect()
       End If
     Next
 
     With i_pos
-      Dim liv As Microsoft.Office.Interop.Excel.Range = i_target
-      Dim loSheet As Microsoft.Office.Interop.Excel.Worksheet = i_sh
-
-      SetzeÜbertrag(liv, loSheet, .OZGAEB)
+      SetzeÜbertrag(i_target, i_sh, .OZGAEB)
 
     End With
     DIRTYFLAG = True
@@ -324,15 +320,14 @@ Partial Public Class AufmaßOffen
       'nicht so das Positionsfeld selbst, daher kann ein selektiver Schutz verhindern diese Felder zu ändern
       iIndex = Me.m_layout.GetZelleFürKeyZellArt(LVPosition.GetTypeOfStringArrayElement(i), i_target, AufmaßLayout.ZellArt.LVPosition)
       If iIndex(0) > 0 AndAlso iIndex(1) > 0 Then
-        Dim liScratchSheet As Microsoft.Office.Interop.Excel.Worksheet = i_sh
-        liScratchSheet.Unprotect()
+        i_sh.Unprotect()
         'Setze einzeln, um Comments in diesen Feldern zu erhalten
         czelle = CType(i_sh.Cells.Item(iIndex(0), iIndex(1)), Microsoft.Office.Interop.Excel.Range)
         With czelle
           .Value = aryStrings(i)
           .Font.ColorIndex = 1
         End With
-        liScratchSheet.Protect()
+        i_sh.Protect()
       End If
     Next
     LöscheÜbertrag(i_target, i_sh)

@@ -160,14 +160,13 @@ Partial Public Class AufmaßOffen
                 Try
                     i_ws.Unprotect()
 
-                    Dim ws As Excel.Worksheet = i_ws
                     i_wsimport.Range(rangeKopie).Copy()
 
-                    With ws
+                    With i_ws
                         ' Borders are left out so the target sheet keeps its own border layout.
                         .Range(rangeZiel).PasteSpecial(Excel.XlPasteType.xlPasteAllExceptBorders, Excel.XlPasteSpecialOperation.xlPasteSpecialOperationNone) 'z.B. Pfeile!
                     End With
-                    ws.Protect()
+                    i_ws.Protect()
                 Catch ex As Exception
                     m_logger.SendeDebugNachricht("AufmaßOffen", "Kopiere Bereich von " & rangeKopie & " auf " & rangeZiel & " ist fehlgeschlagen!", Nachrichtensteuerung.NachrichtenStil.Fehler)
                     m_logger.SendeDebugException(ex)

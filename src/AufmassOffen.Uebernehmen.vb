@@ -14,12 +14,11 @@ Partial Public Class AufmaßOffen
 #Region "Prüfen"
     Private Function PrüfeEinzelnePosition(ByRef i_cell As Excel.Range, ByRef i_fehlerliste As List(Of String), ByRef i_formatter As OZFormatter, ByRef i_lv As LV) As Boolean
         Dim ergebnis As Boolean
-        Dim sZelle As Excel.Range = i_cell
         Dim Position As String = WorksheetFunktionen.GetCellValueAsString(i_cell)
         ' An empty cell is valid and resets the font to black (ColorIndex 1). An invalid or
         ' unknown item number turns it red (3) and adds a message naming sheet, row and column.
         If Position = "" Then
-            sZelle.Font.ColorIndex = 1
+            i_cell.Font.ColorIndex = 1
             ergebnis = True
         Else
             Dim PosGAEB As String
@@ -28,12 +27,12 @@ Partial Public Class AufmaßOffen
             Try
                 PosGAEB = i_formatter.Formatted2GAEB(Position, False)
             Catch ex As OZFormatter.InvalidFormatException
-                sZelle.Font.ColorIndex = 3
-                i_fehlerliste.Add("Blatt " + CType(i_cell.Parent, Excel.Worksheet).Name + ", Zeile " + CStr(sZelle.Row) + ", Spalte " + CStr(sZelle.Column) + ": " + Nachrichtensteuerung.FehlertextFalschesOZFormat(Position, i_formatter))
+                i_cell.Font.ColorIndex = 3
+                i_fehlerliste.Add("Blatt " + CType(i_cell.Parent, Excel.Worksheet).Name + ", Zeile " + CStr(i_cell.Row) + ", Spalte " + CStr(i_cell.Column) + ": " + Nachrichtensteuerung.FehlertextFalschesOZFormat(Position, i_formatter))
                 Return False
             End Try
             If i_lv.EnthältOZGAEB(PosGAEB) Then
-                sZelle.Font.ColorIndex = 1
+                i_cell.Font.ColorIndex = 1
 
                 Dim PositionsDaten As LVPosition = i_lv.GetPositionOZFormatiert(Position, i_formatter)
                 Dim Pfuscher As Excel.Worksheet = i_cell.Parent
@@ -81,8 +80,8 @@ Partial Public Class AufmaßOffen
                 End If
                 ergebnis = True
             Else
-                sZelle.Font.ColorIndex = 3
-                i_fehlerliste.Add("Blatt " + CType(i_cell.Parent, Excel.Worksheet).Name + ", Zeile " + CStr(sZelle.Row) + ", Spalte " + CStr(sZelle.Column) + ": " + Nachrichtensteuerung.FehlertextOZNichtInLV(Position))
+                i_cell.Font.ColorIndex = 3
+                i_fehlerliste.Add("Blatt " + CType(i_cell.Parent, Excel.Worksheet).Name + ", Zeile " + CStr(i_cell.Row) + ", Spalte " + CStr(i_cell.Column) + ": " + Nachrichtensteuerung.FehlertextOZNichtInLV(Position))
                 ergebnis = False
             End If
         End If
@@ -99,16 +98,15 @@ Partial Public Class AufmaßOffen
     Private Function PrüfeEinzelneRäume(ByRef i_cell As Excel.Range, ByVal i_fehlerliste As List(Of String), ByVal i_rl As RL) As Boolean
         Dim ergebnis As Boolean
 
-        Dim sZelle As Excel.Range = i_cell
         Dim Raum As String = WorksheetFunktionen.GetCellValueAsString(i_cell)
         If Raum = "" Then
-            sZelle.Font.ColorIndex = 1
+            i_cell.Font.ColorIndex = 1
             ergebnis = True
         ElseIf i_rl.EnthältRaum(Raum) OrElse i_rl.AnzahlRäume() = 0 Then
-            sZelle.Font.ColorIndex = 1
+            i_cell.Font.ColorIndex = 1
             ergebnis = True
         Else
-            sZelle.Font.ColorIndex = 3
+            i_cell.Font.ColorIndex = 3
             ' i_fehlerliste is passed ByVal, but as a list reference the added message is still
             ' seen by the caller.
             i_fehlerliste.Add("Blatt " + CType(i_cell.Parent, Excel.Worksheet).Name + ", Zeile " + CStr(i_cell.Row) + ", Spalte " + CStr(i_cell.Column) + ": Die Raumnummer " + Raum + " ist unzulässig, da sie nicht in der Raumliste enthalten ist!")
