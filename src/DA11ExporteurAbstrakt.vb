@@ -30,15 +30,13 @@ Public MustInherit Class DA11ExporteurAbstrakt
     ''' </summary>
     Public Shared Function ExportMitRäumenMöglich(ByVal i_layout As AufmaßLayout) As Boolean
 
-        Dim llayout As AufmaßLayout = i_layout
-
 
         Dim bigPositionAmount As Boolean = False
 
         Dim anzSpaltenPos As Integer
         Dim anzZeilenRäume As Integer
 
-        With llayout
+        With i_layout
             'Berechne maximale Anzahl der Spalten
 
             Dim posBereich As AufmaßLayout.Zellbereich = .GetZellBereich(AufmaßLayout.ZellArt.LVPosition)
