@@ -107,18 +107,17 @@ Public Class WorksheetFunktionen
                 ' The branch is chosen by Excel's separator, while the string conversions below
                 ' use the .NET culture of the add-in.
                 Dim strDecimalSeparator As String = .Application.International(Microsoft.Office.Interop.Excel.XlApplicationInternational.xlDecimalSeparator).ToString
-                Dim l_decimalSeparator As String = strDecimalSeparator
                 If IsNumeric(.Value2) Then
-                    If .Value2.ToString.Contains(",") AndAlso l_decimalSeparator = "," Then
+                    If .Value2.ToString.Contains(",") AndAlso strDecimalSeparator = "," Then
                         Return CType(.Value2, Double)
                         'Wenn im Excel die deutschen Ländereinstellungen gewählt sind, ist der AddIn-DecimalSeparator immer ".", so dass immer eine
                         'Fehlermeldung angezeigt wurde, obwohl der Wert im Excel das richtige Format (z.B. 12,5) hatte und nichts geändert werden musste
-                    ElseIf .Value2.ToString.Contains(".") AndAlso Not .Value2.ToString.Contains(",") AndAlso l_decimalSeparator = "," Then
+                    ElseIf .Value2.ToString.Contains(".") AndAlso Not .Value2.ToString.Contains(",") AndAlso strDecimalSeparator = "," Then
                         ' "12.5" is read with the dot as decimal separator, whatever the add-in culture.
                         Return Double.Parse(.Value2.ToString, System.Globalization.CultureInfo.InvariantCulture)
-                    ElseIf .Value2.ToString.Contains(".") AndAlso l_decimalSeparator = "." Then
+                    ElseIf .Value2.ToString.Contains(".") AndAlso strDecimalSeparator = "." Then
                         Return CType(.Value2, Double)
-                    ElseIf .Value2.ToString.Contains(",") AndAlso Not .Value2.ToString.Contains(".") AndAlso l_decimalSeparator = "." Then
+                    ElseIf .Value2.ToString.Contains(",") AndAlso Not .Value2.ToString.Contains(".") AndAlso strDecimalSeparator = "." Then
                         Return CType(.Value2.ToString.Replace(",", "."), Double)
                     ElseIf Not .Value2.ToString.Contains(".") AndAlso Not .Value2.ToString.Contains(",") Then
                         Return CType(.Value2, Double)
