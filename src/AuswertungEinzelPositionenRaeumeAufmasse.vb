@@ -93,7 +93,7 @@ Public Class AuswertungEinzelPositionenRäumeAufmaße
                 .VPageBreaks.Add(.Cells.Item(1, j))
                 spaltenAnzahl = spaltenAnzahl + 1
                 'Seitenumbruch in R1 als Überschrift einfügen
-                If j <= CType(.UsedRange.Columns.Count, Integer) Then
+                If j <= .UsedRange.Columns.Count Then
                     CType(.Cells.Item(1, j), Excel.Range).Value = "Aufmaßnummer"
                     ' The blank in the block's last cell stretches UsedRange over the whole block,
                     ' so the merge after the loop covers all 12 columns.

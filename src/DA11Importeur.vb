@@ -136,7 +136,7 @@ Class DA11Importeur
                 lastline = sr.ReadLine
 ZeileFehlerhaft:
             Loop
-            ret = CInt(i_daten.GetDaten.Count)
+            ret = i_daten.GetDaten.Count
 abbruch:
         Catch e As Exception
             Throw e
