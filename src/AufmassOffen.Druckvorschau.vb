@@ -127,12 +127,12 @@ Partial Public Class AufmaßOffen
                 For Each comment As String() In colKommentare
                     CType(wsKommentare.Cells(l_row, 1), Range).Value = "Blatt " & comment(0)
                     CType(wsKommentare.Cells(l_row, 2), Range).Value = "Zeile *" & comment(1)
-                    Dim text As String() = comment(2).Split(Chr(10))
+                    Dim text As String() = comment(2).Split(vbLf)
                     Dim x As Integer = 0
                     While x < text.Length
                         Dim existingText As String = WorksheetFunktionen.GetCellValueAsString(CType(wsKommentare.Cells(l_row, 3), Range))
                         If existingText <> "" Then
-                            CType(wsKommentare.Cells(l_row, 3), Range).Value = existingText & Chr(10) & text(x)
+                            CType(wsKommentare.Cells(l_row, 3), Range).Value = existingText & vbLf & text(x)
                         Else
                             CType(wsKommentare.Cells(l_row, 3), Range).Value = text(x)
                         End If

@@ -80,25 +80,25 @@ Partial Public Class AufmaßOffen
                             ' comment lines count regardless of the value.
                             If GetCellValueAsDouble(zelle) <> 0 Then AnzahlGefuellterZeilen += 1
                             'Kommentar zählen
-                            Dim sKommentar As String = GetCellCommentAsString(zelle).Trim(Chr(10)).Trim()
+                            Dim sKommentar As String = GetCellCommentAsString(zelle).Trim(vbLf).Trim()
                             If sKommentar <> "" Then
-                                Dim sStringVector() As String = sKommentar.Split(Chr(10))
+                                Dim sStringVector() As String = sKommentar.Split(vbLf)
                                 ' Line count is the number of LF-separated parts after trimming.
                                 ' Example: "a" LF "b" LF gives "a" LF "b", which is 2 lines.
                                 AnzahlGefuellterZeilen += sStringVector.GetUpperBound(0) + 1
                             End If
                             'OZ zählen
-                            sKommentar = GetCellCommentAsString(i_sh, pos(0), pos(1)).Trim(Chr(10)).Trim()
+                            sKommentar = GetCellCommentAsString(i_sh, pos(0), pos(1)).Trim(vbLf).Trim()
                             If sKommentar <> "" Then
-                                Dim sStringVector() As String = sKommentar.Split(Chr(10))
+                                Dim sStringVector() As String = sKommentar.Split(vbLf)
                                 AnzahlGefuellterZeilen += sStringVector.GetUpperBound(0) + 1
                             End If
                             'RaumNr zählen
                             pos = Me.m_layout.GetZelleFürKeyEintrag(zelle, AufmaßLayout.ZellArt.RaumNummer)
                             If pos(0) > 0 Then
-                                sKommentar = GetCellCommentAsString(i_sh, pos(0), pos(1)).Trim(Chr(10)).Trim()
+                                sKommentar = GetCellCommentAsString(i_sh, pos(0), pos(1)).Trim(vbLf).Trim()
                                 If sKommentar <> "" Then
-                                    Dim sStringVector() As String = sKommentar.Split(Chr(10))
+                                    Dim sStringVector() As String = sKommentar.Split(vbLf)
                                     AnzahlGefuellterZeilen += sStringVector.GetUpperBound(0) + 1
                                 End If
                             End If
@@ -207,11 +207,11 @@ Partial Public Class AufmaßOffen
         DIRTYFLAG = True
         ' Excel stores comment line breaks as LF. The input dialog gets CRLF, and the text is
         ' converted back afterwards.
-        If Not oKommentar Is Nothing Then sKommentar = i_target.Comment.Text().Replace(Chr(10), vbCrLf)
+        If Not oKommentar Is Nothing Then sKommentar = i_target.Comment.Text().Replace(vbLf, vbCrLf)
         sKommentar = Nachrichtensteuerung.GetInstance.ErhalteNutzerEingabe("Kommentar", "Kommentar:", sKommentar)
-        sKommentar = sKommentar.Replace(vbCrLf, Chr(10))
+        sKommentar = sKommentar.Replace(vbCrLf, vbLf)
         sKommentar = sKommentar.Replace(vbTab, " ")
-        Dim oStringVektor As String() = sKommentar.Split(Chr(10))
+        Dim oStringVektor As String() = sKommentar.Split(vbLf)
         Dim s As String = ""
         For Each txt In oStringVektor
             ' Wraps at 56 characters. It breaks after the last space within the first 56, and that
@@ -228,16 +228,16 @@ Partial Public Class AufmaßOffen
                     End If
                 Loop
                 txt = txt.Substring(temp.Length)
-                s = s & temp & Chr(10)
+                s = s & temp & vbLf
                 lZeilen += 1
             Loop
-            s = s & txt & Chr(10)
+            s = s & txt & vbLf
             lZeilen += 1
         Next
 
         ' Leading and trailing empty lines are dropped. Empty input removes the existing comment
         ' and adds none.
-        s = s.Trim(Chr(10))
+        s = s.Trim(vbLf)
         i_sh.Unprotect()
         If s = "" Then
             If Not oKommentar Is Nothing Then i_target.Comment.Delete()

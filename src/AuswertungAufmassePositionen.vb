@@ -329,15 +329,15 @@ Public Class AuswertungAufmaßePositionen
                 Dim druck As ExcelDruckLayout = New ExcelDruckLayout()
                 With druck
                     .LeftHeader = New ExcelDruckLayoutString(i_projekt.AN1 &
-                        Chr(13) & i_projekt.AN2, 10,
+                        vbCr & i_projekt.AN2, 10,
                        ExcelDruckLayoutString.ExcelDruckLayoutSchriftart.Arial,
                        ExcelDruckLayoutString.ExcelDruckLayoutDekoration.Fett)
-                    .CenterHeader = New ExcelDruckLayoutString("Gesamtstand" & Chr(13) &
+                    .CenterHeader = New ExcelDruckLayoutString("Gesamtstand" & vbCr &
                        i_überschrift, 12,
                        ExcelDruckLayoutString.ExcelDruckLayoutSchriftart.Arial,
                        ExcelDruckLayoutString.ExcelDruckLayoutDekoration.Fett)
                     .RightHeader = New ExcelDruckLayoutString(i_projekt.BV1 &
-                        Chr(13) & i_projekt.BV2, 10,
+                        vbCr & i_projekt.BV2, 10,
                        ExcelDruckLayoutString.ExcelDruckLayoutSchriftart.Arial,
                        ExcelDruckLayoutString.ExcelDruckLayoutDekoration.Fett)
                     ' &P and &N are Excel header codes for the current page and the page count.

@@ -260,16 +260,16 @@ Public Class AuswertungBlätterPositionenKompakt
         Dim layout = New ExcelDruckLayout
 
         With layout
-            ' ChrW(13) breaks the header text into two lines.
-            .LeftHeader = New ExcelDruckLayoutString(i_projekt.AN1 & ChrW(13) & i_projekt.AN2, _
+            ' vbCr breaks the header text into two lines.
+            .LeftHeader = New ExcelDruckLayoutString(i_projekt.AN1 & vbCr & i_projekt.AN2, _
                                                         10, _
                                                         ExcelDruckLayoutString.ExcelDruckLayoutSchriftart.Arial, _
                                                         ExcelDruckLayoutString.ExcelDruckLayoutDekoration.Fett)
-            .CenterHeader = New ExcelDruckLayoutString("Blattweise Auswertung" & ChrW(13) & i_überschrift, _
+            .CenterHeader = New ExcelDruckLayoutString("Blattweise Auswertung" & vbCr & i_überschrift, _
                                                         12, _
                                                         ExcelDruckLayoutString.ExcelDruckLayoutSchriftart.Arial, _
                                                         ExcelDruckLayoutString.ExcelDruckLayoutDekoration.Fett)
-            .RightHeader = New ExcelDruckLayoutString("vom" & ChrW(13) & i_datum, _
+            .RightHeader = New ExcelDruckLayoutString("vom" & vbCr & i_datum, _
                                                         10, _
                                                         ExcelDruckLayoutString.ExcelDruckLayoutSchriftart.Arial, _
                                                         ExcelDruckLayoutString.ExcelDruckLayoutDekoration.Fett)
