@@ -35,7 +35,7 @@ Partial Public Class AufmaßOffen
                 i_cell.Font.ColorIndex = 1
 
                 Dim PositionsDaten As LVPosition = i_lv.GetPositionOZFormatiert(Position, i_formatter)
-                Dim Pfuscher As Excel.Worksheet = i_cell.Parent
+                Dim blatt As Excel.Worksheet = i_cell.Parent
                 Dim zelle() As Integer
 
                 'Einheit in die zugehörige Zelle
@@ -44,38 +44,38 @@ Partial Public Class AufmaßOffen
                 ' position, so the field is skipped. Values are written only when they differ from
                 ' the cell. Prices and quantity are compared as exact doubles.
                 If zelle(0) > 0 AndAlso zelle(1) > 0 Then
-                    If WorksheetFunktionen.GetCellValueAsString(Pfuscher, zelle(0), zelle(1)) <> PositionsDaten.Einheit Then
-                        DirectCast(Pfuscher.Cells(zelle(0), zelle(1)), Excel.Range).Value = PositionsDaten.Einheit
+                    If WorksheetFunktionen.GetCellValueAsString(blatt, zelle(0), zelle(1)) <> PositionsDaten.Einheit Then
+                        DirectCast(blatt.Cells(zelle(0), zelle(1)), Excel.Range).Value = PositionsDaten.Einheit
                     End If
                 End If
 
                 'Kurztext in die zugehörige Zelle
                 zelle = m_layout.GetZelleFürKeyZellArt(ZellArt.LVKurzbeschreibung, i_cell, ZellArt.LVPosition)
                 If zelle(0) > 0 AndAlso zelle(1) > 0 Then
-                    If WorksheetFunktionen.GetCellValueAsString(Pfuscher, zelle(0), zelle(1)) <> PositionsDaten.KurzText Then
-                        DirectCast(Pfuscher.Cells(zelle(0), zelle(1)), Excel.Range).Value = PositionsDaten.KurzText
+                    If WorksheetFunktionen.GetCellValueAsString(blatt, zelle(0), zelle(1)) <> PositionsDaten.KurzText Then
+                        DirectCast(blatt.Cells(zelle(0), zelle(1)), Excel.Range).Value = PositionsDaten.KurzText
                     End If
                 End If
 
                 'Einzelpreis in die zugehörige Zelle
                 zelle = m_layout.GetZelleFürKeyZellArt(ZellArt.LVEinzelpreis, i_cell, ZellArt.LVPosition)
                 If zelle(0) > 0 AndAlso zelle(1) > 0 Then
-                    If WorksheetFunktionen.GetCellValueAsDouble(Pfuscher, zelle(0), zelle(1)) <> PositionsDaten.Einzelpreis Then
-                        DirectCast(Pfuscher.Cells(zelle(0), zelle(1)), Excel.Range).Value = PositionsDaten.Einzelpreis
+                    If WorksheetFunktionen.GetCellValueAsDouble(blatt, zelle(0), zelle(1)) <> PositionsDaten.Einzelpreis Then
+                        DirectCast(blatt.Cells(zelle(0), zelle(1)), Excel.Range).Value = PositionsDaten.Einzelpreis
                     End If
                 End If
                 'Gesamtpreis in die zugehörige Zelle
                 zelle = m_layout.GetZelleFürKeyZellArt(ZellArt.LVGesamtpreis, i_cell, ZellArt.LVPosition)
                 If zelle(0) > 0 AndAlso zelle(1) > 0 Then
-                    If WorksheetFunktionen.GetCellValueAsDouble(Pfuscher, zelle(0), zelle(1)) <> PositionsDaten.Gesamtpreis Then
-                        DirectCast(Pfuscher.Cells(zelle(0), zelle(1)), Excel.Range).Value = PositionsDaten.Gesamtpreis
+                    If WorksheetFunktionen.GetCellValueAsDouble(blatt, zelle(0), zelle(1)) <> PositionsDaten.Gesamtpreis Then
+                        DirectCast(blatt.Cells(zelle(0), zelle(1)), Excel.Range).Value = PositionsDaten.Gesamtpreis
                     End If
                 End If
                 'Mengen in die zugehörige Zelle
                 zelle = m_layout.GetZelleFürKeyZellArt(ZellArt.LVMenge, i_cell, ZellArt.LVPosition)
                 If zelle(0) > 0 AndAlso zelle(1) > 0 Then
-                    If WorksheetFunktionen.GetCellValueAsDouble(Pfuscher, zelle(0), zelle(1)) <> PositionsDaten.MengeLV Then
-                        DirectCast(Pfuscher.Cells(zelle(0), zelle(1)), Excel.Range).Value = PositionsDaten.MengeLV
+                    If WorksheetFunktionen.GetCellValueAsDouble(blatt, zelle(0), zelle(1)) <> PositionsDaten.MengeLV Then
+                        DirectCast(blatt.Cells(zelle(0), zelle(1)), Excel.Range).Value = PositionsDaten.MengeLV
                     End If
                 End If
                 ergebnis = True
@@ -119,42 +119,42 @@ Partial Public Class AufmaßOffen
 
 
     Public Sub SetzeWerteProjektNameANBV(i_projektName As String, i_AN1 As String, i_AN2 As String, i_BV1 As String, i_BV2 As String)
-        Dim Pfuscher As Excel.Worksheet = m_wb.Sheets(1)
+        Dim blatt As Excel.Worksheet = m_wb.Sheets(1)
         ' Sheet 1 is unprotected for the writes and protected again at the end. Each field has its
         ' own Try, so a field the layout cannot resolve is skipped without stopping the others.
-        Pfuscher.Unprotect()
+        blatt.Unprotect()
 
         'Projektname
         Try
-            Pfuscher.Range(m_layout.GetZellBereich(ZellArt.ProjektName).GetRangeString).Value = i_projektName
+            blatt.Range(m_layout.GetZellBereich(ZellArt.ProjektName).GetRangeString).Value = i_projektName
         Catch
         End Try
         'Bauvorhaben 1
         Try
-            Pfuscher.Range(m_layout.GetZellBereich(ZellArt.Bauvorhaben1).GetRangeString).Value = i_BV1
+            blatt.Range(m_layout.GetZellBereich(ZellArt.Bauvorhaben1).GetRangeString).Value = i_BV1
         Catch
         End Try
         'Bauvorhaben 2
         Try
-            Pfuscher.Range(m_layout.GetZellBereich(ZellArt.Bauvorhaben2).GetRangeString).Value = i_BV2
+            blatt.Range(m_layout.GetZellBereich(ZellArt.Bauvorhaben2).GetRangeString).Value = i_BV2
         Catch
         End Try
         'Auftragnehmer1
 
         Try
-            Pfuscher.Range(m_layout.GetZellBereich(ZellArt.Auftragnehmer1).GetRangeString).Value = i_AN1
+            blatt.Range(m_layout.GetZellBereich(ZellArt.Auftragnehmer1).GetRangeString).Value = i_AN1
         Catch
         End Try
 
         'Auftragnehmer2
         Try
-            Pfuscher.Range(m_layout.GetZellBereich(ZellArt.Auftragnehmer2).GetRangeString).Value = i_AN2
+            blatt.Range(m_layout.GetZellBereich(ZellArt.Auftragnehmer2).GetRangeString).Value = i_AN2
         Catch
         End Try
 
 
-        Pfuscher.Protect()
-        Pfuscher = Nothing
+        blatt.Protect()
+        blatt = Nothing
     End Sub
 
     Private Sub FindeLetzteBelegtePositionszelle(ByRef i_blatt As Integer, ByRef i_zeile As Integer, ByRef i_spalte As Integer)
@@ -251,9 +251,9 @@ Partial Public Class AufmaßOffen
             End If
 
             'Position setzen
-            Dim Pfuscher As Excel.Worksheet = m_wb.Sheets(blattNummer)
+            Dim blatt As Excel.Worksheet = m_wb.Sheets(blattNummer)
             Dim zelle As Excel.Range = DirectCast(m_wb.Sheets(blattNummer), Excel.Worksheet).Cells(letzteZeile, letzteSpalte)
-            FülleLVPositionsfelder(Pfuscher, zelle, LVPos)
+            FülleLVPositionsfelder(blatt, zelle, LVPos)
             If m_layout.PositionenInSpalten Then
                 letzteSpalte += 1
             Else
@@ -472,9 +472,9 @@ Partial Public Class AufmaßOffen
                     End If
                 End If
             End While
-            Dim Pfuscher As Excel.Worksheet = m_wb.Sheets(i_blatt)
+            Dim blatt As Excel.Worksheet = m_wb.Sheets(i_blatt)
             Dim zelle As Excel.Range = DirectCast(m_wb.Sheets(i_blatt), Excel.Worksheet).Cells(letzteZeile, letzteSpalte)
-            FülleRaumfelder(Pfuscher, zelle, Raum)
+            FülleRaumfelder(blatt, zelle, Raum)
         Next
         Return xresult
     End Function
