@@ -194,20 +194,20 @@ Public Class AuswertungFormatierer
         ' sheet columns carries only i_spaltenProBlock - i_anzLeerSpalten data columns, and the
         ' integer division drops a partial block. Example: max 100, zusatz 0, kopf 2, block 10,
         ' leer 2 gives (99 \ 10) * 8 + 2 = 74.
-        Dim i_spaltenWarumIstDasPlus1Am_Anfang = (((i_maxSpalten - i_zusatzSpalten - i_kopfspalten + 1) \ i_spaltenProBlock - 0) * (i_spaltenProBlock - i_anzLeerSpalten)) + i_kopfspalten + i_zusatzSpalten 'Anzahl der Spalten die maximal von der Haupttabelle dargestellt werden sollen
+        Dim i_maxHaupttabellenSpalten = (((i_maxSpalten - i_zusatzSpalten - i_kopfspalten + 1) \ i_spaltenProBlock - 0) * (i_spaltenProBlock - i_anzLeerSpalten)) + i_kopfspalten + i_zusatzSpalten 'Anzahl der Spalten die maximal von der Haupttabelle dargestellt werden sollen
 
-        If i_haupttabellenSpalten > i_spaltenWarumIstDasPlus1Am_Anfang Then
+        If i_haupttabellenSpalten > i_maxHaupttabellenSpalten Then
             '------------------------------
             'Matrix muss unterteilt werden
             '------------------------------
-            i_haupttabelle = New String(i_table.GetUpperBound(0), i_spaltenWarumIstDasPlus1Am_Anfang - 1) {} 'Arraygrößen über- und untenrum angleichen
+            i_haupttabelle = New String(i_table.GetUpperBound(0), i_maxHaupttabellenSpalten - 1) {} 'Arraygrößen über- und untenrum angleichen
             ' The remainder holds every column from the split index onward, with the first
             ' i_kopfspalten columns repeated in front. The zusatz columns are not repeated.
-            i_nebentabelle = New String(i_table.GetUpperBound(0), i_table.GetUpperBound(1) - i_spaltenWarumIstDasPlus1Am_Anfang + i_kopfspalten) {}
+            i_nebentabelle = New String(i_table.GetUpperBound(0), i_table.GetUpperBound(1) - i_maxHaupttabellenSpalten + i_kopfspalten) {}
 
             'Haupttabelle befüllen
             For i_haupttabellenZeilen = 0 To i_table.GetUpperBound(0)
-                For i_haupttabellenSpalten = 0 To i_spaltenWarumIstDasPlus1Am_Anfang - 1
+                For i_haupttabellenSpalten = 0 To i_maxHaupttabellenSpalten - 1
                     i_haupttabelle(i_haupttabellenZeilen, i_haupttabellenSpalten) = i_table(i_haupttabellenZeilen, i_haupttabellenSpalten)
                 Next
             Next
@@ -220,8 +220,8 @@ Public Class AuswertungFormatierer
             Next
 
             For i_haupttabellenZeilen = 0 To i_table.GetUpperBound(0)
-                For zeile = i_spaltenWarumIstDasPlus1Am_Anfang To i_table.GetUpperBound(1)
-                    i_nebentabelle(i_haupttabellenZeilen, zeile - i_spaltenWarumIstDasPlus1Am_Anfang + i_kopfspalten) = i_table(i_haupttabellenZeilen, zeile)
+                For zeile = i_maxHaupttabellenSpalten To i_table.GetUpperBound(1)
+                    i_nebentabelle(i_haupttabellenZeilen, zeile - i_maxHaupttabellenSpalten + i_kopfspalten) = i_table(i_haupttabellenZeilen, zeile)
                 Next
             Next
 
