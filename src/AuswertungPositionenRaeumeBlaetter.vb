@@ -179,35 +179,35 @@ Public Class AuswertungPositionenRäumeBlätter
                 Dim letze_spalte As String = CType(.Cells(5, ganz_rechts - 1), Excel.Range).Address.ToString
 
                 'Summenformeln einfügen
-                Dim letze_zeile As Excel.Range
+                Dim summenspalte As Excel.Range
                 If splitnummer = 1 Then
-                    letze_zeile = .Range(.Cells(5, ganz_rechts), .Cells(ganz_unten, ganz_rechts))
+                    summenspalte = .Range(.Cells(5, ganz_rechts), .Cells(ganz_unten, ganz_rechts))
                     ' Each cell is rounded to the configured decimals before summing, so the
                     ' subtotal matches the shown values. With 2 decimals, 1.004 + 1.004 gives
                     ' 2.00, not the 2.01 that rounding 2.008 would give. With the dollar signs
                     ' stripped, row 5 gets D5:M5 and row 6 gets D6:M6.
-                    letze_zeile.Formula = "=sumproduct(round(D5:" _
+                    summenspalte.Formula = "=sumproduct(round(D5:" _
                                             & letze_spalte.Replace("$", "") _
                                             & "," _
                                             & Benutzereinstellungen.GetInstance.NachkommastellenMengen _
                                             & "))"
-                    letze_zeile.Columns.AutoFit()
-                    letze_zeile = Nothing
+                    summenspalte.Columns.AutoFit()
+                    summenspalte = Nothing
                 Else
-                    letze_zeile = .Range(.Cells(5, ganz_rechts), .Cells(ganz_unten, ganz_rechts))
+                    summenspalte = .Range(.Cells(5, ganz_rechts), .Cells(ganz_unten, ganz_rechts))
                     ' From the second sheet on, each row adds the previous sheet's subtotal in the
                     ' same row. The reference such as "M5" has no dollar signs, so filling rows 5
                     ' to the bottom shifts it to M6, M7 and so on. The last sheet's column
                     ' therefore holds the row total over all sheets, which requires the rows to
                     ' line up on every sheet.
-                    letze_zeile.Formula = "='" & vorheriges_worksheet & "'!" & vorherige_spalte & "5" _
+                    summenspalte.Formula = "='" & vorheriges_worksheet & "'!" & vorherige_spalte & "5" _
                                             & "+sumproduct(round(D5:" _
                                             & letze_spalte.Replace("$", "") _
                                             & "," _
                                             & Benutzereinstellungen.GetInstance.NachkommastellenMengen _
                                             & "))"
-                    letze_zeile.Columns.AutoFit()
-                    letze_zeile = Nothing
+                    summenspalte.Columns.AutoFit()
+                    summenspalte = Nothing
                 End If
 
                 'Schriften
