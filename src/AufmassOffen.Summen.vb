@@ -166,7 +166,6 @@ Partial Public Class AufmaßOffen
                         ' Borders are left out so the target sheet keeps its own border layout.
                         .Range(rangeZiel).PasteSpecial(Excel.XlPasteType.xlPasteAllExceptBorders, Excel.XlPasteSpecialOperation.xlPasteSpecialOperationNone) 'z.B. Pfeile!
                     End With
-                    i_ws.Protect()
                 Catch ex As Exception
                     m_logger.SendeDebugNachricht("AufmaßOffen", "Kopiere Bereich von " & rangeKopie & " auf " & rangeZiel & " ist fehlgeschlagen!", Nachrichtensteuerung.NachrichtenStil.Fehler)
                     m_logger.SendeDebugException(ex)
