@@ -262,8 +262,6 @@ Public Class AufmaßLayout
         Dim l_serializer = New XmlSerializer(Me.GetType)
         Using l_writer = New System.IO.StreamWriter(i_dateiname)
             l_serializer.Serialize(l_writer, Me)
-            l_writer.Flush()
-            l_writer.Close()
         End Using
     End Sub
     Public Sub New()
