@@ -64,17 +64,21 @@ Partial Public Class BenutzerOberflaecheRibbon
         ' switches them back on.
         g_ExcelApplication.EnableEvents = False
         Dim m As Microsoft.Office.Interop.Excel.Workbook = g_ExcelApplication.ActiveWorkbook
-        Dim b As Microsoft.Office.Interop.Excel.Worksheet = CType(m.ActiveSheet, Microsoft.Office.Interop.Excel.Worksheet)
-        Dim r As Microsoft.Office.Interop.Excel.Range = CType(g_ExcelApplication.Selection, Microsoft.Office.Interop.Excel.Range)
+        Dim b As Microsoft.Office.Interop.Excel.Worksheet = Nothing
+        Dim r As Microsoft.Office.Interop.Excel.Range = Nothing
         Try
+            ' Cast inside the Try: a chart sheet or a selected shape throws here, and Finally
+            ' still switches events back on.
+            b = CType(m.ActiveSheet, Microsoft.Office.Interop.Excel.Worksheet)
+            r = CType(g_ExcelApplication.Selection, Microsoft.Office.Interop.Excel.Range)
             m_controler.Positionsauswahl(m, b, r, selectedId)
         Catch ex As Exception
             m_logger.SendeDebugNachricht("Positionsauswahl", ex.Message, Nachrichtensteuerung.NachrichtenStil.Fehler)
         Finally
             ' Releases the references in reverse order of acquisition, on every path out of the
             ' Try.
-            If System.Runtime.InteropServices.Marshal.IsComObject(r) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(r)
-            If System.Runtime.InteropServices.Marshal.IsComObject(b) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(b)
+            If r IsNot Nothing AndAlso System.Runtime.InteropServices.Marshal.IsComObject(r) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(r)
+            If b IsNot Nothing AndAlso System.Runtime.InteropServices.Marshal.IsComObject(b) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(b)
             If System.Runtime.InteropServices.Marshal.IsComObject(m) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(m)
             g_ExcelApplication.EnableEvents = True
         End Try
@@ -82,14 +86,16 @@ Partial Public Class BenutzerOberflaecheRibbon
     Friend Sub RibbonRaumDropdownClick(ByVal selectedId As String)
         g_ExcelApplication.EnableEvents = False
         Dim m As Microsoft.Office.Interop.Excel.Workbook = g_ExcelApplication.ActiveWorkbook
-        Dim b As Microsoft.Office.Interop.Excel.Worksheet = CType(m.ActiveSheet, Microsoft.Office.Interop.Excel.Worksheet)
-        Dim r As Microsoft.Office.Interop.Excel.Range = CType(g_ExcelApplication.Selection, Microsoft.Office.Interop.Excel.Range)
+        Dim b As Microsoft.Office.Interop.Excel.Worksheet = Nothing
+        Dim r As Microsoft.Office.Interop.Excel.Range = Nothing
         Try
+            b = CType(m.ActiveSheet, Microsoft.Office.Interop.Excel.Worksheet)
+            r = CType(g_ExcelApplication.Selection, Microsoft.Office.Interop.Excel.Range)
             m_controler.Raumauswahl(m, b, r, selectedId)
         Catch ex As Exception
         Finally
-            If System.Runtime.InteropServices.Marshal.IsComObject(r) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(r)
-            If System.Runtime.InteropServices.Marshal.IsComObject(b) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(b)
+            If r IsNot Nothing AndAlso System.Runtime.InteropServices.Marshal.IsComObject(r) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(r)
+            If b IsNot Nothing AndAlso System.Runtime.InteropServices.Marshal.IsComObject(b) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(b)
             If System.Runtime.InteropServices.Marshal.IsComObject(m) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(m)
             g_ExcelApplication.EnableEvents = True
         End Try
@@ -366,9 +372,10 @@ Partial Public Class BenutzerOberflaecheRibbon
     Friend Sub OnChangePositionsFilter(ByRef Ctrl As Office.IRibbonControl, ByVal strText As String)
         Select Case Ctrl.Id
             Case "positionsfilter"
-                ' Stored with * on both sides, then the position list is rebuilt through the
-                ' ribbon callbacks.
+                ' Stored with * on both sides, then the position list is rebuilt from its first
+                ' page through the ribbon callbacks.
                 m_filterText = "*" + strText + "*"
+                m_posOffset = -1
                 PositionsauswahlAktualisieren()
         End Select
     End Sub

@@ -518,7 +518,8 @@ Public Class AufmassBlattTests
                Assert.Equal({"Position wählen", "vorherige Positionen...", "1.2.999. - Leuchte 999", "1.2.1000. - Leuchte 1000"}, Einträge(Positionen))
                Wähle(Positionen, "vorherige Positionen...")
                Assert.Equal("1.2.1. - Leuchte 1", Einträge(Positionen)(1))
-               ' The filter narrows the list to matching short texts.
+               ' The filter narrows the list to matching short texts, from the first page on.
+               Wähle(Positionen, "weitere Positionen...")
                AddIn.OnChangePositionsFilter(New Steuerelement("positionsfilter"), "Leuchte 99")
                Assert.Equal(12, Einträge(Positionen).Count)
                AddIn.OnChangePositionsFilter(New Steuerelement("positionsfilter"), "")
