@@ -23,9 +23,10 @@ Class DA11Importeur
 
             If TypeOf Z11 Is ZeileDA11ZA00 Then
                 Dim Z00 As ZeileDA11ZA00 = CType(Z11, ZeileDA11ZA00)
-                If Z00.OZMaske.Trim = "" AndAlso
-                    i_daten.GetFormatter.GetMaskStringGAEB <> "1122PPPPI" AndAlso
-                    i_daten.GetFormatter.GetMaskStringGAEB <> Z00.OZMaske Then
+                ' A blank mask (REB 1979) stands for 1122PPPPI; a written one is 0-padded.
+                If (Z00.OZMaske.Trim = "" AndAlso
+                    i_daten.GetFormatter.GetMaskStringGAEB <> "1122PPPPI") OrElse (Z00.OZMaske.Trim <> "" AndAlso
+                    i_daten.GetFormatter.GetShortMaskStringGAEB <> Z00.OZMaske.TrimEnd(" "c, "0"c)) Then
                     If Nachrichtensteuerung.GetInstance.ErwarteNutzerAntwort("Das OZ-Format der zu importierenden Datei stimmt nicht mit dem OZ-Format des Projekts überein! Soll der Import trotzdem fortgesetzt werden? Ordnungszahlen könnten dadurch im falschen Format importiert werden.", Nachrichtensteuerung.AntwortArt.JaNein) = Nachrichtensteuerung.Antwort.Nein Then
                         ret = -1
                         GoTo abbruch

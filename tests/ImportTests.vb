@@ -247,6 +247,17 @@ Public Class ImportTests
                Klick("da11importieren")
                Assert.StartsWith("Das OZ-Format der zu importierenden Datei stimmt nicht mit dem OZ-Format des Projekts überein!", Meldungen.Single)
                Assert.Null(ws.Range("D8").Value)
+               ' So does a file whose own OZ format (REB 2009) differs.
+               Meldungen.Clear()
+               Dim zeilen As String() = File.ReadAllLines(Datei("aufmass.d11"))
+               zeilen(0) = zeilen(0).Substring(0, 71) & "1122PPPPI"
+               Dim maske As String = Path.Combine(ordner, "maske.d11")
+               File.WriteAllLines(maske, zeilen)
+               Antworte(maske)
+               Quittiere(DialogResult.No)
+               Klick("da11importieren")
+               Assert.StartsWith("Das OZ-Format der zu importierenden Datei stimmt nicht mit dem OZ-Format des Projekts überein!", Meldungen.Single)
+               Assert.Null(ws.Range("D8").Value)
 
                ' No line to import: the reasons by line number; the cancelled line is left out.
                Meldungen.Clear()
