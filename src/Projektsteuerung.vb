@@ -215,8 +215,7 @@ Public Class Projektsteuerung
                             ' The workbook is taken out of the project before it is saved under
                             ' the new name.
                             prj.SchließeDatei(i_wb, True)
-                            ' Only the file name is passed here, without the folder.
-                            i_wb.SaveAs(newfilename, Excel.XlWindowState.xlNormal)
+                            i_wb.SaveAs(speichername, Excel.XlWindowState.xlNormal)
                             Return AufmaßÖffnenResultat.OhneEvents
                         Case Nachrichtensteuerung.Antwort.Abbrechen
                             Return AufmaßÖffnenResultat.MitEvents
@@ -229,6 +228,7 @@ Public Class Projektsteuerung
                 If (antwort = Nachrichtensteuerung.Antwort.Nein) Then
                     Return AufmaßÖffnenResultat.MitEvents
                 Else
+                    prj.SchließeDatei(i_wb, True)
                     i_wb.SaveAs(speichername, Excel.XlWindowState.xlNormal)
                     Return AufmaßÖffnenResultat.OhneEvents
                 End If

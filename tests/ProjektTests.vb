@@ -75,6 +75,28 @@ Public Class ProjektTests
     End Sub
 
     <Fact>
+    Public Sub SpeichernInEinenAnderenOrdnerNimmtDieMappeAusDemProjekt()
+        Im(Sub()
+               Dim ordner As String = NeuesProjekt("Museum")
+               Dim wb As Excel.Workbook = App.ActiveWorkbook
+               Klick("lvzeigen")
+               wb.Activate()
+               AntworteEingabe("Speichern unter", Path.Combine(NeuerOrdner(), "Museum_Kopie.xls"))
+               Quittiere(DialogResult.Yes)
+               wb.SaveAsByUser()
+               Assert.Contains("Da die Datei in einem anderen Ordner gespeichert wird, bleibt sie nicht Teil des Projekts! Soll der Vorgang fortgesetzt werden?", Meldungen)
+               ' Closing the LV, the project's last open workbook, releases the project.
+               Schließe(ordner)
+               Dim amxml As String = Path.Combine(ordner, "Museum.amxml")
+               File.WriteAllText(amxml, File.ReadAllText(amxml).Replace("<AN1>B-4711</AN1>", "<AN1>B-0815</AN1>"))
+               wb = App.Workbooks.Open(Path.Combine(ordner, "Museum_Aufmaß1.xls"))
+               Assert.Equal("B-0815", CType(wb.Sheets(1), Excel.Worksheet).Range("F1").Value)
+               Schließe(ordner)
+               App.Workbooks("Museum_Kopie.xls").Close(False)
+           End Sub)
+    End Sub
+
+    <Fact>
     Public Sub SchließenFragtNachDemSpeichernUndGibtDasProjektFrei()
         Im(Sub()
                Dim ordner As String = NeuesProjekt("Kirche")
