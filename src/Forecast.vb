@@ -130,7 +130,7 @@ Public Class Forecast
     ''' </summary>
     Public Sub SynchronisiereForecastMitLV(ByRef i_dateinameMitPfad As String, ByRef i_lv As LV, ByRef i_formatter As OZFormatter, ByRef i_anz_aufmasse As Integer, ByRef i_fehlerliste As List(Of String))
         '** Lese das Forecast aus **'
-        Einlesen(i_dateinameMitPfad, i_formatter, i_anz_aufmasse)
+        Einlesen(i_dateinameMitPfad, i_formatter, i_anz_aufmasse, i_fehlerliste)
 
         '** Ergänze LV-Positionen, die nicht im Forecast aufgeführt sind **'
         For Each lvPosition In i_lv.GetPositionen
@@ -167,9 +167,7 @@ Public Class Forecast
 #End Region
 
 #Region "Einlesen"
-    Private Sub Einlesen(ByRef i_dateinameMitPfad As String, ByRef i_formatter As OZFormatter, ByRef i_anz_aufmasse As Integer)
-        Dim strFehlerliste As New List(Of String)
-
+    Private Sub Einlesen(ByRef i_dateinameMitPfad As String, ByRef i_formatter As OZFormatter, ByRef i_anz_aufmasse As Integer, ByRef strFehlerliste As List(Of String))
         ' An open workbook takes precedence over the file path. Only the closed path uses
         ' i_anz_aufmasse to size the read range.
         If IstOffen() Then
@@ -254,7 +252,7 @@ Public Class Forecast
                     'Hash-Index ist OZGAEB
                     Try
                         m_forecast.Add(Forecast_ZeilenPosition.OZGAEB, Forecast_ZeilenPosition)
-                    Catch ex As LV.LVException
+                    Catch ex As ArgumentException
                         i_fehlerListe.Add("Zeile " & zeile.ToString & ", Position " & formattedOZ & ": " & ex.Message)
                         nachrichtensteuerung.SendeDebugNachricht("Forecast über SQL", ex.Message, Nachrichtensteuerung.NachrichtenStil.Fehler)
                     End Try
@@ -311,7 +309,7 @@ Public Class Forecast
                             'Hash-Index ist OZGAEB
                             Try
                                 m_forecast.Add(Forecast_ZeilenPosition.OZGAEB, Forecast_ZeilenPosition)
-                            Catch ex As LV.LVException
+                            Catch ex As ArgumentException
                                 i_strFehlerliste.Add("Zeile " & zeile.ToString & ", Position " & formated_oz & ": " & ex.Message)
                             End Try
 

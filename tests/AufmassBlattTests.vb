@@ -313,6 +313,27 @@ Public Class AufmassBlattTests
     ' ---- rules the jobs rest on ----
 
     <Fact>
+    Public Sub ForecastZeilenMitFalscherOderDoppelterOZWerdenGemeldet()
+        Im(Sub()
+               NeuesProjekt("Prognose")
+               Klick("forecastzeigen")
+               ' Below the two positions: one of them again, and an OZ of another format.
+               Dim fs As Excel.Worksheet = App.ActiveSheet
+               fs.Range("G4").TypeIn("3")
+               fs.Range("A5").TypeIn("1.2.20.")
+               fs.Range("A6").TypeIn("A.B")
+               Dim fehler As List(Of String) = Fehlerliste()
+               App.ActiveWorkbook.Save()
+               Assert.Equal(3, fehler.Count)
+               Assert.StartsWith("Folgende Forecast-Werte konnten nicht eingelesen werden!", fehler(0))
+               Assert.StartsWith("Zeile 5, Position 1.2.20.: ", fehler(1))
+               Assert.StartsWith("Zeile 6: Die Ordnungszahl A.B entspricht nicht", fehler(2))
+               ' The other rows are read all the same.
+               Assert.Equal(3.0, fs.Range("G4").Value)
+           End Sub)
+    End Sub
+
+    <Fact>
     Public Sub GesperrtesAufmaßVerweigertJedeÄnderung()
         Im(Sub()
                NeuesProjekt("Verweigert")

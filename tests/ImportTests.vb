@@ -51,17 +51,6 @@ Public Class ImportTests
             Invoke(f.dgvTabelle, {New DataGridViewCellEventArgs(1, zeile)})
     End Sub
 
-    ''' <summary>The next error list is confirmed; the list returned then holds its heading and lines.</summary>
-    Private Shared Function Fehlerliste() As List(Of String)
-        Dim text As New List(Of String)
-        Antworte(Of frmFehlerliste)(Sub(f)
-                                        text.Add(f.lblBeschreibung.Text)
-                                        text.AddRange(f.txtFehler.Lines.Where(Function(z) z <> ""))
-                                        f.btnOK.PerformClick()
-                                    End Sub)
-        Return text
-    End Function
-
     ''' <summary>Closes a project workbook as the user does, without saving.</summary>
     Private Shared Sub Schließe(ByVal wb As Excel.Workbook)
         wb.Activate()
@@ -234,11 +223,14 @@ Public Class ImportTests
     Public Sub DA11OhneImportierbareZeilenUndMitFremdemOZFormat()
         Im(Sub()
                Dim ordner As String = NeuesProjekt("DA11Regeln")
-               ' The project's OZ format changed to one without index: opening lists the LV, which no longer fits.
+               ' The project's OZ format changed to one without index: opening lists the LV, then
+               ' twice the Forecast rows (after the LV and for the Forecast), which no longer fit.
                Schließe(App.ActiveWorkbook)
                Dim amxml As String = Path.Combine(ordner, "DA11Regeln.amxml")
                File.WriteAllText(amxml, File.ReadAllText(amxml).Replace("<OZMaske>1122PPPPI</OZMaske>", "<OZMaske>1122PPPP</OZMaske>"))
-               Fehlerliste()
+               For i As Integer = 1 To 3
+                   Fehlerliste()
+               Next
                Dim wb As Excel.Workbook = App.Workbooks.Open(Path.Combine(ordner, "DA11Regeln_Aufmaß1.xls"))
                Dim ws As Excel.Worksheet = wb.Sheets(1)
                ' A file without OZ format of its own asks first; No stops the import.

@@ -199,6 +199,17 @@ Public MustInherit Class Umgebung
         Return Path.Combine(ordner, name)
     End Function
 
+    ''' <summary>The next error list is confirmed; the list returned then holds its heading and lines.</summary>
+    Protected Shared Function Fehlerliste() As List(Of String)
+        Dim text As New List(Of String)
+        Antworte(Of frmFehlerliste)(Sub(f)
+                                        text.Add(f.lblBeschreibung.Text)
+                                        text.AddRange(f.txtFehler.Lines.Where(Function(z) z <> ""))
+                                        f.btnOK.PerformClick()
+                                    End Sub)
+        Return text
+    End Function
+
     ''' <summary>
     ''' The next file dialog, also one the add-in makes on the spot, gets this file name and its
     ''' open or save button is pressed.
