@@ -449,8 +449,9 @@ Public Class X31Exporteur
 
         ' Counters are kept per sheet, indexed by sheet number. Entries never set hold Nothing,
         ' which CInt turns into 0, so a sheet without a record starts again at column 1.
-        ReDim f_wert_spalte(m_projekt.m_aufmaße.Count * l_daten.Item(l_daten.Count - 1).GetAttribut(Of AttributBlattNummer).Wert * l_daten.Count)
-        ReDim f_wert_index(m_projekt.m_aufmaße.Count * l_daten.Item(l_daten.Count - 1).GetAttribut(Of AttributBlattNummer).Wert * l_daten.Count)
+        Dim l_höchstesBlatt As Integer = l_daten.Max(Function(p) p.GetAttribut(Of AttributBlattNummer).Wert)
+        ReDim f_wert_spalte(m_projekt.m_aufmaße.Count * l_höchstesBlatt * l_daten.Count)
+        ReDim f_wert_index(m_projekt.m_aufmaße.Count * l_höchstesBlatt * l_daten.Count)
 
 
         For Each l_auswertePosition In l_daten
@@ -555,11 +556,12 @@ Public Class X31Exporteur
 
                     'neues Item aufmachen
                     l_xml_writer.WriteStartElement("Item")
-                    l_xml_writer.WriteAttributeString("ID", GetID(l_Aufmaßnummer, l_Stufentrennung, i))
+                    ' When only the index changed, the ID takes the index part too, so it stays
+                    ' unique.
+                    l_xml_writer.WriteAttributeString("ID", GetID(l_Aufmaßnummer, l_Stufentrennung, If(l_freeze_index > -1, i + 1, i)))
                     l_xml_writer.WriteAttributeString("RNoPart", l_OZ)
-                    ' Here RNoIndex is written only when the index part alone changed; the first
-                    ' Item writes it whenever that part is non-empty.
-                    If l_freeze_index > -1 AndAlso Me.m_formatter.HatIndex Then
+                    ' RNoIndex is left out when the index part is empty, as for the first Item.
+                    If Me.m_formatter.HatIndex Then
                         If l_Stufentrennung(i + 1) <> "" Then
                             l_xml_writer.WriteAttributeString("RNoIndex", l_Stufentrennung(i + 1))
                         End If

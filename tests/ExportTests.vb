@@ -230,6 +230,39 @@ Public Class ExportTests
     End Sub
 
     <Fact>
+    Public Sub X31MitIndexUndÜberMehrereBlätter()
+        Im(Sub()
+               ' The sample LV's first position as 1.2.10.A and 1.2.10.B, and its second as 1.2.20.C.
+               Dim zeilen As String() = File.ReadAllLines(Datei("lv90.d81"))
+               Dim ordner As String = NeuerOrdner()
+               Dim lv As String = Path.Combine(ordner, "index.d81")
+               File.WriteAllLines(lv, zeilen.Take(2).Concat(
+                   {"A", "B"}.SelectMany(Function(i) zeilen.Skip(2).Take(2).Select(Function(z) If(z.StartsWith("21"), z.Substring(0, 10) & i & z.Substring(11), z)))).Concat(
+                   zeilen.Skip(5).Take(2).Select(Function(z) If(z.StartsWith("21"), z.Substring(0, 10) & "C" & z.Substring(11), z))).Concat({zeilen.Last}))
+               Benutzereinstellungen.GetInstance().StandardOrdner = ordner
+               Antworte(Of frmNeuesProjekt)(Sub(f)
+                                                Antworte(lv)
+                                                f.btnLV.PerformClick()
+                                                f.txtAN2.Text = "Index"
+                                                f.ValidateChildren()
+                                                f.btnOK.PerformClick()
+                                            End Sub)
+               Klick("neuesprojekt")
+               ' The last position by number lies on the first sheet, the others on the fifth.
+               Tippe("F4", "1.2.20.C", "F8", "1")
+               For i As Integer = 1 To 4
+                   Klick("neuesblatt")
+               Next
+               Tippe("D4", "1.2.10.A", "E4", "1.2.10.B", "D8", "2", "E8", "3")
+               Exportiere(ordner, "X31lang", "Index.x31", Sub(f) f.cbxKommentare.Checked = True)
+               Assert.StartsWith("Der X31-Export ist abgeschlossen!", Meldungen.Single())
+               Dim posten As IEnumerable(Of XElement) = XDocument.Load(Path.Combine(ordner, "Index.x31")).Descendants(G + "Item")
+               Assert.Equal({"A", "B", "C"}, posten.Select(Function(p) p.Attribute("RNoIndex")?.Value))
+               Assert.Equal(3, posten.Select(Function(p) p.Attribute("ID").Value).Distinct().Count())
+           End Sub)
+    End Sub
+
+    <Fact>
     Public Sub FormelnUndKommentareAlsDA11Text()
         Im(Sub()
                Dim ordner As String = NeuesProjekt("Formeln")
