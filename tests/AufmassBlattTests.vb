@@ -313,6 +313,27 @@ Public Class AufmassBlattTests
     ' ---- rules the jobs rest on ----
 
     <Fact>
+    Public Sub ForecastZeilenMitFalscherOderDoppelterOZWerdenGemeldet()
+        Im(Sub()
+               NeuesProjekt("Prognose")
+               Klick("forecastzeigen")
+               ' Below the two positions: one of them again, and an OZ of another format.
+               Dim fs As Excel.Worksheet = App.ActiveSheet
+               fs.Range("G4").TypeIn("3")
+               fs.Range("A5").TypeIn("1.2.20.")
+               fs.Range("A6").TypeIn("A.B")
+               Dim fehler As List(Of String) = Fehlerliste()
+               App.ActiveWorkbook.Save()
+               Assert.Equal(3, fehler.Count)
+               Assert.StartsWith("Folgende Forecast-Werte konnten nicht eingelesen werden!", fehler(0))
+               Assert.StartsWith("Zeile 5, Position 1.2.20.: ", fehler(1))
+               Assert.StartsWith("Zeile 6: Die Ordnungszahl A.B entspricht nicht", fehler(2))
+               ' The other rows are read all the same.
+               Assert.Equal(3.0, fs.Range("G4").Value)
+           End Sub)
+    End Sub
+
+    <Fact>
     Public Sub GesperrtesAufmaßVerweigertJedeÄnderung()
         Im(Sub()
                NeuesProjekt("Verweigert")
@@ -518,7 +539,8 @@ Public Class AufmassBlattTests
                Assert.Equal({"Position wählen", "vorherige Positionen...", "1.2.999. - Leuchte 999", "1.2.1000. - Leuchte 1000"}, Einträge(Positionen))
                Wähle(Positionen, "vorherige Positionen...")
                Assert.Equal("1.2.1. - Leuchte 1", Einträge(Positionen)(1))
-               ' The filter narrows the list to matching short texts.
+               ' The filter narrows the list to matching short texts, from the first page on.
+               Wähle(Positionen, "weitere Positionen...")
                AddIn.OnChangePositionsFilter(New Steuerelement("positionsfilter"), "Leuchte 99")
                Assert.Equal(12, Einträge(Positionen).Count)
                AddIn.OnChangePositionsFilter(New Steuerelement("positionsfilter"), "")
