@@ -315,7 +315,7 @@ Public Class AufmassBlattTests
     <Fact>
     Public Sub ForecastZeilenMitFalscherOderDoppelterOZWerdenGemeldet()
         Im(Sub()
-               NeuesProjekt("Prognose")
+               Dim ordner As String = NeuesProjekt("Prognose")
                Klick("forecastzeigen")
                ' Below the two positions: one of them again, and an OZ of another format.
                Dim fs As Excel.Worksheet = App.ActiveSheet
@@ -330,6 +330,22 @@ Public Class AufmassBlattTests
                Assert.StartsWith("Zeile 6: Die Ordnungszahl A.B entspricht nicht", fehler(2))
                ' The other rows are read all the same.
                Assert.Equal(3.0, fs.Range("G4").Value)
+
+               ' So is the closed file when the project opens.
+               For Each mappe As Excel.Workbook In App.Workbooks.Cast(Of Excel.Workbook).ToList()
+                   mappe.Activate()
+                   mappe.Saved = True
+                   mappe.Close()
+               Next
+               App.EnableEvents = False
+               Dim forecast As Excel.Workbook = App.Workbooks.Open(Path.Combine(ordner, "Forecast_Prognose.xls"))
+               CType(forecast.Sheets(1), Excel.Worksheet).Range("A5").Value = "1.2.20."
+               forecast.Close(True)
+               App.EnableEvents = True
+               fehler = Fehlerliste()
+               App.Workbooks.Open(Path.Combine(ordner, "Prognose_Aufmaß1.xls"))
+               Assert.Equal(2, fehler.Count)
+               Assert.StartsWith("Zeile 3, Position 1.2.20.: ", fehler(1))
            End Sub)
     End Sub
 
