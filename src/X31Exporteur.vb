@@ -468,7 +468,7 @@ Public Class X31Exporteur
                 For i = 0 To If(Me.m_formatter.HatIndex, Me.m_formatter.AnzahlHierarchieebenen + 1, Me.m_formatter.AnzahlHierarchieebenen)
                     If l_Stufentrennung(i) <> l_Stufentrennung_alt(i) Then
                         ' If only the index differs, only the item is closed and reopened, and
-                        ' freeze_index allows RNoIndex on the new Item.
+                        ' freeze_index gives the new Item an ID with the index part.
                         If i = Me.m_formatter.AnzahlHierarchieebenen + 1 Then
                             l_freeze_index = i
                             l_freeze_level = i - 1
