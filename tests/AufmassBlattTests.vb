@@ -535,15 +535,7 @@ Public Class AufmassBlattTests
                Dim ordner As String = NeuerOrdner()
                Dim grossesLV As String = Path.Combine(ordner, "gross.d81")
                File.WriteAllLines(grossesLV, lv)
-               Benutzereinstellungen.GetInstance().StandardOrdner = ordner
-               Antworte(Of frmNeuesProjekt)(Sub(f)
-                                                Antworte(grossesLV)
-                                                f.btnLV.PerformClick()
-                                                f.txtAN2.Text = "Gross"
-                                                f.ValidateChildren()
-                                                f.btnOK.PerformClick()
-                                            End Sub)
-               Klick("neuesprojekt")
+               NeuesProjektOhneRL(grossesLV, "Gross")
 
                AddIn.OnChangePositionsFilter(New Steuerelement("positionsfilter"), "")
                Dim seite As List(Of String) = Einträge(Positionen)

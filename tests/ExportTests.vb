@@ -239,15 +239,7 @@ Public Class ExportTests
                File.WriteAllLines(lv, zeilen.Take(2).Concat(
                    {"A", "B"}.SelectMany(Function(i) zeilen.Skip(2).Take(2).Select(Function(z) If(z.StartsWith("21"), z.Substring(0, 10) & i & z.Substring(11), z)))).Concat(
                    zeilen.Skip(5).Take(2).Select(Function(z) If(z.StartsWith("21"), z.Substring(0, 10) & "C" & z.Substring(11), z))).Concat({zeilen.Last}))
-               Benutzereinstellungen.GetInstance().StandardOrdner = ordner
-               Antworte(Of frmNeuesProjekt)(Sub(f)
-                                                Antworte(lv)
-                                                f.btnLV.PerformClick()
-                                                f.txtAN2.Text = "Index"
-                                                f.ValidateChildren()
-                                                f.btnOK.PerformClick()
-                                            End Sub)
-               Klick("neuesprojekt")
+               NeuesProjektOhneRL(lv, "Index")
                ' The last position by number lies on the first sheet, the others on the fifth.
                Tippe("F4", "1.2.20.C", "F8", "1")
                For i As Integer = 1 To 4

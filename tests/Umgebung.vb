@@ -176,6 +176,21 @@ Public MustInherit Class Umgebung
     End Function
 
     ''' <summary>
+    ''' The new project dialog with this LV file and no room list, into the LV's folder.
+    ''' </summary>
+    Protected Shared Sub NeuesProjektOhneRL(ByVal lv As String, ByVal name As String)
+        Benutzereinstellungen.GetInstance().StandardOrdner = Path.GetDirectoryName(lv)
+        Antworte(Of frmNeuesProjekt)(Sub(f)
+                                         Antworte(lv)
+                                         f.btnLV.PerformClick()
+                                         f.txtAN2.Text = name
+                                         f.ValidateChildren()
+                                         f.btnOK.PerformClick()
+                                     End Sub)
+        Klick("neuesprojekt")
+    End Sub
+
+    ''' <summary>
     ''' J02 as a user does it: the new project dialog with the sample GAEB 90 LV, two rooms and a new
     ''' folder (the saved default folder); the project number is its name. Returns the project folder; the first Aufmaß is open.
     ''' </summary>
